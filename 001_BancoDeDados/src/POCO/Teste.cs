@@ -1,0 +1,9 @@
+namespace BancoDeDados.POCO
+{
+  /// <summary>
+  /// Empty internal class; no members.
+  /// </summary>
+  internal class Teste
+  {
+  }
+}

@@ -1,0 +1,45 @@
+using System;
+using System.IO;
+using System.Security.Cryptography;
+using System.Text;
+using Criptografia.Dominio.Interfaces;
+
+namespace Criptografia.Servico
+{
+    public class CriptografiaService : ICriptografiaService
+    {
+        private static readonly DESCryptoServiceProvider DesCryptoServiceProvider = new DESCryptoServiceProvider()
+        {
+            Key = Encoding.ASCII.GetBytes("KEY_HERE"),
+            IV = Encoding.ASCII.GetBytes("KEY_HERE")
+        };
+
+        public string CriptografarString(string bytes)
+        {
+            if (string.IsNullOrEmpty(bytes))
+                throw new ArgumentNullException("Sem Valores para criptografia!");
+
+            var ms = new MemoryStream();
+            ICryptoTransform desEncrypt = DesCryptoServiceProvider.CreateEncryptor();
+            var encryptStream = new CryptoStream(ms, desEncrypt, CryptoStreamMode.Write);
+            var sw = new StreamWriter(encryptStream);
+
+            sw.Write(bytes);
+            sw.Flush();
+            encryptStream.FlushFinalBlock();
+            sw.Flush();
+
+            return Convert.ToBase64String(ms.GetBuffer(), 0, (int) ms.Length);
+        }
+
+        public string DescriptografarString(string cryptedString)
+        {
+            var ms = new MemoryStream(Convert.FromBase64String(cryptedString));
+            ICryptoTransform desEncrypt = DesCryptoServiceProvider.CreateDecryptor();
+            var encryptStream = new CryptoStream(ms, desEncrypt, CryptoStreamMode.Read);
+            var sr = new StreamReader(encryptStream);
+
+            return sr.ReadToEnd();
+        }
+    }
+}

@@ -1,0 +1,6 @@
+namespace IntegracaoGSNAPI.Dominio.Constantes
+{
+    public class ConstantesUrl
+    {
+    }
+}

@@ -1,0 +1,9 @@
+namespace JREnvioEmail.Dominio.Interfaces
+{
+    internal class ClasseTe
+    {
+        public ClasseTe()
+        {
+        }
+    }
+}

@@ -1,0 +1,11 @@
+namespace JRUtilitariosDeInstalacao.Dominio.Entidades
+{
+    public enum EnumStatusProgramaJR
+    {
+        Indefinido,
+        Instalado,
+        Atualizado,
+        Desatualizado,
+        Desinstalado
+    }
+}

@@ -1,0 +1,10 @@
+namespace JRUtilitariosDeInstalacao.Dominio.Interfaces
+{
+    public interface IUtilitarioServico
+    {
+        string ObterVersaoInstalada();
+        IUtilitario ObterServicoAtualizacao();
+        IUtilitario ObterServicoInstalacao();
+        IUtilitario ObterServicoDesinstalacao();
+    }
+}

@@ -1,0 +1,209 @@
+Imports System.Xml
+Imports MessagingToolkit.QRCode.Codec
+Imports System.Drawing.Drawing2D
+Imports System.IO
+Imports PdfSharp
+Imports PdfSharp.Drawing
+Imports PdfSharp.Pdf
+Imports System.Net
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Text
+Imports System.Threading
+Imports System.Web.Services.Protocols
+Imports System.Xml.Serialization
+Imports System.Xml.Schema
+
+
+''' <summary>
+''' Exposed to COM through ComClass. Each call to CondutorMDFe replaces Retorno, so read the result
+''' before calling again on the same instance.
+''' </summary>
+<ComClass()> _
+Public Class MDFe_Condutor
+
+    Private _Retorno As TELVARIX_RETORNOEVENTO
+
+    Public Property Retorno() As TELVARIX_RETORNOEVENTO
+        Get
+            Return _Retorno
+        End Get
+        Set(ByVal value As TELVARIX_RETORNOEVENTO)
+            _Retorno = value
+        End Set
+    End Property
+
+    'incCond.xml        Se for autorizado grava este arquivo incCond.xml
+    '-incCondErro.xml   Se for negado, grava este arquivo -incCondErro.xml
+    '-EventoIncCond.xml Grava evento assinado para consulta posterior.
+    Public Function CondutorMDFe(ByVal PastaArqTemporario As String, ByVal SalvaRetorno As String, ByVal Schema As String, _
+                                  ByVal codEstado As Integer, ByVal chMDFe As String, ByVal nProtocolo As String, _
+                                  ByVal CNPJ As String, ByVal dataEvento As String, ByVal nomeCondutor As String, _
+                                  ByVal cpfCondutor As String, ByVal nLote As Integer, _
+                                  ByVal Ambiente As Util.eAmbiente, _
+                                  Optional ByVal Contigencia As Util.TipoEmissao = Util.TipoEmissao.NORMAL, _
+                                  Optional ByVal VersaoAtualMDFe As String = "3.00", _
+                                  Optional ByVal TZD As TELVARIX_DIVERSOS.eTZD = TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) As Boolean
+
+        Dim oAssinatura As New TELVARIX_Assinatura
+        Dim oValidar As New MDFe_Validar
+
+        Retorno = New TELVARIX_RETORNOEVENTO
+        Dim xmlDoc As XmlElement
+        Dim Retorno_XML As Boolean = False
+        ' This sets the protocol for the whole process, not only this request. It has to be in
+        ' place before the web service call below.
+        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12 ' Forca o uso do TLS1.2
+
+        'Verificar se diretorio existe
+        If Util.VerificaDiretorio(PastaArqTemporario) Then
+            If Right(PastaArqTemporario.Trim, 1) <> "\" Then PastaArqTemporario = PastaArqTemporario + "\"
+        Else
+            ' GetTempPath already ends in a backslash, so the file names built from this folder
+            ' stay valid without the check above.
+            PastaArqTemporario = System.IO.Path.GetTempPath
+        End If
+        ' A certificate is only selected when none is loaded yet. A certificate chosen earlier in
+        ' the process is reused.
+        If Trim(TELVARIX_Certificado.sSubject & "") = "" Then
+            If Not TELVARIX_Certificado.SelecionarCertificado("", "") Then
+                ' Carrega Certificado
+                Retorno.xMotivo = "Verifique Certificado"
+                Retorno.cStat = "999"
+                ' Exit Function returns the default False. The reason is left in Retorno with
+                ' cStat 999.
+                Exit Function
+            End If
+        End If
+        'Validacoes
+        ' 1 ambiente - Verificar se esta informado ambiente para consulta'
+        If Ambiente <= 0 Then
+            Retorno.cStat = "999"
+            Retorno.xMotivo = "Você precisa selecionar o ambiente de consulta."
+            Exit Function
+
+        End If
+        '2 codEstado - Estado onde será realizado o Envio do Enventro
+        If codEstado <= 0 Then
+            Retorno.cStat = "999"
+            Retorno.xMotivo = "Você precisa selecionar o estado de consulta."
+            Exit Function
+
+        Else
+            If Util.VerificaDiretorio(SalvaRetorno) Then
+                If SalvaRetorno.Trim <> "" Then
+                    If Right(SalvaRetorno, 1) <> "\" Then SalvaRetorno = SalvaRetorno + "\"
+                End If
+            Else
+                Retorno.xMotivo = "Informe diretorio para salvar retorno"
+                Retorno.cStat = "999"
+                Exit Function
+            End If
+        End If
+        ' Schema is used as a folder path, so it needs the trailing backslash.
+        If Right(Schema.Trim, 1) <> "\" Then Schema = Schema + "\"
+
+        Dim XMLAss As String
+        Dim xmlEvento As XmlElement
+
+        'Monta Evento de Inclusao de Condutor------------------------------------------------------------------'
+        Dim idevento As String
+        ' The Id is tpEvento 110114, then the manifest key, then the sequence. With nLote = 3 it
+        ' ends in "03". The "0" keeps two digits only for nLote 1 to 9. The same nLote is written
+        ' to nSeqEvento, so the two must change together.
+        idevento = CStr(110114) & chMDFe.Trim & "0" & nLote
+
+        Dim ArquivoGrava As StreamWriter
+        ' This is created outside the Try, so a failure to create the file reaches the caller
+        ' instead of Retorno.
+        ArquivoGrava = System.IO.File.CreateText(PastaArqTemporario + idevento + "-pedIncCond.xml")
+        Try
+            ArquivoGrava.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
+            ArquivoGrava.WriteLine("<eventoMDFe xmlns=""http://www.portalfiscal.inf.br/mdfe"" versao=""" + VersaoAtualMDFe + """>")
+            ' Assinar signs the element found through this Id. Keep the "ID" prefix and the
+            ' infEvento name in step with the call below.
+            ArquivoGrava.WriteLine("<infEvento Id=""ID" & idevento & """>")
+            ArquivoGrava.WriteLine("<cOrgao>" & codEstado & "</cOrgao>")
+            ArquivoGrava.WriteLine("<tpAmb>" & Ambiente & "</tpAmb>")
+            ArquivoGrava.WriteLine("<CNPJ>" & TELVARIX_DIVERSOS.FormataCampo(CNPJ, TELVARIX_DIVERSOS.FormatarEM.SemPontos, 14, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</CNPJ>")
+            ArquivoGrava.WriteLine("<chMDFe>" & chMDFe & "</chMDFe>")
+            ArquivoGrava.WriteLine("<dhEvento>" & TELVARIX_DIVERSOS.FormataCampo(dataEvento, TELVARIX_DIVERSOS.FormatarEM.DataHora, "", TZD) & "</dhEvento>")
+            ArquivoGrava.WriteLine("<tpEvento>" & CStr(110114) & "</tpEvento>")
+
+            ArquivoGrava.WriteLine("<nSeqEvento>" & nLote & "</nSeqEvento>")
+            ArquivoGrava.WriteLine("<detEvento versaoEvento=""" + VersaoAtualMDFe + """>")
+            ArquivoGrava.WriteLine("<evIncCondutorMDFe>")
+            ArquivoGrava.WriteLine("<descEvento>Inclusao Condutor</descEvento>")
+
+            ArquivoGrava.WriteLine("<condutor>")
+            ArquivoGrava.WriteLine("<xNome>" & TELVARIX_DIVERSOS.FormataCampo(nomeCondutor, TELVARIX_DIVERSOS.FormatarEM.Texto, 60, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</xNome>")
+            ArquivoGrava.WriteLine("<CPF>" & TELVARIX_DIVERSOS.FormataCampo(cpfCondutor, TELVARIX_DIVERSOS.FormatarEM.SemPontos, 11, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</CPF>")
+            ArquivoGrava.WriteLine("</condutor>")
+            ArquivoGrava.WriteLine("</evIncCondutorMDFe>")
+            ArquivoGrava.WriteLine("</detEvento>")
+            ArquivoGrava.WriteLine("</infEvento>")
+            ArquivoGrava.WriteLine("</eventoMDFe>")
+
+            ' The file must be closed before Assinar reads it back from disk.
+            ArquivoGrava.Close()
+            If oAssinatura.Assinar(PastaArqTemporario + idevento + "-pedIncCond.xml", "infEvento", PastaArqTemporario + idevento + "-EventoIncCond.xml", "") = False Then
+                Retorno.xMotivo = "Não assinado, verifique Certificado!!! - " + oAssinatura.Retorno.xMotivo
+                Retorno.cStat = "999"
+                Exit Function
+            Else
+                XMLAss = oAssinatura.vXMLStringAssinado
+            End If
+            ' Validation runs on the signed output, not on the unsigned request file.
+            If oValidar.ValidarXml(PastaArqTemporario + idevento + "-EventoIncCond.xml", Schema, XMLAss) = False Then
+                Retorno.xMotivo = oValidar.Retorno.xMotivo
+                Retorno.cStat = "999"
+                Exit Function
+            End If
+            Dim ws As New MDFeRecepcaoEvento.RecepcaoEvento
+            Dim Cabec As New MDFeRecepcaoEvento.mdfeCabecMsg
+            ' The endpoint depends only on Ambiente. The state travels in the cUF header.
+            ws.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRecepcaoEvento
+            Cabec.cUF = CStr(codEstado)
+            Cabec.versaoDados = VersaoAtualMDFe
+
+
+            ws.mdfeCabecMsgValue = Cabec
+            ws.ClientCertificates.Add(TELVARIX_Certificado.oCertificado)
+            ' 120000 ms is two minutes.
+            ws.Timeout = 120000
+            ws.InitializeLifetimeService()
+            xmlEvento = ws.mdfeRecepcaoEvento(Util.StringTOXml(XMLAss))
+
+
+            ws.Dispose()
+            ws = Nothing
+            Cabec = Nothing
+
+            Dim RetornoEvento As String = System.Convert.ToString(xmlEvento.OuterXml)
+            Retorno = MDFe_Util.RetornoEventoMDFe(RetornoEvento)
+            Retorno.ChaveEvento = idevento
+            ' Only cStat 135 counts as accepted. Every other status, 134 included, goes to the
+            ' error file.
+            If Retorno.cStat <> "135" Or Retorno.cStat = "134" Then
+                Retorno_XML = False
+                Util.GravarXML(PastaArqTemporario + idevento + "-incCondErro.xml", RetornoEvento)
+            Else
+                Retorno_XML = True
+                Util.GravarXML(PastaArqTemporario + idevento + "-incCond.xml", RetornoEvento)
+                ' The processed file is named by the manifest key alone. A later driver inclusion
+                ' on the same manifest writes over it.
+                MDFe_Util.CriarXmlEventoMDFe(SalvaRetorno + chMDFe + "-procIncCondMDFe.xml", PastaArqTemporario + idevento + "-EventoIncCond.xml", PastaArqTemporario + idevento + "-incCond.xml")
+            End If
+            Retorno_XML = True
+        Catch ex As Exception
+            ' Any failure after the request file is opened ends here with cStat 999 and False. A
+            ' reply with no XML lands here too.
+            Retorno.xMotivo = ex.Message
+            Retorno.cStat = "999"
+            Retorno_XML = False
+        Finally
+            xmlDoc = Nothing
+        End Try
+        Return Retorno_XML
+    End Function
+
+End Class
