@@ -1,0 +1,22 @@
+#!/usr/bin/env bash
+# Builds everything and runs every test: starts a private MariaDB (scripts/db.sh) and the stand-ins
+# (stubs/Servidores) on loopback, points the programs at them, runs `dotnet test`, stops them.
+set -eu
+ROOT=$(cd "$(dirname "$0")/.." && pwd)
+cd "$ROOT"
+export DB_DIR=${DB_DIR:-$(mktemp -d /tmp/enterprise-db.XXXX)}
+export MONO_IOMAP=all
+dotnet build Enterprise.sln -nologo -v q
+scripts/db.sh start
+source "$DB_DIR/env"
+source scripts/enderecos.sh
+mono stubs/Servidores/bin/Debug/net48/Servidores.exe >"$DB_DIR/servidores.log" 2>&1 &
+STUBS=$!
+trap 'kill $STUBS 2>/dev/null; scripts/db.sh stop' EXIT
+for _ in $(seq 30); do curl -s -o /dev/null "$JRSERVIDOR_URL/" && break; sleep 1; done
+status=0
+for p in tests/*/*.csproj tests/*/*.vbproj; do
+  [ -f "$p" ] || continue
+  dotnet test "$p" --no-build -nologo || status=1
+done
+exit $status

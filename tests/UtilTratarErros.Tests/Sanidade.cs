@@ -1,0 +1,2 @@
+using Xunit;
+public class Sanidade { [Fact] public void Roda() { Assert.True(true); } }
