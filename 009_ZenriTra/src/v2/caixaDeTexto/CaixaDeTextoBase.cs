@@ -10,7 +10,7 @@ namespace ZenriTra.v2.caixaDeTexto
     public class CaixaDeTextoBase : TextBox
     {
         public static readonly DependencyProperty CornerRadiusProperty =
-            DependencyProperty.Register("CornerRadius", typeof(CornerRadius), typeof(CaixaDeTextoBase), new UIPropertyMetadata(null));
+            DependencyProperty.Register("CornerRadius", typeof(CornerRadius), typeof(CaixaDeTextoBase), new UIPropertyMetadata(new CornerRadius()));
 
 
         public static readonly DependencyProperty TituloProperty =
@@ -21,7 +21,7 @@ namespace ZenriTra.v2.caixaDeTexto
             DependencyProperty.Register("Atalho", typeof(string), typeof(CaixaDeTextoBase), new UIPropertyMetadata(null));
 
         public static readonly DependencyProperty CampoObrigatorioProperty =
-            DependencyProperty.Register("CampoObrigatorio", typeof(bool), typeof(CaixaDeTextoBase), new UIPropertyMetadata(null));
+            DependencyProperty.Register("CampoObrigatorio", typeof(bool), typeof(CaixaDeTextoBase), new UIPropertyMetadata(false));
 
         public CornerRadius CornerRadius
         {

@@ -11,13 +11,13 @@ namespace ZenriTra.v2.imagemArredondada
     public class ImagemComBordasArredondadas : Control
     {
         public static readonly DependencyProperty CornerRadiusProperty =
-            DependencyProperty.Register("CornerRadius", typeof(CornerRadius), typeof(ImagemComBordasArredondadas), new UIPropertyMetadata(null));
+            DependencyProperty.Register("CornerRadius", typeof(CornerRadius), typeof(ImagemComBordasArredondadas), new UIPropertyMetadata(new CornerRadius()));
 
         public static readonly DependencyProperty ImagemProperty =
             DependencyProperty.Register("Imagem", typeof(ImageSource), typeof(ImagemComBordasArredondadas), new UIPropertyMetadata(null));
 
         public static readonly DependencyProperty StretchProperty =
-            DependencyProperty.Register("Stretch", typeof(Stretch), typeof(ImagemComBordasArredondadas), new UIPropertyMetadata(null));
+            DependencyProperty.Register("Stretch", typeof(Stretch), typeof(ImagemComBordasArredondadas), new UIPropertyMetadata(Stretch.Uniform));
 
         public CornerRadius CornerRadius
         {

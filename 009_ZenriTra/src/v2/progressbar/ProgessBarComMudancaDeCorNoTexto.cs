@@ -14,7 +14,7 @@ namespace ZenriTra.v2.progressbar
         /// Space around the inner text, applied by the template.
         /// </summary>
         public static readonly DependencyProperty MargemDoTextoInternoProperty =
-            DependencyProperty.Register("MargemDoTextoInterno", typeof(Thickness), typeof(ProgessBarComMudancaDeCorNoTexto), new UIPropertyMetadata(null));
+            DependencyProperty.Register("MargemDoTextoInterno", typeof(Thickness), typeof(ProgessBarComMudancaDeCorNoTexto), new UIPropertyMetadata(new Thickness()));
 
         public Thickness MargemDoTextoInterno
         {
@@ -26,7 +26,7 @@ namespace ZenriTra.v2.progressbar
         /// Vertical placement of the inner text within the bar.
         /// </summary>
         public static readonly DependencyProperty AliamentoVerticalTextoInternoProperty =
-            DependencyProperty.Register("AliamentoVerticalTextoInterno", typeof(VerticalAlignment), typeof(ProgessBarComMudancaDeCorNoTexto), new UIPropertyMetadata(null));
+            DependencyProperty.Register("AliamentoVerticalTextoInterno", typeof(VerticalAlignment), typeof(ProgessBarComMudancaDeCorNoTexto), new UIPropertyMetadata(VerticalAlignment.Stretch));
 
         public VerticalAlignment AliamentoVerticalTextoInterno
         {

@@ -10,7 +10,7 @@ namespace ZenriTra.controles.botoes.botaoSwitch
             "EstahOn",
             typeof(bool),
             typeof(BotaoSwitchPadrao),
-            new UIPropertyMetadata(null)
+            new UIPropertyMetadata(false)
             );
 
         public bool EstahOn

@@ -48,7 +48,7 @@ namespace ZenriTra.v2.botoes.botaoBase
         /// round the corners.
         /// </summary>
         public static readonly DependencyProperty CornerRadiusProperty =
-            DependencyProperty.Register("CornerRadius", typeof(CornerRadius), typeof(BotaoBase), new UIPropertyMetadata(null));
+            DependencyProperty.Register("CornerRadius", typeof(CornerRadius), typeof(BotaoBase), new UIPropertyMetadata(new CornerRadius()));
 
         public CornerRadius CornerRadius
         {

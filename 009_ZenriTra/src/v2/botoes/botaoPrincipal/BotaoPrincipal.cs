@@ -35,7 +35,7 @@ namespace ZenriTra.v2.botoes.botaoPrincipal
         /// to take twice the share.
         /// </summary>
         public static readonly DependencyProperty TamanhoDoCampoParaTextoProperty =
-            DependencyProperty.Register("TamanhoDoCampoParaTexto", typeof(GridLength), typeof(BotaoPrincipal), new UIPropertyMetadata(null));
+            DependencyProperty.Register("TamanhoDoCampoParaTexto", typeof(GridLength), typeof(BotaoPrincipal), new UIPropertyMetadata(GridLength.Auto));
 
         public GridLength TamanhoDoCampoParaTexto
         {

@@ -12,7 +12,7 @@ namespace ZenriTra.v2.botoes.botaoSecundario
         /// Visibility of the animation over the image itself. The template reads it.
         /// </summary>
         public static readonly DependencyProperty VisibilidadeDaAnimacaoDaImagemProperty =
-            DependencyProperty.Register("VisibilidadeDaAnimacaoDaImagem", typeof(Visibility), typeof(BotaoSecundario), new UIPropertyMetadata(null));
+            DependencyProperty.Register("VisibilidadeDaAnimacaoDaImagem", typeof(Visibility), typeof(BotaoSecundario), new UIPropertyMetadata(Visibility.Visible));
 
         public Visibility VisibilidadeDaAnimacaoDaImagem
         {
@@ -24,7 +24,7 @@ namespace ZenriTra.v2.botoes.botaoSecundario
         /// Visibility of the animation behind the image.
         /// </summary>
         public static readonly DependencyProperty VisibilidadeDaAnimacaoDeFundoDaImagemProperty =
-            DependencyProperty.Register("VisibilidadeDaAnimacaoDeFundoDaImagem", typeof(Visibility), typeof(BotaoSecundario), new UIPropertyMetadata(null));
+            DependencyProperty.Register("VisibilidadeDaAnimacaoDeFundoDaImagem", typeof(Visibility), typeof(BotaoSecundario), new UIPropertyMetadata(Visibility.Visible));
 
         public Visibility VisibilidadeDaAnimacaoDeFundoDaImagem
         {
