@@ -1,5 +1,6 @@
 using JREnvioEmail.Dominio.Entidades;
 using JREnvioEmail.Util;
+using Compartilhado.Servicos;
 using Microsoft.Win32;
 using Newtonsoft.Json;
 using System;

@@ -5,8 +5,9 @@ using System.IO;
 using System.Linq;
 using System.Net;
 using System.Threading.Tasks;
+using Compartilhado.Util;
 
-namespace JREnvioEmail.Util
+namespace Compartilhado.Servicos
 {
     /// <summary>
     /// Static helpers for local files and folders; folder paths given as destinations are expected
