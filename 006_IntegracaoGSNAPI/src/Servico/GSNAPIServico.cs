@@ -2,6 +2,7 @@ using IntegracaoGSNAPI.Dominio.Entidades;
 using IntegracaoGSNAPI.Dominio.Interfaces;
 using Newtonsoft.Json;
 using System.Collections.Generic;
+using System.Linq;
 using System.Net;
 using System.Net.Http;
 using System.Net.Http.Headers;
@@ -14,7 +15,14 @@ namespace IntegracaoGSNAPI.Servico
         {
             "http://sys.servidor-atualizacao.example:9810/api/empresa",
             "http://192.168.0.13:9810/api/empresa"
-        };
+        }.Select(ApontarServidor).ToList();
+
+        // JRSERVIDOR_URL, where set, replaces the scheme, host and port of every server tried.
+        private static string ApontarServidor(string url)
+        {
+            var servidor = System.Environment.GetEnvironmentVariable("JRSERVIDOR_URL");
+            return string.IsNullOrEmpty(servidor) ? url : servidor.TrimEnd('/') + new System.Uri(url).PathAndQuery;
+        }
 
         private HttpClient _clientHttp = new HttpClient();
 

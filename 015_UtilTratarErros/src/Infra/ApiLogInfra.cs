@@ -16,7 +16,9 @@ namespace UtilTratarErros.Infra
 
         public ApiLogInfra()
         {
-            _client.BaseAddress = new Uri("http://logs.example:9810/api");
+            // JRSERVIDOR_URL, where set, replaces the scheme, host and port of the log server.
+            var servidor = Environment.GetEnvironmentVariable("JRSERVIDOR_URL");
+            _client.BaseAddress = new Uri(String.IsNullOrEmpty(servidor) ? "http://logs.example:9810/api" : servidor.TrimEnd('/') + "/api");
         }
         public void RegistrarLog(LogDeErro log)
         {
