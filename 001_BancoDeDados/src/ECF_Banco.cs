@@ -96,6 +96,11 @@ namespace BancoDeDados
                 return null;
             }
         }
+        public IList<Reg02> Reg02_SelecaoRegistrosPendentes(string where)
+        {
+            return Reg02_SelecaoRegistro(where);
+        }
+
         public IList<Reg03> Reg03_SelecaoRegistro(string where)
         {
             try
