@@ -2,8 +2,10 @@ using System;
 using System.Collections.Generic;
 using System.Diagnostics;
 using System.IO;
+using System.IO.Compression;
 using System.Linq;
 using System.Net;
+using System.Security.AccessControl;
 using System.Threading.Tasks;
 using Compartilhado.Util;
 
@@ -273,6 +275,54 @@ namespace Compartilhado.Servicos
                 return true;
 
             return result;
+        }
+
+        /// <summary>
+        /// Extrai todo o conteúdo do zip para a pasta de destino (criada se faltar), substituindo
+        /// arquivos que já existam.
+        /// </summary>
+        public static void ExtrairArquivoZip(string arquivoZip, string pastaDestino)
+        {
+            CriarPasta(pastaDestino);
+
+            using (ZipArchive zip = ZipFile.OpenRead(arquivoZip))
+            {
+                foreach (ZipArchiveEntry entrada in zip.Entries)
+                {
+                    string destino = Path.Combine(pastaDestino, entrada.FullName);
+
+                    if (string.IsNullOrEmpty(entrada.Name))
+                    {
+                        CriarPasta(destino);
+                        continue;
+                    }
+
+                    CriarPasta(Path.GetDirectoryName(destino));
+                    entrada.ExtractToFile(destino, true);
+                }
+            }
+        }
+
+        /// <summary>
+        /// Dá controle total da pasta (e do que estiver nela) ao usuário ou grupo do Windows.
+        /// </summary>
+        public static void CriarPermissaoNaPasta(string usuario, string pasta)
+        {
+            CriarPasta(pasta);
+
+            DirectoryInfo diretorio = new DirectoryInfo(pasta);
+            DirectorySecurity seguranca = diretorio.GetAccessControl();
+            seguranca.AddAccessRule(new FileSystemAccessRule(usuario, FileSystemRights.FullControl,
+                InheritanceFlags.ContainerInherit | InheritanceFlags.ObjectInherit, PropagationFlags.None, AccessControlType.Allow));
+            diretorio.SetAccessControl(seguranca);
+        }
+
+        public static void ExecutarPrograma(string caminho, string argumentos, bool aguardarFinalizar)
+        {
+            Process processo = Process.Start(new ProcessStartInfo(caminho, argumentos) { UseShellExecute = true });
+
+            if (aguardarFinalizar)
+                processo?.WaitForExit();
         }
     }
 }

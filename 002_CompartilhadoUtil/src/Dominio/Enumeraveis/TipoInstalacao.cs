@@ -1,0 +1,8 @@
+namespace Compartilhado.Dominio.Enumeraveis
+{
+    public enum TipoInstalacao
+    {
+        MSI,
+        EXE
+    }
+}
