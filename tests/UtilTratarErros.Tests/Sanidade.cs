@@ -1,2 +1,0 @@
-using Xunit;
-public class Sanidade { [Fact] public void Roda() { Assert.True(true); } }
