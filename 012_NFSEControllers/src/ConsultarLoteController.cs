@@ -5,7 +5,6 @@ using System.Windows;
 using System.Net;
 using System.Xml;
 using System.Windows.Controls;
-using Utils;
 
 namespace NFSE.Controllers
 {

@@ -4,7 +4,6 @@ using System.Net;
 using System.Xml;
 using System.Windows.Controls;
 using System.Windows;
-using Utils;
 using System.Web.Services.Protocols;
 
 namespace NFSE.Controllers {

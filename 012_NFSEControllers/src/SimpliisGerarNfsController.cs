@@ -4,7 +4,6 @@ using System.Windows;
 using System.Net;
 using System.Xml;
 using System.Windows.Controls;
-using Utils;
 using NFSE.Controllers.Publica;
 using System.Security.Cryptography.X509Certificates;
 using NFSE.Servicos;

@@ -1,7 +1,3 @@
-using NFSE.Entities.Betha.cancelamento;
-using NFSE.Entities.Betha.consulta_nfse_rps_envio;
-using NFSE.Entities.Betha.enviarlote;
-using NFSE.Entities.Publica;
 using System;
 using System.Security.Cryptography;
 using System.Security.Cryptography.X509Certificates;

@@ -7,7 +7,6 @@ using System.Xml;
 using System.Windows.Controls;
 using System.Windows;
 using System.Security.Cryptography.X509Certificates;
-using NFSE.Entities.Betha.enviarlote;
 using System.Text;
 using System.Web;
 

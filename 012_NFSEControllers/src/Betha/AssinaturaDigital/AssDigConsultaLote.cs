@@ -99,7 +99,7 @@ namespace NFSE.Controllers.Betha.AssinaturaDigital
         }
 
         /// <summary>
-        /// XMLString is passed to XmlDocument.Load, so it is a file path or URI, not XML text.
+        /// XMLString is a file path or URI, or the XML text itself when it starts with "<".
         /// RefUri names the element to sign, RefUriMaster receives the signature, and a non-empty
         /// RefUriSlave receives a second copy.
         /// </summary>
@@ -143,7 +143,7 @@ namespace NFSE.Controllers.Betha.AssinaturaDigital
 
                     try
                     {
-                        XmlDoc.Load(XMLString);
+                        if (XMLString.TrimStart().StartsWith("<")) XmlDoc.LoadXml(XMLString); else XmlDoc.Load(XMLString);
 
                         // The element to sign must occur exactly once.
                         int qtdeRefUri = XmlDoc.GetElementsByTagName(RefUri).Count;
@@ -247,7 +247,7 @@ namespace NFSE.Controllers.Betha.AssinaturaDigital
             try
             {
                 XmlDocument XmlDoc = new XmlDocument();
-                XmlDoc.Load(XMLString);
+                if (XMLString.TrimStart().StartsWith("<")) XmlDoc.LoadXml(XMLString); else XmlDoc.Load(XMLString);
 
                 SignedXml signedXml = new SignedXml(XmlDoc);
                 signedXml.SigningKey = X509Cert.PrivateKey;
