@@ -49,6 +49,7 @@ namespace BancoDeDados
             string query = "SELECT BlocoX_Inicio FROM configgeral";
 
             OdbcDataReader dr = _Banco.Selecao(query);
+            dr.Read();
 
             return Convert.ToDateTime(dr.GetDateTime(dr.GetOrdinal("BlocoX_Inicio")));
         }
@@ -657,7 +658,7 @@ namespace BancoDeDados
         {
             StringBuilder strSQL = new StringBuilder();
 
-            strSQL.Append("UPDATE reg02 ");
+            strSQL.Append("UPDATE reg05 ");
             strSQL.Append(set);
             strSQL.Append(where);
 
@@ -670,8 +671,10 @@ namespace BancoDeDados
 
             strSQL.Append("UPDATE reg02 SET ");
             strSQL.Append(" situacaoProcessamentoCodigo = " + situacaoProcessamentoCodigo.ToString());
-            strSQL.Append(" WHERE SerieImpressora = '" + protocolo + "'");
+            strSQL.Append(", mensagem = '" + Escapar(mensagem) + "'");
+            strSQL.Append(" WHERE protocolo = '" + Escapar(protocolo) + "'");
 
+            _Banco.Atualiza(Convert.ToString(strSQL));
         }
 
         private static string Escapar(string valor)
