@@ -67,8 +67,8 @@ namespace EnvioDeArquivosXML
 
         public int ConsultaEstoquesPendentes()
         {
-            // Counts company rows with an empty Protocolo, not stock reports.
-            return _jrDataBaseODBC.Empresa_SelecaoRegistro(" Protocolo = ''").Count;
+            // Counts the stock reports saved without a protocol, as the pending list shows them.
+            return _jrDataBaseODBC.Produto_SelecaoEnvioEstoqueXML(" WHERE protocolo = '' ").Count;
         }
 
         public bool RequisitoLIX(DateTime data)

@@ -129,7 +129,8 @@ namespace EnvioDeArquivosXML
             xDoc.Element("ConsultarPendenciasContribuinte").Add(new XElement("Mensagem"));
             xDoc.Element("ConsultarPendenciasContribuinte").Element("Mensagem").Add(new XElement("IE"
                 , _registrosEmpresa.IE_RG));
-            
+
+            if (!Directory.Exists(_caminhoPastaGerado)) { Directory.CreateDirectory(_caminhoPastaGerado); }
             xDoc.Save(_caminhoPastaGerado + NomeArquivo);
 
             XmlDocument xmlmesagem = new XmlDocument();
