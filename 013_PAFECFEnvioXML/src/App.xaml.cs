@@ -1,6 +1,4 @@
 using EnvioDeArquivosXML;
-using EnvioDeArquivosXML.PAFException;
-using EnvioDeArquivosXML.Serializar;
 using PAFECF_EnvioXML.View;
 using System;
 using System.Windows;

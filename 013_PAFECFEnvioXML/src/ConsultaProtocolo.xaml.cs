@@ -30,12 +30,12 @@ namespace PAFECF_EnvioXML
 			// label.
 			var EnvioParte1 = new EnvioDeArquivosXML.ConsultaProtocolo(_conexao, AppDomain.CurrentDomain.BaseDirectory, _protocolo);
 
-			// An empty error string and the literal "Sucesso" both count as success; anything else
-			// shows only the message text.
-			if (EnvioParte1._Erro == "" || EnvioParte1._Erro == "Sucesso")
+			// No error (null or empty) and the literal "Sucesso" both count as success; anything else
+			// shows the error text.
+			if (string.IsNullOrEmpty(EnvioParte1._Erro) || EnvioParte1._Erro == "Sucesso")
 				MessageBox.Show("Protocolo " + _protocolo + "\nSituação=" + EnvioParte1.codigoSituacao + "\nMensagem=" + EnvioParte1.mensagem, "Retorno da consulta", MessageBoxButton.OK, MessageBoxImage.Information);
 			else
-				MessageBox.Show(EnvioParte1.mensagem, "Erro!", MessageBoxButton.OK, MessageBoxImage.Stop);
+				MessageBox.Show(EnvioParte1._Erro, "Erro!", MessageBoxButton.OK, MessageBoxImage.Stop);
 
 			// Close must be marshalled to the UI thread because this method runs on a background
 			// thread.

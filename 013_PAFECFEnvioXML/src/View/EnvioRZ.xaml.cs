@@ -55,14 +55,14 @@ namespace PAFECF_EnvioXML.View
             // No envio traz as reduções sem protocolo; na consulta, as que ainda não foram processadas com sucesso
             string serie = (SerieImpressora ?? string.Empty).Replace("'", "''");
 
-            // Only reductions dated from ObterDataDeInicioDoBlocoX onward are listed, ordered by
-            // date and then CRZ, so the windows open in that order.
+            // Only reductions dated from ObterDataDeInicioDoBlocoX onward are listed; the selection
+            // orders them by date, so the windows open in that order.
             if (EnviaRZ)
-                _notaPendentes = banco.Reg02_SelecaoRegistro(string.Format("WHERE protocolo = ''  AND SerieImpressora = '{0}' AND DataMov >= '{1}' ORDER BY DataMov, CRZ",
-                serie, banco.ObterDataDeInicioDoBlocoX()));
+                _notaPendentes = banco.Reg02_SelecaoRegistro(string.Format("WHERE protocolo = ''  AND SerieImpressora = '{0}' AND DataMov >= '{1}'",
+                serie, banco.ObterDataDeInicioDoBlocoX().ToString("yyyy-MM-dd")));
             else
-                _notaPendentes = banco.Reg02_SelecaoRegistro(string.Format(" WHERE SituacaoProcessamentoCodigo <> 1 AND SerieImpressora = '{0}' AND DataMov >= '{1}' ORDER BY DataMov, CRZ",
-                serie, banco.ObterDataDeInicioDoBlocoX()));
+                _notaPendentes = banco.Reg02_SelecaoRegistro(string.Format(" WHERE SituacaoProcessamentoCodigo <> 1 AND SerieImpressora = '{0}' AND DataMov >= '{1}'",
+                serie, banco.ObterDataDeInicioDoBlocoX().ToString("yyyy-MM-dd")));
 
             // Insere a consulta na DataGrid
             DataGridPrincipal.ItemsSource = _notaPendentes;
