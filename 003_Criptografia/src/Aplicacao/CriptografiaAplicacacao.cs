@@ -85,7 +85,7 @@ namespace Criptografia.Aplicacao
             // skipping creation.
             var caminho = _caminhoDoArquivoCriptografado.Contains(".") ?
                 _caminhoDoArquivoCriptografado.Substring(0, Math.Max(0, _caminhoDoArquivoCriptografado.LastIndexOf('\\'))) :
-                @".\";
+                _caminhoDoArquivoCriptografado;
             var endereco = _caminhoDoArquivoCriptografado.Contains(".") ?
                 _caminhoDoArquivoCriptografado : $@"{caminho}ConexaoODBC.txt";
 
