@@ -1,5 +1,11 @@
+using System.Linq;
+using System.Net;
+using System.Net.Mail;
+using System.Text;
 using JREnvioEmail.Dominio.Entidades;
 using JREnvioEmail.Dominio.Interfaces;
+using UtilTratarErros.Dominio.Constantes;
+using UtilTratarErros.Dominio.Entidades;
 
 namespace JREnvioEmail.Dominio.Abstratas
 {
@@ -16,5 +22,44 @@ namespace JREnvioEmail.Dominio.Abstratas
         }
 
         public virtual EmailConfiguracao ObterEmailConfiguracao() => this.Configuracao;
+
+        protected void ValidarConfiguracao()
+        {
+            RetornoErro retorno = EmailConfiguracao.EhValido(this.Configuracao);
+
+            if (retorno != TabelaDeErros.Sucesso)
+                throw retorno;
+        }
+
+        /// <summary>
+        /// Sends through the configured SMTP server: the first address receives it, the others go in copy.
+        /// </summary>
+        protected void EnviarPeloServidorSMTP(Email email, string corpo, bool anexarArquivos)
+        {
+            if (!email.EhValido())
+                throw new RetornoErro("Destinatário inválido, verifique o e-mail informado.", 4, true);
+
+            using (var mensagem = new MailMessage())
+            {
+                mensagem.From = new MailAddress(this.Configuracao.Email.Endereco, this.Configuracao.Remetente);
+                mensagem.To.Add(email.ObterDestinatarioPrincipal());
+                email.ObterDestinatariosEmCopia().ForEach(i => mensagem.CC.Add(i));
+                mensagem.Subject = email.Assunto;
+                mensagem.Body = corpo;
+                mensagem.IsBodyHtml = email.EhHTML;
+                mensagem.SubjectEncoding = mensagem.BodyEncoding = Encoding.UTF8;
+
+                if (anexarArquivos)
+                    email.Anexos.ToList().ForEach(i => mensagem.Attachments.Add(new Attachment(i)));
+
+                using (var cliente = new SmtpClient(this.Configuracao.SMTP, this.Configuracao.Porta()) { EnableSsl = this.Configuracao.SSL })
+                {
+                    if (!string.IsNullOrWhiteSpace(this.Configuracao.Senha))
+                        cliente.Credentials = new NetworkCredential(this.Configuracao.Email.Endereco, this.Configuracao.Senha);
+
+                    cliente.Send(mensagem);
+                }
+            }
+        }
     }
 }

@@ -138,6 +138,15 @@ namespace JREnvioEmail.Subdominio.Gmail
                 HttpClientInitializer = credenciais
             };
 
+            var servico = new DriveService(initializer);
+
+            // DRIVE_URL, when set, replaces the scheme, host and port of the Drive address; the path stays.
+            var enderecoDrive = Environment.GetEnvironmentVariable("DRIVE_URL");
+            if (string.IsNullOrWhiteSpace(enderecoDrive))
+                return servico;
+
+            var local = new Uri(enderecoDrive);
+            initializer.BaseUri = new UriBuilder(servico.BaseUri) { Scheme = local.Scheme, Host = local.Host, Port = local.Port }.Uri.ToString();
             return new DriveService(initializer);
         }
 
