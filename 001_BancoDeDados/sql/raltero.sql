@@ -209,3 +209,24 @@ CREATE TABLE clientes_pendenciasblocox (
 );
 
 -- end of 001_BancoDeDados
+
+-- 010_JREnvioEmail
+-- The company's e-mail settings live in empresa (one row: the company of this installation) and the
+-- login reads usuarios; permissao holds one character per access, the e-mail settings being the 40th.
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS fantasia VARCHAR(100) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS email VARCHAR(150) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS senha VARCHAR(100) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS smtp VARCHAR(100) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS portasmtp VARCHAR(10) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS EmailSSL CHAR(1) NOT NULL DEFAULT 'F';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS smtpautentica VARCHAR(50) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS apigmail_appdata VARCHAR(5000) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS apigmail_credencial VARCHAR(5000) NOT NULL DEFAULT '';
+
+CREATE TABLE IF NOT EXISTS usuarios (
+  codigo INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  usuario VARCHAR(50) NOT NULL DEFAULT '',
+  senha VARCHAR(50) NOT NULL DEFAULT '',
+  permissao VARCHAR(200) NOT NULL DEFAULT ''
+);
+-- end of 010_JREnvioEmail
