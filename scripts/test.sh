@@ -4,6 +4,7 @@
 set -eu
 ROOT=$(cd "$(dirname "$0")/.." && pwd)
 cd "$ROOT"
+export DB_PORT=${DB_PORT:-33062}
 export DB_DIR=${DB_DIR:-$(mktemp -d /tmp/enterprise-db.XXXX)}
 export MONO_IOMAP=all
 dotnet build Enterprise.sln -nologo -v q

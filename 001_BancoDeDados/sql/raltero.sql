@@ -210,6 +210,44 @@ CREATE TABLE clientes_pendenciasblocox (
 
 -- end of 001_BancoDeDados
 
+-- 008_JREtiquetaPersonalizada
+CREATE TABLE etiquetapersonalizada (
+  Id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  Nome VARCHAR(100) NOT NULL DEFAULT '',
+  Guid VARCHAR(36) NOT NULL DEFAULT '',
+  DataCriacao DATETIME NULL,
+  DataModificacao DATETIME NULL,
+  Tamanho VARCHAR(10) NOT NULL DEFAULT 'A4',
+  Ativo TINYINT(1) NOT NULL DEFAULT 1,
+  QuantidadeDeLinhas INT NOT NULL DEFAULT 1,
+  QuantidadeDeColunas INT NOT NULL DEFAULT 1,
+  PosicaoInicial_Horizontal INT NOT NULL DEFAULT 0,
+  PosicaoInicial_Vertical INT NOT NULL DEFAULT 0,
+  PosicaoMaxima_Horizontal INT NOT NULL DEFAULT 0,
+  PosicaoMaxima_Vertical INT NOT NULL DEFAULT 0,
+  Altura INT NOT NULL DEFAULT 0,
+  Largura INT NOT NULL DEFAULT 0,
+  MargemEsquerda INT NOT NULL DEFAULT 0,
+  MargemCima INT NOT NULL DEFAULT 0,
+  MargemDireita INT NOT NULL DEFAULT 0,
+  MargemBaixo INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE etiquetapersonalizada_elemento (
+  Id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  Etiquetapersonalizada_GUID VARCHAR(36) NOT NULL DEFAULT '',
+  Tipo VARCHAR(30) NOT NULL DEFAULT '',
+  NomeDaFonte VARCHAR(60) NOT NULL DEFAULT 'Arial',
+  TamanhoDaFonte INT NOT NULL DEFAULT 10,
+  Ativo TINYINT(1) NOT NULL DEFAULT 1,
+  HabilitadoQuebraDeLinha TINYINT(1) NOT NULL DEFAULT 0,
+  Posicao_Vertical INT NOT NULL DEFAULT 0,
+  Posicao_Horizontal INT NOT NULL DEFAULT 0,
+  Altura INT NOT NULL DEFAULT 0,
+  Largura INT NOT NULL DEFAULT 0
+);
+-- end of 008_JREtiquetaPersonalizada
+
 -- 010_JREnvioEmail
 -- The company's e-mail settings live in empresa (one row: the company of this installation) and the
 -- login reads usuarios; permissao holds one character per access, the e-mail settings being the 40th.

@@ -27,7 +27,7 @@ namespace JR_EtiquetaPersonalizada.Infra.Helpers
 
             if (filtro.EhParaFiltrarPorEstatus())
             {
-                consultas.Add("Ativo= " + (filtro.Estatus == Dominio.Enumeraveis.EnumEstatusDoCadastro.Ativo ? "1" : "0"));
+                consultas.Add("Ativo= " + (filtro.Estatus == Dominio.Enumeraveis.EnumEstatusDoCadastro.Ativos ? "1" : "0"));
             }
 
             if (filtro.EhParaFiltrarPorNome())

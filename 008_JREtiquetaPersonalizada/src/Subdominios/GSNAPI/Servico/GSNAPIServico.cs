@@ -12,7 +12,14 @@ namespace JR_EtiquetaPersonalizada.Subdominios.GSNAPI.Servico
         /// <summary>
         /// Tried in this order; the first one that answers becomes the client's base address.
         /// </summary>
-        private static List<string> _servidores = new List<string>() { "http://sys.servidor-etiquetas.example:9810/api/empresa", "http://192.168.0.13:9810/api/empresa" };
+        private static List<string> _servidores = new List<string>() { "http://sys.servidor-etiquetas.example:9810/api/empresa", "http://192.168.0.13:9810/api/empresa" }.ConvertAll(ApontarServidor);
+
+        // JRSERVIDOR_URL, where set, replaces the scheme, host and port of every server tried.
+        private static string ApontarServidor(string url)
+        {
+            var servidor = Environment.GetEnvironmentVariable("JRSERVIDOR_URL");
+            return string.IsNullOrEmpty(servidor) ? url : servidor.TrimEnd('/') + new Uri(url).PathAndQuery;
+        }
 
         HttpClient _clientHttp = new HttpClient();
         public GSNAPIServico()
