@@ -76,6 +76,7 @@ Public Class MDFe_Util
     End Enum
 
     Public Enum eTipoTransp
+        Nenhum = 0
         ETC = 1
         TAC = 2
         CTC = 3
@@ -85,6 +86,7 @@ Public Class MDFe_Util
         Agregado = 0
         Independente = 1
         Outros = 2
+        Nenhum = 3
     End Enum
 
 

@@ -4,10 +4,9 @@ Imports GALNEVO.Util
 Imports GALNEVO.TELVARIX_DIVERSOS
 
 ''' <summary>
-''' Exposed to COM with no generated class interface. COM clients create it through the
+''' Exposed to COM through the interface ComClass generates. COM clients create it through the
 ''' parameterless constructor below.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass()>
 Public Class TELVARIX_CCe
 
@@ -168,15 +167,15 @@ Public Class TELVARIX_CCe
 
             ' NFe and NFCe events go to different endpoints for the same state and environment.
             If Modelo = Util.NFeNFCE.NFE Then
-                oWs.Url = BuscaURL(Convert.ToString(CodigoEstado), Ambiente, Contigencia).UrlNfeEvento
+                oWs.Url = URL.BuscaURL(Convert.ToString(CodigoEstado), Ambiente, Contigencia).UrlNfeEvento
             Else
-                oWs.Url = BuscaURL(Convert.ToString(CodigoEstado), Ambiente, Contigencia).NFCEEvento
+                oWs.Url = URL.BuscaURL(Convert.ToString(CodigoEstado), Ambiente, Contigencia).NFCEEvento
             End If
 
 
             'PROXY
             If Strings.Trim(Me.Proxy.IP) <> "" Then
-                InicializaServicoProxy(oWs, Proxy)
+                Global.GALNEVO.Proxy.InicializaServicoProxy(oWs, Proxy)
             End If
             ' This changes the protocol for every ServicePointManager connection in the process,
             ' not only for this service.

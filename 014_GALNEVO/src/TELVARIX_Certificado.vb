@@ -9,7 +9,6 @@ Imports System.Xml
 ''' Exposed to COM. The certificate and its details live in shared fields, so every instance in the
 ''' process sees and changes the same selection.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None)>
 <ComClass()>
 Public Class TELVARIX_Certificado
 

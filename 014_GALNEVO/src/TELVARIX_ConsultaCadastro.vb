@@ -81,7 +81,7 @@ Public Class TELVARIX_ConsultaCadastro
         Try
             Dim Servico As GALNEVO.cadconsultacadastro4.CadConsultaCadastro4 = New GALNEVO.cadconsultacadastro4.CadConsultaCadastro4()
             ' The state code goes to BuscaURL as decimal text, e.g. 35 becomes "35".
-            Servico.Url = BuscaURL(Convert.ToString(CodigoEstado), Ambiente, ContigenciaScan).UrlNfeConsultaCadastro
+            Servico.Url = URL.BuscaURL(Convert.ToString(CodigoEstado), Ambiente, ContigenciaScan).UrlNfeConsultaCadastro
 
             If Trim(Proxy.IP) <> "" Then
                 GALNEVO.Proxy.InicializaServicoProxy(Servico, Proxy)

@@ -72,9 +72,9 @@ Public Class TELVARIX_ConsultaNFe
 
             ' Both models use the same service class; only the URL differs.
             If Modelo = NFeNFCE.NFE Then
-                Servico.Url = BuscaURL(Convert.ToString(CodigoEstado), Ambiente, ContigenciaScan).UrlNfeConsultaProtocolo
+                Servico.Url = URL.BuscaURL(Convert.ToString(CodigoEstado), Ambiente, ContigenciaScan).UrlNfeConsultaProtocolo
             Else
-                Servico.Url = BuscaURL(Convert.ToString(CodigoEstado), Ambiente, ContigenciaScan).NFCEConsultaProtocolo
+                Servico.Url = URL.BuscaURL(Convert.ToString(CodigoEstado), Ambiente, ContigenciaScan).NFCEConsultaProtocolo
             End If
 
             If Trim(Proxy.IP) <> "" Then

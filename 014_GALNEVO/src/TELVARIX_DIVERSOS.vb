@@ -46,7 +46,7 @@ Public Class TELVARIX_DIVERSOS
     ''' Tipo is compared to "1", "2" and "3" as strings and to the enum for the rest. Tamanho is a
     ''' string used as a length in Mid. Any other Tipo returns "".
     ''' </summary>
-    Public Shared Function FormataCampo(ByVal Campo As String, ByVal Tipo As FormatarEM, ByVal Tamanho As String, Optional TZD As eTZD = eTZD.TZD_Brasilia) As String
+    Public Shared Function FormataCampo(ByVal Campo As String, ByVal Tipo As FormatarEM, Optional ByVal Tamanho As String = "", Optional TZD As eTZD = eTZD.TZD_Brasilia) As String
         Dim iAte As Integer
         Dim Campo_aux As String
 

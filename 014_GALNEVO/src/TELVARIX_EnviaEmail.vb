@@ -5,8 +5,7 @@ Imports System.Runtime.CompilerServices
 ''' <summary>
 ''' ComClass exposes this class to COM. Its public fields hold the same values as the properties.
 ''' </summary>
-<ClassInterface(ClassInterfaceType.None),
-ComClass()>
+<ComClass()>
 Public Class TELVARIX_EnviaEmail
     ''' <summary>
     ''' Used as the caption of the validation message boxes.

@@ -5,7 +5,6 @@ Imports System.Xml.Serialization
 Imports System.Security
 Imports Microsoft.VisualBasic
 Imports GALNEVO.TELVARIX_DIVERSOS
-<System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.None)> _
     <ComClass()> _
 Public Class TELVARIX_GeraImpressao
 
