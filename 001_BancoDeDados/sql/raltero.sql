@@ -268,3 +268,38 @@ CREATE TABLE IF NOT EXISTS usuarios (
   permissao VARCHAR(200) NOT NULL DEFAULT ''
 );
 -- end of 010_JREnvioEmail
+
+-- 016_WebServiceNFe
+-- The company (first row of empresa) whose NF-e are downloaded and manifested; ManifestoNFe holds one
+-- row per NF-e received (summary data and the recipient's last event), ManifestoNFe_NSU every document
+-- the distribution delivered (resNFe, procNFe, procEventoNFe), by NSU.
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS razaosocial VARCHAR(100) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS fantasia VARCHAR(100) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS cidade VARCHAR(60) NOT NULL DEFAULT '';
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS Manifesto_UltimaSincronizacao DATETIME NULL;
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS Manifesto_UltimaSincronizacaoPorNSU DATETIME NULL;
+ALTER TABLE empresa ADD COLUMN IF NOT EXISTS Manifesto_DataHoraDoUltimoEvento DATETIME NULL;
+
+CREATE TABLE IF NOT EXISTS manifestonfe (
+  Id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  Chave VARCHAR(44) NOT NULL DEFAULT '',
+  Cnpj VARCHAR(14) NOT NULL DEFAULT '',
+  Nome VARCHAR(100) NOT NULL DEFAULT '',
+  IE VARCHAR(20) NOT NULL DEFAULT '',
+  dhEmissao DATETIME NULL,
+  Valor DECIMAL(15,2) NOT NULL DEFAULT 0,
+  Protocolo VARCHAR(20) NOT NULL DEFAULT '',
+  UltimoEventoCodigo INT NOT NULL DEFAULT 0,
+  Exibir CHAR(1) NOT NULL DEFAULT 'S',
+  KEY (Chave)
+);
+
+CREATE TABLE IF NOT EXISTS manifestonfe_nsu (
+  Id INT NOT NULL AUTO_INCREMENT PRIMARY KEY,
+  NSU BIGINT NOT NULL DEFAULT 0,
+  Chave VARCHAR(44) NOT NULL DEFAULT '',
+  Tipo VARCHAR(60) NOT NULL DEFAULT '',
+  Arquivo LONGTEXT NOT NULL,
+  KEY (Chave)
+);
+-- end of 016_WebServiceNFe
