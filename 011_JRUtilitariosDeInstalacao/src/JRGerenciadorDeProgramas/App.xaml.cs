@@ -4,7 +4,6 @@ using JRUtilitariosDeInstalacao.Dominio.Constantes;
 using JRUtilitariosDeInstalacao.Dominio.Entidades;
 using JRUtilitariosDeInstalacao.Dominio.Interfaces;
 using IntegracaoGSNAPI.Dominio.Entidades;
-using IntegracaoGSNAPI.Util;
 using Compartilhado.Util;
 using System.Windows;
 

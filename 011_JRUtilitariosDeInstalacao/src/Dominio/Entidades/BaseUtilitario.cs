@@ -103,30 +103,30 @@ namespace JRUtilitariosDeInstalacao.Dominio.Entidades
 
         protected abstract void BaixarArquivosTemporarios();
 
-        protected void BaixarArquivos(string url,
-                                      string caminhoDestino,
-                                      double valorMaximo,
+        protected void BaixarArquivos(string urlDeDownload,
+                                      string caminhoDestinoProDownload,
+                                      double percentualConcluidoAoFinalizar,
                                       double valorIncial = 0)
         {
 
             WebClient client = new WebClient();
             try
             {
-                VerificarPastaDeDownload(caminhoDestino.Substring(0, caminhoDestino.LastIndexOf("\\")));
+                VerificarPastaDeDownload(caminhoDestinoProDownload.Substring(0, caminhoDestinoProDownload.LastIndexOf("\\")));
 
-                VerificarArquivoAntesDoDownload(caminhoDestino);
+                VerificarArquivoAntesDoDownload(caminhoDestinoProDownload);
 
                 client.DownloadProgressChanged += (e, s) =>
                   {
-                      _porcentagemProgressoDownload = Convert.ToInt16(s.ProgressPercentage * (valorMaximo / 100d)) + valorIncial;
+                      _porcentagemProgressoDownload = Convert.ToInt16(s.ProgressPercentage * (percentualConcluidoAoFinalizar / 100d)) + valorIncial;
                   };
 
-                client.DownloadFileTaskAsync(new Uri(url), caminhoDestino).Wait();
+                client.DownloadFileTaskAsync(new Uri(urlDeDownload), caminhoDestinoProDownload).Wait();
             }
             catch (UriFormatException)
             {
                 throw new UriFormatException("Endereço do download inválido, ou não disponível." +
-                    "\nEndereço: " + (string.IsNullOrWhiteSpace(url) ? "está vazio ou nulo" : url));
+                    "\nEndereço: " + (string.IsNullOrWhiteSpace(urlDeDownload) ? "está vazio ou nulo" : urlDeDownload));
             }
             catch (Exception e)
             {

@@ -6,12 +6,12 @@ namespace JRUtilitariosDeInstalacao.Dominio.Entidades
 {
     public class EtapaUtilitario
     {
-        public EtapaUtilitario(string descricao, double porcentagem, Task tarefa, bool etapaDeDownload = false)
+        public EtapaUtilitario(string texto, double percentualConcluido, Task task, bool ehParaExibirMensagem = false)
         {
-            this.Descricao = descricao;
-            this.Porcentagem = porcentagem;
-            this.Tarefa = tarefa;
-            this.EtapaDeDownload = etapaDeDownload;
+            this.Descricao = texto;
+            this.Porcentagem = percentualConcluido;
+            this.Tarefa = task;
+            this.EtapaDeDownload = ehParaExibirMensagem;
             this.Pendente = true;
         }
 

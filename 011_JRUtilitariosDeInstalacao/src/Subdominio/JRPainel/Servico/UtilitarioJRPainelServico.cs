@@ -14,6 +14,22 @@ namespace JRUtilitariosDeInstalacao.Subdominio.JRPainel.Servico
             return new AtualizadorJRPainelServico(ConstantesUtilitarioJRPainel.Nome);
         }
 
+        /// <summary>
+        /// Installing the panel is the same download, extract and move as updating it.
+        /// </summary>
+        public override IUtilitario ObterServicoInstalacao()
+        {
+            return ObterServicoAtualizacao();
+        }
+
+        /// <summary>
+        /// The panel runs from the folder it would remove, so it is not removed by itself.
+        /// </summary>
+        public override IUtilitario ObterServicoDesinstalacao()
+        {
+            throw new UtilTratarErros.Dominio.Entidades.RetornoErro($"O {ConstantesUtilitarioJRPainel.Nome} não pode ser desinstalado por ele mesmo.", 0, false);
+        }
+
         public override string ObterVersaoInstalada()
         {
             if(ObterSeArquivoOUPastaExiste(ConstantesUtilitarioJRPainel.CaminhoDoExecutavelDoJRPainel))

@@ -5,7 +5,7 @@ using System.Collections.Generic;
 using System.Threading.Tasks;
 using static Compartilhado.Servicos.UtilTratarArquivos;
 using static Compartilhado.Util.UtilCMD;
-using static JRUtilitariosDeInstalacao.Subdominio.JRServicosDeImpressoras.Dominio.Constantes.ConstantesJRServicoDeImpressaoUtilitario;
+using static JRUtilitariosDeInstalacao.Subdominio.JRServicosDeImpressoras.Dominio.Constantes.ConstantesUtilitarioJRServicoDeImpressao;
 
 namespace JRUtilitariosDeInstalacao.Subdominio.JRServicoDeImpressao.Servico
 {

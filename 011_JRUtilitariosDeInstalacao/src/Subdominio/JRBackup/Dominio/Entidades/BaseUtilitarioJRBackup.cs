@@ -8,6 +8,7 @@ using static Compartilhado.Util.UtilCMD;
 using static Compartilhado.Util.UtilRegedit;
 using static JRUtilitariosDeInstalacao.Dominio.Constantes.ConstantesJRUtilitario;
 using static JRUtilitariosDeInstalacao.Subdominio.JRBackup.Dominio.Constantes.ConstantesJRBackupUtilitario;
+using JRUtilitariosDeInstalacao.Subdominio.JRBackup.Dominio.Constantes;
 
 namespace JRUtilitariosDeInstalacao.Subdominio.JRBackup.Dominio.Entidades
 {
@@ -15,7 +16,7 @@ namespace JRUtilitariosDeInstalacao.Subdominio.JRBackup.Dominio.Entidades
     {
         private const string NomeDoServico = "JRBackup";
 
-        protected BaseUtilitarioJRBackup() : base(Nome)
+        protected BaseUtilitarioJRBackup() : base(ConstantesJRBackupUtilitario.Nome)
         {
         }
 

@@ -1,0 +1,58 @@
+using Compartilhado.Servicos;
+using Compartilhado.Util;
+using JRUtilitariosDeInstalacao.Dominio.Constantes;
+using JRUtilitariosDeInstalacao.Dominio.Entidades;
+using System.Collections.Generic;
+using System.Threading.Tasks;
+
+namespace JRUtilitariosDeInstalacao.Subdominio.RALTERO.ProgramasAuxiliares.Anydesk
+{
+    /// <summary>
+    /// AnyDesk for remote support; installed only when missing.
+    /// </summary>
+    public class UtilitarioAnydeskServico : BaseUtilitario
+    {
+        private string DownloadUrl;
+
+        private const string DownloadCaminho = "C:\\RALTERO\\TempDownloadJR\\Anydesk\\AnyDesk.exe";
+        private const string CaminhoTemporario = "C:\\RALTERO\\TempDownloadJR\\Anydesk\\";
+        private const string CaminhoInstalacao = "C:\\Program Files (x86)\\AnyDesk";
+
+        public UtilitarioAnydeskServico() : base("AnyDesk")
+        {
+            DownloadUrl = ConstantesJRUtilitario.ObterURLdoInstalador("ANYDESK");
+        }
+
+        public override bool EhParaExecutarEtapas()
+        {
+            return UtilRegedit.ObterVersaoProgramaInstaladoPeloRegedit(Nome).Equals("");
+        }
+
+        public override List<EtapaUtilitario> ObterListaDeEtapas()
+        {
+            return new List<EtapaUtilitario>()
+            {
+                new EtapaUtilitario("Iniciando instalação " + Nome,0,new Task(()=>InicioPadrao())),
+                new EtapaUtilitario("Baixando arquivos " + Nome,0,new Task(()=>BaixarArquivosTemporarios()),true),
+                new EtapaUtilitario("Instalando arquivos " + Nome,80,new Task(()=>Instalar())),
+                new EtapaUtilitario("Excluindo arquivos " + Nome,90,new Task(()=>ExcluirArquivosTemp())),
+                new EtapaUtilitario("Finalizando instalação " + Nome,100,new Task(()=>FimPadrao()))
+            };
+        }
+
+        protected override void BaixarArquivosTemporarios()
+        {
+            BaixarArquivos(DownloadUrl, DownloadCaminho, 80);
+        }
+
+        protected void ExcluirArquivosTemp()
+        {
+            UtilTratarArquivos.ExcluirPasta(CaminhoTemporario).Wait();
+        }
+
+        private void Instalar()
+        {
+            UtilCMD.ExecutarCommandNoCmdComoAdministrator($"{DownloadCaminho} --install \"{CaminhoInstalacao}\" --start-with-win --create-desktop-icon --silent");
+        }
+    }
+}
