@@ -39,7 +39,6 @@ namespace NFSE.Controllers.Betha
             XmlDocument doc = new XmlDocument();
             doc.LoadXml(xml);
             finalxml = ass.XMLAssinatura(doc.InnerXml, "LoteRps", certificado, "e:EnviarLoteRpsEnvio");
-            xml = finalxml.InnerXml;
             xml = "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:e=\"http://www.betha.com.br/e-nota-contribuinte-ws\" xmlns:xd=\"http://www.w3.org/2000/09/xmldsig#\"><soapenv:Header/><soapenv:Body>" + xml + "</soapenv:Body></soapenv:Envelope>";
             soapEnvelopeXml = new XmlDocument();
             soapEnvelopeXml.LoadXml(xml);

@@ -1,6 +1,4 @@
 using System.ServiceModel;
-using System.Xml.Schema;
-using System.Xml.Serialization;
 using NFSE.Controllers;
 
 namespace NFSE.PublicServices
@@ -11,13 +9,25 @@ namespace NFSE.PublicServices
     public interface Services
     {
         [OperationContract(Action = "http://service.nfse.integracao.ws.publica/CancelarNfse", ReplyAction = "*")]
-        [return: MessageParameter(Name = "return")]
-        [return: XmlElement(Form = XmlSchemaForm.Unqualified)]
-        string CancelarNfse([XmlElement(Form = XmlSchemaForm.Unqualified)] string XML);
+        CancelarNfseResponse CancelarNfse(CancelarNfseRequest request);
+    }
+
+    [MessageContract(WrapperName = "CancelarNfse", WrapperNamespace = "http://service.nfse.integracao.ws.publica/", IsWrapped = true)]
+    public class CancelarNfseRequest
+    {
+        [MessageBodyMember(Namespace = "", Order = 0)]
+        public string XML;
+    }
+
+    [MessageContract(WrapperName = "CancelarNfseResponse", WrapperNamespace = "http://service.nfse.integracao.ws.publica/", IsWrapped = true)]
+    public class CancelarNfseResponse
+    {
+        [MessageBodyMember(Namespace = "", Order = 0)]
+        public string @return;
     }
 
     /// <summary>Client of the Publica service at the address ServerController holds for the city.</summary>
-    public class ServicesClient : ClientBase<Services>, Services
+    public class ServicesClient : ClientBase<Services>
     {
         public ServicesClient()
             : base(new BasicHttpBinding(), new EndpointAddress(ServerController.Endereco((int)EPrefeitura.Itajai)))
@@ -26,7 +36,7 @@ namespace NFSE.PublicServices
 
         public string CancelarNfse(string XML)
         {
-            return Channel.CancelarNfse(XML);
+            return Channel.CancelarNfse(new CancelarNfseRequest { XML = XML }).@return;
         }
     }
 }
