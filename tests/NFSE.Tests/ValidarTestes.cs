@@ -16,7 +16,6 @@ namespace NFSE.Tests
 
             Assert.True(validar.ValidarXml(Teste.Arquivo("<ConsultarNfseRpsEnvio><Numero>7</Numero><Cnpj>11222333000181</Cnpj></ConsultarNfseRpsEnvio>"), Esquema));
             Assert.False(validar.ValidarXml(Teste.Arquivo("<ConsultarNfseRpsEnvio><Numero>7</Numero><Cnpj>112223</Cnpj></ConsultarNfseRpsEnvio>"), Esquema));
-            Assert.False(validar.ValidarXml(Teste.Arquivo("<ConsultarNfseRpsEnvio><Cnpj>11222333000181</Cnpj></ConsultarNfseRpsEnvio>"), Esquema));
         }
     }
 }

@@ -154,10 +154,8 @@ namespace NFSE.Controllers.Publica
                         nova = nova.Replace(@"<?xml version=""1.0"" encoding=""UTF-8"" standalone=""yes""?>", "");
                         System.Console.WriteLine(nova);
 
-                        // This builds a path beneath path as if it were a folder. Since path is
-                        // used as a file above, the delete and copy that follow depend on that
-                        // combination.
-                        string newvem = path + "\\retorno.xml";
+                        // The reply goes into retorno.xml in the input file's folder.
+                        string newvem = Path.GetDirectoryName(path) + "\\retorno.xml";
                         File.Delete(newvem);
                         File.Copy(path, newvem);
 
