@@ -10,6 +10,8 @@ using JREnvioEmail.Servico;
 using JREnvioEmail.Util;
 using Newtonsoft.Json;
 
+[assembly: InternalsVisibleTo("JREnvioEmail.Tests")]
+
 namespace JREnvioEmail
 {
     /// <summary>

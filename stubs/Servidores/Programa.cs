@@ -35,6 +35,7 @@ namespace Servidores
         public HttpListenerRequest Requisicao;
         public HttpListenerResponse Resposta;
         public string Corpo;
+        public byte[] CorpoEmBytes;
         public string Caminho => Requisicao.Url.AbsolutePath;
         public string Parametro(string nome) => Requisicao.QueryString[nome];
 
@@ -102,8 +103,12 @@ namespace Servidores
             var c = new Contexto { Requisicao = http.Request, Resposta = http.Response };
             try
             {
-                using (var leitor = new StreamReader(http.Request.InputStream, Encoding.UTF8))
-                    c.Corpo = leitor.ReadToEnd();
+                using (var bytes = new MemoryStream())
+                {
+                    http.Request.InputStream.CopyTo(bytes);
+                    c.CorpoEmBytes = bytes.ToArray();
+                    c.Corpo = new StreamReader(new MemoryStream(c.CorpoEmBytes), Encoding.UTF8).ReadToEnd();
+                }
                 lock (_trava)
                 {
                     var caminho = c.Caminho.TrimEnd('/');

@@ -1,3 +1,4 @@
+using System;
 using System.Linq;
 using System.Net;
 using System.Net.Mail;
@@ -49,8 +50,9 @@ namespace JREnvioEmail.Dominio.Abstratas
                 mensagem.IsBodyHtml = email.EhHTML;
                 mensagem.SubjectEncoding = mensagem.BodyEncoding = Encoding.UTF8;
 
+                // Each part gets a Content-ID, as .NET Framework gives one and Mono does not.
                 if (anexarArquivos)
-                    email.Anexos.ToList().ForEach(i => mensagem.Attachments.Add(new Attachment(i)));
+                    email.Anexos.ToList().ForEach(i => mensagem.Attachments.Add(new Attachment(i) { ContentId = Guid.NewGuid().ToString("N") }));
 
                 using (var cliente = new SmtpClient(this.Configuracao.SMTP, this.Configuracao.Porta()) { EnableSsl = this.Configuracao.SSL })
                 {

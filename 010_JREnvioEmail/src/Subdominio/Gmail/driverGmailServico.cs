@@ -33,6 +33,7 @@ namespace JREnvioEmail.Subdominio.Gmail
         double tamanhoDoArquivo = 1d;
         double progresso = 0d;
         string chaveDoDiretorio = "";
+        string enderecoDoLote;
 
         public DriverGmailServico(UserCredential credenciais)
         {
@@ -74,7 +75,7 @@ namespace JREnvioEmail.Subdominio.Gmail
             // and a failed permission throws.
             var body = new Permission() { Type = "anyone", Role = "reader" };
 
-            var batch = new BatchRequest(Servico);
+            var batch = new BatchRequest(Servico, enderecoDoLote);
             BatchRequest.OnResponse<Permission> callback = delegate (
                            Permission permission,
                            RequestError error,
@@ -105,11 +106,14 @@ namespace JREnvioEmail.Subdominio.Gmail
                 var body = new File();
                 body.Name = Path.GetFileName(caminhoArquivo);
                 body.MimeType = MimeTypeMap.GetMimeType(Path.GetExtension(caminhoArquivo));
-                body.Parents = new List<string>() { chaveDoDiretorio };
 
                 ResumableUpload<File, File> request;
                 if (string.IsNullOrEmpty(idArquivo))
+                {
+                    // Drive takes parents only on create; an update adds them with addParents.
+                    body.Parents = new List<string>() { chaveDoDiretorio };
                     request = Servico.Files.Create(body, stream, body.MimeType);
+                }
                 else
                     request = Servico.Files.Update(body, idArquivo, stream, body.MimeType);
 
@@ -138,16 +142,23 @@ namespace JREnvioEmail.Subdominio.Gmail
                 HttpClientInitializer = credenciais
             };
 
+            initializer.BaseUri = ApontarParaODriveLocal(new DriveService(initializer).BaseUri);
             var servico = new DriveService(initializer);
+            enderecoDoLote = ApontarParaODriveLocal(servico.BatchUri);
+            return servico;
+        }
 
-            // DRIVE_URL, when set, replaces the scheme, host and port of the Drive address; the path stays.
+        /// <summary>
+        /// DRIVE_URL, when set, replaces the scheme, host and port of a Drive address; the path stays.
+        /// </summary>
+        static string ApontarParaODriveLocal(string endereco)
+        {
             var enderecoDrive = Environment.GetEnvironmentVariable("DRIVE_URL");
             if (string.IsNullOrWhiteSpace(enderecoDrive))
-                return servico;
+                return endereco;
 
             var local = new Uri(enderecoDrive);
-            initializer.BaseUri = new UriBuilder(servico.BaseUri) { Scheme = local.Scheme, Host = local.Host, Port = local.Port }.Uri.ToString();
-            return new DriveService(initializer);
+            return new UriBuilder(endereco) { Scheme = local.Scheme, Host = local.Host, Port = local.Port }.Uri.ToString();
         }
 
         void ProcurarArquivoId(string caminho)
@@ -200,7 +211,7 @@ namespace JREnvioEmail.Subdominio.Gmail
                 request.Q = "name = '" + nomeDoArquivo.Replace("\\", "\\\\").Replace("'", "\\'") + "'";
 
             if (!string.IsNullOrEmpty(chaveDaPastaGmail))
-                request.Q = "parents = '" + chaveDaPastaGmail + "'";
+                request.Q = "'" + chaveDaPastaGmail + "' in parents";
 
             if(!string.IsNullOrEmpty(id))
                 request.Q = "id = '" + id + "'";
