@@ -245,7 +245,7 @@ Public Class MDFe_Validar
                             nRetornoTipoArq = 9
                             cRetornoTipoArq = "XML de distribuição do MDFe com protocolo de autorização anexado"
                             cArquivoSchema = "procMDFe_v3.00.xsd"
-                        Case "consStatServ"
+                        Case "consStatServMDFe"
                             nRetornoTipoArq = 7
                             cRetornoTipoArq = "XML de Consulta da Situação do Serviço do Manifesto Eletrônico de Documentos Fiscais"
                             cArquivoSchema = "consStatServMDFe_v3.00.xsd"

@@ -81,6 +81,9 @@ Imports System.Security.Cryptography
                     SignedXML.SigningKey = TELVARIX_Certificado.oCertificado.PrivateKey
 
                     Dim Ref As New Reference()
+                    ' The NF-e layout takes RSA-SHA1 and a SHA-1 digest; .NET 4.7.1+ defaults to SHA-256.
+                    SignedXML.SignedInfo.SignatureMethod = SignedXml.XmlDsigRSASHA1Url
+                    Ref.DigestMethod = SignedXml.XmlDsigSHA1Url
 
                     Dim vmatrButton As XmlAttributeCollection = docXML.GetElementsByTagName(strUri).Item(0).Attributes
 

@@ -89,6 +89,9 @@ Public Class TELVARIX_NFCeAssinatura
 
                 'Cria referencia a URI
                 Dim reference As New Reference
+                ' The NF-e layout takes RSA-SHA1 and a SHA-1 digest; .NET 4.7.1+ defaults to SHA-256.
+                signedXml.SignedInfo.SignatureMethod = SignedXml.XmlDsigRSASHA1Url
+                reference.DigestMethod = SignedXml.XmlDsigSHA1Url
                 Dim xmlAttributeCollection As XmlAttributeCollection =
                 XDOC.GetElementsByTagName(strUri).Item(0).Attributes
 
