@@ -4,6 +4,7 @@ using System.Data.Odbc;
 using System.IO;
 using System.Linq;
 using System.Text;
+using Compartilhado.Servicos;
 using EnvioEmailAPIGmail.Servico;
 using Google.Apis.Auth.OAuth2.Responses;
 using Google.Apis.Json;
@@ -207,6 +208,20 @@ namespace JREnvioEmail.Tests
                 Assert.Equal("https://drive.google.com/file/d/" + arquivo.Id + "/view?usp=sharing", links[i]);
                 Assert.True(arquivo.Shared);
             }
+        }
+
+        [Fact]
+        public void MoverTodosOsArquivosDeUmaPastaParaOutra_MoveAPastaDada()
+        {
+            var origem = Path.Combine(_pasta, "origem");
+            var destino = Path.Combine(_pasta, "destino");
+            Directory.CreateDirectory(origem);
+            CriarArquivo(Path.Combine("origem", "a.txt"), "a");
+
+            UtilTratarArquivos.MoverTodosOsArquivosDeUmaPastaParaOutra(origem, destino);
+
+            Assert.True(File.Exists(Path.Combine(destino, "a.txt")));
+            Assert.False(Directory.Exists(origem));
         }
     }
 }

@@ -146,7 +146,7 @@ namespace Compartilhado.Servicos
 
         public static void MoverTodosOsArquivosDeUmaPastaParaOutra(string origem, string destino)
         {
-            Directory.Move(@"c:\RALTERO\atjr\DownloadJR\", @"c:\RALTERO\atjr\DownloadJR2\");
+            Directory.Move(origem, destino);
         }
 
         /// <summary>
