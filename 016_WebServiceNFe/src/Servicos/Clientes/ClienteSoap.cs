@@ -49,7 +49,10 @@ namespace WebServiceNFe.Servicos.Clientes
             if (resposta.IsFault)
                 throw new FaultException(MessageFault.CreateFault(resposta, int.MaxValue), acao);
             using (var leitor = resposta.GetReaderAtBodyContents())
-                return XElement.Load(leitor);
+            {
+                leitor.MoveToContent();
+                return (XElement)XNode.ReadFrom(leitor);
+            }
         }
 
         private class Corpo : BodyWriter
