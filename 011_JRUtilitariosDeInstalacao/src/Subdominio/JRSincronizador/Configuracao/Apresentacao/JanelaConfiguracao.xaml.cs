@@ -55,7 +55,7 @@ namespace JRUtilitariosDeInstalacao.Subdominio.JRSincronizador.Configuracao.Apre
         {
             var config = new ConfiguracaoJRSincronizador (TxBoxServidor.Text.Trim(),
                                                             TxBoxPorta.Text.Trim());
-            _configuracao.EhValida();
+            config.EhValida();
             _configuracao = config;
         }
 
