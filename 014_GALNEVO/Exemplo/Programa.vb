@@ -15,7 +15,7 @@ Imports System.Threading
 ''' blank lines and lines starting with "#" are skipped. TELVARIX_INICIA_XML and Inicia_XML take the
 ''' output folder from the command line as their first argument. Paths are handed on in full.
 ''' </summary>
-Module Programa
+Public Module Programa
 
     Function Main(ByVal args As String()) As Integer
         ' The library formats dates and numbers as a Brazilian installation does.

@@ -171,7 +171,8 @@ Public Class MDFe_Validar
                 RetornoString = RetornoString & cErro
                 RetornoString = RetornoString & Chr(13) & "...Final da validação"
                 Retorno.xMotivo = RetornoString
-            Else
+            ElseIf Retorno.cStat <> "999" Then
+                ' A document that could not be read (cStat 999) is not valid.
                 ValidarXml = True
             End If
         Else
