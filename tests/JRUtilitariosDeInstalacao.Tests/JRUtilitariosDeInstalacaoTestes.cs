@@ -28,15 +28,19 @@ namespace JRUtilitariosDeInstalacao.Tests
     public class JRUtilitariosDeInstalacaoTestes : IDisposable
     {
         private readonly string _pastaAnterior = Environment.CurrentDirectory;
+        private readonly string _pasta = Path.Combine(Path.GetTempPath(), "jrutilitarios-" + Guid.NewGuid().ToString("N"));
 
         public JRUtilitariosDeInstalacaoTestes()
         {
-            var pasta = Path.Combine(Path.GetTempPath(), "jrutilitarios-" + Guid.NewGuid().ToString("N"));
-            Directory.CreateDirectory(pasta);
-            Environment.CurrentDirectory = pasta;
+            Directory.CreateDirectory(_pasta);
+            Environment.CurrentDirectory = _pasta;
         }
 
-        public void Dispose() => Environment.CurrentDirectory = _pastaAnterior;
+        public void Dispose()
+        {
+            Environment.CurrentDirectory = _pastaAnterior;
+            Directory.Delete(_pasta, true);
+        }
 
         private static Dictionary<string, ProgramaJR> ObterProgramas() =>
             new JRUtilitarioServico().ProgramasJr.ToDictionary(p => p.DadosDoAplicativo.Nome);
