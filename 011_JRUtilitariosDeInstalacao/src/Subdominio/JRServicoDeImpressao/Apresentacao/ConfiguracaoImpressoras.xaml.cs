@@ -17,6 +17,7 @@ namespace JRUtilitariosDeInstalacao.Subdominio.JRServicoDeImpressao.Apresentacao
         public bool Avancar;
         private readonly MotorTelaConfiguracaoImpressao _motor;
         private List<ConfiguracaoImpressora> _impressoras;
+        public List<string> Modelos => _motor.ObterModelos();
         public ConfiguracaoImpressoras()
         {
             InitializeComponent();
