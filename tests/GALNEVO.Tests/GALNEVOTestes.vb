@@ -170,6 +170,9 @@ Public Class GALNEVOTestes
 
     <Fact>
     Public Sub SerialErradoNaoAssina()
+        ' For an unknown serial the code opens the certificate dialog, which Mono lacks, then a warning
+        ' box; with no display that box cannot wait for a user.
+        Environment.SetEnvironmentVariable("DISPLAY", Nothing)
         Dim r = Executa("assinar", Gera("nfe.txt"), "00DEADBEEF", Path.Combine(_pasta, "s.xml"))
         Assert.Equal(1, r.Codigo)
         Assert.Contains("nao encontrado", r.Erro)
