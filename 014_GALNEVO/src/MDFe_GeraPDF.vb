@@ -17,6 +17,10 @@ Imports GALNEVO.Util
 ''' </summary>
 <Microsoft.VisualBasic.ComClass()>
 Public Class MDFe_GeraPDF
+    ' The fonts are found before the first XFont below is made.
+    Shared Sub New()
+        FontesPDF.Registra()
+    End Sub
 
     Private NomePDF As String
     Private pen As New Pen(Brushes.Black, 0.3)

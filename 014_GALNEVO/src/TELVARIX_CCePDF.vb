@@ -13,6 +13,10 @@ Imports System.Drawing
 ''' </summary>
 <Microsoft.VisualBasic.ComClass()> _
 Public Class TELVARIX_CCePDF
+    ' The fonts are found before the first XFont below is made.
+    Shared Sub New()
+        FontesPDF.Registra()
+    End Sub
     ''' <summary>
     ''' The document, its single page and the drawing surface are created once per instance.
     ''' pdfCabeca and Finaliza release them, so one instance renders one correction letter.

@@ -71,7 +71,7 @@ Public Class TELVARIX_DANFE
                 ' having run first. Mid$ from position 4 drops the first three characters of the
                 ' Id attribute. In NF-e these are the NFe prefix in front of the 44-digit access
                 ' key.
-                DanfePDF = New TELVARIX_DANFE_IMPRIME(Mid$(xmlE1.Attributes.Item("Id").InnerText, 4, 255), bSeparaItens_com_Linha, iQuantVia, bImprimeCabecalho, lTempoCadaImpressao, sNomeImpressora)
+                DanfePDF = New TELVARIX_DANFE_IMPRIME(Mid$(xmlE1.Attributes("Id").InnerText, 4, 255), bSeparaItens_com_Linha, iQuantVia, bImprimeCabecalho, lTempoCadaImpressao, sNomeImpressora)
                 ' These ide children are required; a missing one makes InnerText throw.
                 DanfePDF.NaturezaOperacao = xmlE2.GetElementsByTagName("natOp")(0).InnerText
                 DanfePDF.TipoNotaFiscal = xmlE2.GetElementsByTagName("tpNF")(0).InnerText

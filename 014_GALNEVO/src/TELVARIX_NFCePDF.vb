@@ -12,6 +12,10 @@ Imports Gma.QrCodeNet.Encoding.Windows.Render
 ''' </summary>
 <ComClass()>
 Public Class TELVARIX_NFCePDF
+    ' The fonts are found before the first XFont below is made.
+    Shared Sub New()
+        FontesPDF.Registra()
+    End Sub
 
     Dim pen As New System.Drawing.Pen(Brushes.Black, 0.5)
     Dim Doc_VisualizarDanfe As New PdfSharp.Pdf.PdfDocument()
