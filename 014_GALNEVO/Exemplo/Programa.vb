@@ -27,6 +27,7 @@ Public Module Programa
         Next
         Try
             If {"danfe", "nfce-pdf", "cce-pdf", "damdfe", "recibo", "recibo-serial", "email"}.Contains(args(0).ToLowerInvariant()) Then Return ExemploImpressao.Executa(args)
+            If ExemploMDFe.Comando(args(0)) Then Return ExemploMDFe.Executar(args)
             Select Case args(0).ToLowerInvariant()
                 Case "gerar"
                     Return Gerar(New TELVARIX_GERAXML, "TELVARIX_INICIA_XML", args(1), args(2))

@@ -125,7 +125,7 @@ Public Class MDFe_Cancelamento
                 Exit Function
             End If
 
-            Dim Canc As New MDFeRecepcaoEvento.j
+            Dim Canc As New MDFeRecepcaoEvento.RecepcaoEvento
             ' The address depends only on Ambiente. codEstado reaches the service only through the
             ' message header.
             Canc.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRecepcaoEvento
@@ -147,7 +147,7 @@ Public Class MDFe_Cancelamento
 
             _Retorno.ChaveEvento = IdCanc
 
-            If Not _Retorno.cStat = "135" Or _Retorno.cStat = "134" Or Not _Retorno.cStat = "101" Then
+            If Not (_Retorno.cStat = "135" Or _Retorno.cStat = "101") Or _Retorno.cStat = "134" Then
                 Retorna = False
                 Util.GravarXML(PastaArqTemporario & IdCanc & "-canErro.xml", xmlEventoAssinado)
             Else

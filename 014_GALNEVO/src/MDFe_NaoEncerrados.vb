@@ -30,7 +30,7 @@ Public Class MDFe_NaoEncerrados
 
         CNPJ = FormataCampo(CNPJ, FormatarEM.SemPontos, 14, eTZD.TZD_Brasilia)
 
-        If Not TELVARIX_Certificado.SelecionarCertificado("", "") Then
+        If Trim(TELVARIX_Certificado.sSubject & "") = "" AndAlso Not TELVARIX_Certificado.SelecionarCertificado("", "") Then
             _Retorno.xMotivo = "Você precisa selecionar o certificado digital para realizar a consulta de status."
             _Retorno.cStat = "999"
             Return False

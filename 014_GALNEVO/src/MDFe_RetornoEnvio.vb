@@ -250,7 +250,7 @@ Public Class MDFe_RetornoEnvio
     End Sub
 
     ''' <summary>
-    ''' Wraps the signed MDFe element and its protMDFe in one MDFeProc root. The file is named from
+    ''' Wraps the signed MDFe element and its protMDFe in one mdfeProc root. The file is named from
     ''' ChaveXML, not from the chMDFe in the reply.
     ''' </summary>
     Private Sub CriarXmlMDFeAutorizado(ArqAssinado As String, ArqAutorizado As String)
@@ -279,7 +279,7 @@ Public Class MDFe_RetornoEnvio
             ArquivoNFE = NodeRetorno.OuterXml
 
             ArquivoNFETESTE = "<?xml version=""1.0"" encoding=""utf-8"" ?>" &
-                    "<MDFeProc xmlns=""http://www.portalfiscal.inf.br/mdfe"" versao=""3.00"">" & ArquivoNFE & ProtNFE & "</MDFeProc>"
+                    "<mdfeProc xmlns=""http://www.portalfiscal.inf.br/mdfe"" versao=""3.00"">" & ArquivoNFE & ProtNFE & "</mdfeProc>"
 
             ArquivoNFEFinal = PastaGravacao & xChaveMDFe & "-procMDFe.xml"
 
