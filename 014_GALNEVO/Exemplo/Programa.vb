@@ -26,6 +26,7 @@ Public Module Programa
             If File.Exists(args(i)) OrElse Directory.Exists(args(i)) OrElse (i = 3 AndAlso args(0).StartsWith("assinar")) Then args(i) = Path.GetFullPath(args(i))
         Next
         Try
+            If ExemploWebServices.Comandos.Contains(args(0).ToLowerInvariant()) Then Return ExemploWebServices.Executar(args)
             If {"danfe", "nfce-pdf", "cce-pdf", "damdfe", "recibo", "recibo-serial", "email"}.Contains(args(0).ToLowerInvariant()) Then Return ExemploImpressao.Executa(args)
             If ExemploMDFe.Comando(args(0)) Then Return ExemploMDFe.Executar(args)
             Select Case args(0).ToLowerInvariant()

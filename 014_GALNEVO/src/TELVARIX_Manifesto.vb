@@ -222,7 +222,7 @@ Public Class TELVARIX_Manifesto
             ' "-EventoManif_ERRO.xml" instead of the protocol file.
             If Not Retorno.cStat = "135" And Not Retorno.cStat = "155" Then
                 Resultado = False
-                TELVARIX_LoteNFe.GerarLoteNfe(PastaArqTemporario + Arquivo + "-EventoManif.xml", Util.eLote.LoteCan, PastaArqTemporario, "1.00", xCaminho, True, 0)
+                TELVARIX_LoteNFe.GerarLoteNfe(PastaArqTemporario + Arquivo + "-EventoManif.xml", Util.eLote.LoteManif, PastaArqTemporario, "1.00", PastaArqTemporario, True, 0)
                 Util.GravarXML(PastaArqTemporario + Arquivo + "-EventoManif_ERRO.xml", LoteString)
             Else
                 Resultado = True
@@ -234,7 +234,7 @@ Public Class TELVARIX_Manifesto
 
         Catch e As Exception
             ' Err.Description holds the message of the exception caught here.
-            TELVARIX_LoteNFe.GerarLoteNfe(PastaArqTemporario + Arquivo + "-EventoManif.xml", Util.eLote.LoteCan, PastaArqTemporario, "1.00", xCaminho, True, 0)
+            TELVARIX_LoteNFe.GerarLoteNfe(PastaArqTemporario + Arquivo + "-EventoManif.xml", Util.eLote.LoteManif, PastaArqTemporario, "1.00", PastaArqTemporario, True, 0)
             Retorno.xMotivo = Err.Description
             Retorno.cStat = "999"
             Resultado = False

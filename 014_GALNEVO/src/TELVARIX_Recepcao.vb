@@ -199,7 +199,7 @@ Public Class TELVARIX_Recepcao
                         Util.GravarXML(SalvaRetorno + Retorno.nRec + "-rec.xml", TextoXML)
                     Else
                         'gavar retorno sem recibo
-                        Util.GravarXML(SalvaRetorno + Retorno.ChaveNFe + "-recERRO.xml", TextoXML)
+                        Util.GravarXML(SalvaRetorno + _LerXML.ChaveNFe + "-recERRO.xml", TextoXML)
                         Recepcao = True
                     End If
                 Else
