@@ -144,7 +144,7 @@ Public Class MDFe_RetornoEnvio
                         GravarXML(SalvaRetorno & NumRecibo & "-InfRecERRO.xml", Xml)
                     End If
                 Else
-                    GravarXML(SalvaArqAutorizadoEm & NumRecibo & "-InfRecERRO.xml", Xml)
+                    GravarXML(PastaGravacao & NumRecibo & "-InfRecERRO.xml", Xml)
                 End If
             End If
             System.Threading.Thread.Sleep(50)
@@ -153,7 +153,7 @@ Public Class MDFe_RetornoEnvio
                 If Trim(Replace(SalvaArqAutorizadoEm, "\", "")) <> "" Then
                     ' LerRetornoLote reopens the reply file written above. This path must match
                     ' the name used at that write.
-                    LerRetornoLote(XMLAssinado, SalvaRetorno & Retorno.nProt & "-InfRec.xml")
+                    LerRetornoLote(XMLAssinado, If(SalvaRetorno <> "", SalvaRetorno & Retorno.nProt & "-InfRec.xml", PastaGravacao & NumRecibo & "-InfRecERRO.xml"))
                 End If
                 ' Returns True even if building the final file failed inside
                 ' CriarXmlMDFeAutorizado. Check cStat to tell the two apart.

@@ -123,6 +123,18 @@ Public Class MDFeTestes
     End Sub
 
     <Fact>
+    Public Sub SemPastaDeRetornoOAutorizadoFicaNaPastaDosAutorizados()
+        Dim numero As String = Nothing
+        Dim assinado As String = GeraAssinado(numero)
+        Dim chave As String = Path.GetFileName(assinado).Substring(0, 44)
+        Dim envio = Job("mdfe-enviar", _ret, assinado, "35", "2", numero)
+        Dim retorno = Job("mdfe-retorno", Path.Combine(_pasta, "nao-existe"), _aut, assinado, envio("nRec"), "35", "2", chave)
+        Assert.True(retorno("cStat") = "100", retorno("saida"))
+        Assert.True(File.Exists(Path.Combine(_aut, envio("nRec") & "-InfRecERRO.xml")))
+        Assert.Equal(retorno("nProt"), Carrega(Path.Combine(_aut, chave & "-procMDFe.xml")).GetElementsByTagName("nProt")(0).InnerText)
+    End Sub
+
+    <Fact>
     Public Sub IncluiCondutor()
         Dim mdfe = Autoriza()
         Dim r = Evento("mdfe-condutor", mdfe.Chave, mdfe.Protocolo, "MARIA SOUZA", "98765432100", "2")
