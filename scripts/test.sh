@@ -18,6 +18,10 @@ for _ in $(seq 30); do curl -s -o /dev/null "$JRSERVIDOR_URL/" && break; sleep 1
 status=0
 for p in tests/*/*.csproj tests/*/*.vbproj; do
   [ -f "$p" ] || continue
-  dotnet test "$p" --no-build -nologo || status=1
+  dotnet test "$p" --no-build -nologo 2>&1 | tee -a "$DB_DIR/testes.log"
+  [ "${PIPESTATUS[0]}" = 0 ] || status=1
 done
+# One closing line for all the projects.
+grep -E '^(Passed|Failed)!' "$DB_DIR/testes.log" | sed -E 's/.*Failed: *([0-9]+), Passed: *([0-9]+).*/\1 \2/' |
+  awk '{f+=$1; p+=$2} END {printf "%d passed, %d failed\n", p, f}'
 exit $status
