@@ -16,7 +16,7 @@ Imports System.Reflection
 ''' </summary>
 Public Module ExemploMDFe
 
-    Private ReadOnly Trabalhos As New Dictionary(Of String, KeyValuePair(Of Type, String)) From {
+    Private ReadOnly Trabalhos As New Dictionary(Of String, KeyValuePair(Of Type, String))(StringComparer.OrdinalIgnoreCase) From {
         {"mdfe-enviar", New KeyValuePair(Of Type, String)(GetType(MDFe_Envio), "Recepcao")},
         {"mdfe-retorno", New KeyValuePair(Of Type, String)(GetType(MDFe_RetornoEnvio), "RetRecepcao")},
         {"mdfe-cancelar", New KeyValuePair(Of Type, String)(GetType(MDFe_Cancelamento), "CancelaMDFe")},
