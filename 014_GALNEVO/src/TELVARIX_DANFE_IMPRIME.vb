@@ -552,10 +552,7 @@ Public Class TELVARIX_DANFE_IMPRIME
     End Sub
 
     Private Sub MarcaDagua(ByVal s As String, ByVal y As Double)
-        Dim Estado As XGraphicsState = Gra.Save()
-        Gra.RotateAtTransform(-30, New XPoint(297, y))
-        Gra.DrawString(s, FonteMarca, New XSolidBrush(XColor.FromArgb(60, 128, 128, 128)), New XRect(0, y - 30, 595, 60), XStringFormats.Center)
-        Gra.Restore(Estado)
+        Gra.DrawString(s, FonteMarca, New XSolidBrush(XColor.FromArgb(80, 128, 128, 128)), New XRect(0, y - 30, 595, 60), XStringFormats.Center)
     End Sub
 
     ''' <summary>Code 128C of the access key, drawn without smoothing so the bars stay sharp.</summary>
