@@ -6,14 +6,6 @@ Imports System.Xml.Serialization
 ' The MDF-e 3.00 web services (SOAP 1.2, document/literal, bare): each takes the message in
 ' mdfeDadosMsg and the mdfeCabecMsg header (cUF, versaoDados), both in the service's namespace.
 
-Public MustInherit Class ServicoMDFe
-    Inherits ServicoSefaz
-
-    Protected Sub New()
-        SoapVersion = SoapProtocolVersion.Soap12
-    End Sub
-End Class
-
 Namespace MDFeAutorizacao
     <XmlType([Namespace]:=Recepcao.Ns), XmlRoot([Namespace]:=Recepcao.Ns, IsNullable:=False)>
     Public Class mdfeCabecMsg
@@ -24,7 +16,7 @@ Namespace MDFeAutorizacao
 
     <WebServiceBinding(Name:="MDFeRecepcaoSoap12", [Namespace]:=Recepcao.Ns)>
     Public Class Recepcao
-        Inherits ServicoMDFe
+        Inherits ServicoSefaz
         Public Const Ns As String = "http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRecepcao"
         Public mdfeCabecMsgValue As mdfeCabecMsg
 
@@ -46,7 +38,7 @@ Namespace MDFeRetAutorizacao
 
     <WebServiceBinding(Name:="MDFeRetRecepcaoSoap12", [Namespace]:=k.Ns)>
     Public Class k
-        Inherits ServicoMDFe
+        Inherits ServicoSefaz
         Public Const Ns As String = "http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRetRecepcao"
         Public mdfeCabecMsgValue As mdfeCabecMsg
 
@@ -68,7 +60,7 @@ Namespace MDFeRecepcaoEvento
 
     <WebServiceBinding(Name:="MDFeRecepcaoEventoSoap12", [Namespace]:=RecepcaoEvento.Ns)>
     Public Class RecepcaoEvento
-        Inherits ServicoMDFe
+        Inherits ServicoSefaz
         Public Const Ns As String = "http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRecepcaoEvento"
         Public mdfeCabecMsgValue As mdfeCabecMsg
 
@@ -90,7 +82,7 @@ Namespace MDFeConsNaoEnc
 
     <WebServiceBinding(Name:="MDFeConsNaoEncSoap12", [Namespace]:=d.Ns)>
     Public Class d
-        Inherits ServicoMDFe
+        Inherits ServicoSefaz
         Public Const Ns As String = "http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeConsNaoEnc"
         Public mdfeCabecMsgValue As mdfeCabecMsg
 
@@ -112,7 +104,7 @@ Namespace MDFeConsultaStatus
 
     <WebServiceBinding(Name:="MDFeStatusServicoSoap12", [Namespace]:=MDFeStatusServicoService.Ns)>
     Public Class MDFeStatusServicoService
-        Inherits ServicoMDFe
+        Inherits ServicoSefaz
         Public Const Ns As String = "http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeStatusServico"
         Public mdfeCabecMsgValue As mdfeCabecMsg
 

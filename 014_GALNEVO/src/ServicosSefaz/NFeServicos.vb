@@ -10,10 +10,6 @@ Imports System.Xml.Serialization
 Public MustInherit Class ServicoNFe
     Inherits ServicoSefaz
 
-    Protected Sub New()
-        SoapVersion = SoapProtocolVersion.Soap12
-    End Sub
-
     ''' <summary>
     ''' The message that goes inside nfeDadosMsg: a whole document is sent as its root element.
     ''' </summary>
