@@ -13,7 +13,7 @@ source "$DB_DIR/env"
 source scripts/enderecos.sh
 mono stubs/Servidores/bin/Debug/net48/Servidores.exe >"$DB_DIR/servidores.log" 2>&1 &
 STUBS=$!
-trap 'kill $STUBS 2>/dev/null; scripts/db.sh stop' EXIT
+trap 'kill $STUBS 2>/dev/null || true; scripts/db.sh stop' EXIT
 for _ in $(seq 30); do curl -s -o /dev/null "$JRSERVIDOR_URL/" && break; sleep 1; done
 status=0
 for p in tests/*/*.csproj tests/*/*.vbproj; do
