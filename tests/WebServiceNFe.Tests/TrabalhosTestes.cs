@@ -82,16 +82,25 @@ namespace WebServiceNFe.Tests
         }
 
         [Fact]
-        public void PuxarPorNSU_BuscaOsNSUsSeguintesAteONaoEncontrado()
+        public void PuxarPorNSU_DepoisDoManifestoEDaCiencia_TrazNovasEAtualizaAsGravadas()
         {
-            var chaves = new[] { _a.NovaNFe(), _a.NovaNFe() };
+            var gravadas = new[] { _a.NovaNFe(), _a.NovaNFe() };
             Iniciar();
+            Distribuicao().PuxarEventosVinculadosAoCNPJ();
+            foreach (var nota in new ManifestoNFeRepositorio(_a.Banco, _empresa).ListaDeNotasSemCienciaDeOperacao())
+                new EventoServicos(new CienciaDaOperacao(_empresa, _certificado, EAmiente.Producao, _a.Banco), _a.Banco).EventoOPeracao(nota.Chave, "");
+            var novas = new[] { _a.NovaNFe("987.65"), _a.NovaNFe() };
 
-            var fim = Assert.Throws<AlertaException>(() => Distribuicao().PuxarEventosVinculadosAoCNPJPorNSU());
+            Distribuicao().PuxarEventosVinculadosAoCNPJPorNSU();
+            Distribuicao().PuxarEventosVinculadosAoCNPJPorNSU();
 
-            Assert.Contains("137", fim.Message);
-            Assert.All(chaves, c => Assert.Equal(1, Documentos(c, "resNFe_v1.01.xsd")));
-            Assert.Equal(2L, Convert.ToInt64(Ambiente.Valor("SELECT MAX(NSU) FROM manifestonfe_nsu")));
+            Assert.All(gravadas, c => Assert.Equal(1, Documentos(c, "procNFe_v4.00.xsd")));
+            Assert.All(gravadas, c => Assert.Equal(1, Documentos(c, "procEventoNFe_v1.00.xsd")));
+            var nova = Ambiente.Consultar("SELECT * FROM manifestonfe WHERE Chave = ?", novas[0]).Rows[0];
+            Assert.Equal(987.65m, Convert.ToDecimal(nova["Valor"]));
+            Assert.Equal(novas[0].Substring(6, 14), nova["Cnpj"]);
+            Assert.NotEqual(DBNull.Value, Ambiente.Valor("SELECT Manifesto_UltimaSincronizacaoPorNSU FROM empresa"));
+            Assert.Equal(novas.OrderBy(c => c), new ManifestoNFeRepositorio(_a.Banco, _empresa).ListaDeNotasSemCienciaDeOperacao().Select(n => n.Chave).OrderBy(c => c));
         }
 
         [Fact]

@@ -174,7 +174,10 @@ namespace WebServiceNFe.Servicos
 
                 DistDFeInt resultado = DeserializaXML(XML.OuterXml);
 
-                // A response without a batch is raised with its status code and reason.
+                // An NSU with no document (137) ends only its own probe; any other response without a
+                // batch is raised with its status code and reason.
+                if (resultado.loteDistDFeInt == null && resultado.CodigoDeEstado == 137)
+                    return;
                 if (resultado.loteDistDFeInt == null)
                     throw new AlertaException("Codigo : " + resultado.CodigoDeEstado.ToString() + "\nDescricao : " + resultado.Motivo);
 
@@ -187,10 +190,16 @@ namespace WebServiceNFe.Servicos
                     notaFiscal.NSU = item.NSU;
                     notaFiscal.CarregarChaveDoXML(XMLdescompactado);
 
-                    // Summaries and full invoices upsert the invoice row. Events only update its
-                    // last event code. Every document is also stored in the NSU table.
+                    // Summaries and full invoices upsert the invoice row with their header data (the
+                    // status code only from summaries). Events only update its last event code. Every
+                    // document is also stored in the NSU table.
                     if (notaFiscal.Schema.Contains("resNFe_v") || notaFiscal.Schema.Contains("procNFe_v"))
+                    {
+                        notaFiscal.CarregarDadosDoXML(XMLdescompactado);
+                        if (notaFiscal.Schema.Contains("resNFe_v"))
+                            notaFiscal.CarregarCodigoDeSituacao(XMLdescompactado);
                         manifestosNFeRepositorio.Salvar(notaFiscal);
+                    }
                     else if (notaFiscal.Schema.Contains("procEventoNFe"))
                     {
                         notaFiscal.CarregarCodigoDeEvento(XMLdescompactado);
