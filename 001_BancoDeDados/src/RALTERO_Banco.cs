@@ -5,6 +5,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Data.Odbc;
+using System.Globalization;
 using System.Text;
 
 namespace BancoDeDados
@@ -152,9 +153,9 @@ namespace BancoDeDados
                 decimal qnt = 0m;
                 while (reader.Read())
                 {
-                    // The count is read as text and parsed with the current culture. Any failure
-                    // returns 0.
-                    qnt = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("Quantidade")));
+                    // The count is read as text, with the database's dot as the decimal point. Any
+                    // failure returns 0.
+                    qnt = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("Quantidade")), CultureInfo.InvariantCulture);
                 }
                 return qnt;
             }
@@ -177,10 +178,10 @@ namespace BancoDeDados
                 decimal qnt = 0m;
                 while (reader.Read())
                 {
-                    // The sum is read as text and parsed with the current culture. Any exception,
+                    // The sum is read as text and parsed with the invariant culture. Any exception,
                     // such as a NULL sum when no rows match, yields 0, so 0 means either no
                     // movement or a failure.
-                    qnt = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("QuantidadeTotal")));
+                    qnt = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("QuantidadeTotal")), CultureInfo.InvariantCulture);
                 }
                 return qnt;
             }
@@ -206,7 +207,7 @@ namespace BancoDeDados
                 decimal valorUnitario = 0m;
                 while (reader.Read())
                 {
-                    valorUnitario = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorUnitario")));
+                    valorUnitario = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorUnitario")), CultureInfo.InvariantCulture);
                 }
                 return valorUnitario;
             }
@@ -230,7 +231,7 @@ namespace BancoDeDados
                 {
                     if (reader.GetString(reader.GetOrdinal("ValorTotalAquisicao")) != null)
                     {
-                        valor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalAquisicao")));
+                        valor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalAquisicao")), CultureInfo.InvariantCulture);
                     }
                     else
                     {
@@ -257,7 +258,7 @@ namespace BancoDeDados
                 decimal valor = 0;
                 while (reader.Read())
                 {
-                    valor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorBaseCalculoICMSST")));
+                    valor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorBaseCalculoICMSST")), CultureInfo.InvariantCulture);
                 }
                 return valor;
             }
@@ -279,7 +280,7 @@ namespace BancoDeDados
                 decimal valor = 0;
                 while (reader.Read())
                 {
-                    valor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalICMSST")));
+                    valor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalICMSST")), CultureInfo.InvariantCulture);
                 }
                 return valor;
             }
@@ -301,7 +302,7 @@ namespace BancoDeDados
                 decimal valor = 0;
                 while (reader.Read())
                 {
-                    valor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("valorTotalICMSDebitoFornecedor")));
+                    valor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("valorTotalICMSDebitoFornecedor")), CultureInfo.InvariantCulture);
                 }
                 return valor;
             }
@@ -337,11 +338,11 @@ namespace BancoDeDados
             {
                 while (reader.Read())
                 {
-                    produto.ValorTotalAquisicao = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalAquisicao")));
-                    produto.QuantidadeTotalAquisicao = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("QuantidadeTotal")));
-                    produto.ValorTotalICMSDebitoFornecedor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("valorTotalICMSDebitoFornecedor")));
-                    produto.ValorBaseCalculoICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorBaseCalculoICMSST")));
-                    produto.ValorTotalICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalICMSST")));
+                    produto.ValorTotalAquisicao = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalAquisicao")), CultureInfo.InvariantCulture);
+                    produto.QuantidadeTotalAquisicao = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("QuantidadeTotal")), CultureInfo.InvariantCulture);
+                    produto.ValorTotalICMSDebitoFornecedor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("valorTotalICMSDebitoFornecedor")), CultureInfo.InvariantCulture);
+                    produto.ValorBaseCalculoICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorBaseCalculoICMSST")), CultureInfo.InvariantCulture);
+                    produto.ValorTotalICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalICMSST")), CultureInfo.InvariantCulture);
                 }
             }
             catch
@@ -387,11 +388,11 @@ namespace BancoDeDados
                 while (reader.Read())
                 {
                     Produto p = new Produto();
-                    p.ValorTotalAquisicao = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalAquisicao")));
-                    p.QuantidadeTotalAquisicao = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("QuantidadeTotal")));
-                    p.ValorTotalICMSDebitoFornecedor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("valorTotalICMSDebitoFornecedor")));
-                    p.ValorBaseCalculoICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorBaseCalculoICMSST")));
-                    p.ValorTotalICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalICMSST")));
+                    p.ValorTotalAquisicao = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalAquisicao")), CultureInfo.InvariantCulture);
+                    p.QuantidadeTotalAquisicao = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("QuantidadeTotal")), CultureInfo.InvariantCulture);
+                    p.ValorTotalICMSDebitoFornecedor = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("valorTotalICMSDebitoFornecedor")), CultureInfo.InvariantCulture);
+                    p.ValorBaseCalculoICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorBaseCalculoICMSST")), CultureInfo.InvariantCulture);
+                    p.ValorTotalICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalICMSST")), CultureInfo.InvariantCulture);
                     // Each entry is keyed by codigo, and that value is stored in CodFabr.
                     p.CodFabr = Convert.ToString(reader.GetString(reader.GetOrdinal("codigo")));
                     lstProduto.Add(p);

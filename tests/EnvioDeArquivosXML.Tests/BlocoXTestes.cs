@@ -1,4 +1,5 @@
 using System;
+using System.Globalization;
 using System.Linq;
 using System.Net.Http;
 using System.Security.Cryptography.X509Certificates;
@@ -158,14 +159,18 @@ namespace EnvioDeArquivosXML.Tests
         {
             _a.Empresa();
             var data = Estoque(FimDoMesAnterior);
-
+            var cultura = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("pt-BR");
             var envio = new EnvioEstoque_RequisitoLIX(Credenciamento, _a.Pasta);
-            Assert.True(envio.RequisitoLIX(data), envio._Erro);
+            try { Assert.True(envio.RequisitoLIX(data), envio._Erro); }
+            finally { CultureInfo.CurrentCulture = cultura; }
 
             Assert.Null(envio._Erro);
             Assert.Equal(1, envio.Retorno.SituacaoProcessamentoCodigo);
             var xml = (string)BlocoXAmbiente.Valor("RALTERO", "SELECT XML FROM estoquexml WHERE Protocolo = ?", envio.Retorno.Protocolo);
             Assert.Contains("<Descricao>FEIJAO PRETO</Descricao>", xml);
+            Assert.Contains("<QuantidadeTotalAquisicao>20,000</QuantidadeTotalAquisicao>", xml);
+            Assert.Contains("<ValorTotalAquisicao>150,00</ValorTotalAquisicao>", xml);
             Assert.Contains("<Aliquota>17,00</Aliquota>", xml);
             Assert.Equal(1, new TransmissaoInLoco(_a.Pasta).Situacao(envio.Retorno.Protocolo));
         }

@@ -53,7 +53,10 @@ namespace PAFECF_EnvioXML.View
 
         private void Estoque_Checked(object sender, RoutedEventArgs e)
         {
-           
+            if (_pendecia.Estoques != null)
+            {
+                ListaReducaoZ.ItemsSource = _pendecia.Estoques;
+            }
         }
         #endregion
     }
