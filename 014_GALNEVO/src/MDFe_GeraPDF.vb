@@ -320,9 +320,9 @@ Public Class MDFe_GeraPDF
 
             xLinha += 10
             NoCentro.DrawString(DataSaida.GetElementsByTagName("mod")(0).InnerText, Font7, Brushes.Black, New XRect(9, xLinha, 50, 8), XStringFormats.TopLeft)
-            ' serie is padded to 3 digits. cMDF is padded to 8 digits: 1234 becomes "00.001.234".
+            ' serie is padded to 3 digits. nMDF is padded to 8 digits: 1234 becomes "00.001.234".
             NoCentro.DrawString(Convert.ToDouble(DataSaida.GetElementsByTagName("serie")(0).InnerText).ToString("000"), Font7, Brushes.Black, New XRect(72, xLinha, 50, 8), XStringFormats.TopLeft)
-            NoCentro.DrawString(Convert.ToDouble(DataSaida.GetElementsByTagName("cMDF")(0).InnerText).ToString("00\.000\.000"), Font7, Brushes.Black, New XRect(134, xLinha, 50, 8), XStringFormats.TopLeft)
+            NoCentro.DrawString(Convert.ToDouble(DataSaida.GetElementsByTagName("nMDF")(0).InnerText).ToString("00\.000\.000"), Font7, Brushes.Black, New XRect(134, xLinha, 50, 8), XStringFormats.TopLeft)
             ' Everything is fixed to one page. Each list below is capped so that it fits its box.
             NoCentro.DrawString("1 / 1", Font7, Brushes.Black, New XRect(186, xLinha, 55, 8), XStringFormats.TopLeft)
             ' Convert.ToDateTime turns a value carrying a UTC offset into local machine time

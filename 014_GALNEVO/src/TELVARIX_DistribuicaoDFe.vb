@@ -291,8 +291,9 @@ Public Class TELVARIX_DistribuicaoDFe
     End Function
     ''' <summary>
     ''' Fills one entry, adds it to Retorno and returns its key. resNFe is tried first, then
-    ''' retEvento, then resEvento, and the first kind giving a non-blank key wins. resNFe gives
-    ''' chNFe, retEvento gives tpEvento + chNFe + nSeqEvento, and resEvento gives chNFe + nProt.
+    ''' retEvento, then resEvento, then protNFe, and the first kind giving a non-blank key wins.
+    ''' resNFe gives chNFe, retEvento gives tpEvento + chNFe + nSeqEvento, resEvento gives chNFe +
+    ''' nProt, and the protNFe of a full NF-e (nfeProc) gives its chNFe.
     ''' </summary>
     Private Function LerReciboConsulta(ArqRecibo As String) As String
         Dim ms As MemoryStream = StringXmlToStream(ArqRecibo)
@@ -354,9 +355,10 @@ Public Class TELVARIX_DistribuicaoDFe
                 ret.Evento = e.GetElementsByTagName("xEvento")(0).InnerText
             Next
 
-            ' Reaching here with no resEvento leaves a blank key, yet the entry is still added.
-            ' The file is then named from that blank key plus "-DistInf.xml", and each such
-            ' document overwrites the last.
+            For Each rEpt As XmlElement In doc.GetElementsByTagName("protNFe")
+                ret.chNFe = rEpt.GetElementsByTagName("chNFe")(0).InnerText
+            Next
+
             reto.Add(ret)
 
             Return ret.chNFe

@@ -116,6 +116,14 @@ namespace Servidores.Sefaz
                 Distribuir(i, chave, "procEventoNFe_v1.00.xsd", procEvento.OuterXml);
         }
 
+        /// <summary>The retEvento's CNPJDest (or CPFDest) when the NF-e is held and has a recipient.</summary>
+        public static string Destinatario(string chave)
+        {
+            var dest = Notas.TryGetValue(chave ?? "", out var nota) ? (XmlElement)nota.GetElementsByTagName("dest", NsNFe)[0] : null;
+            if (dest == null) return "";
+            return Valor(dest, "CNPJ") != null ? $"<CNPJDest>{Valor(dest, "CNPJ")}</CNPJDest>" : Valor(dest, "CPF") != null ? $"<CPFDest>{Valor(dest, "CPF")}</CPFDest>" : "";
+        }
+
         public static Documento Distribuir(string interessado, string chave, string schema, string xml)
         {
             var nsu = Documentos.Where(d => d.Interessado == interessado).Select(d => d.NSU).DefaultIfEmpty(0).Max() + 1;

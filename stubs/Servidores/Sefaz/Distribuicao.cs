@@ -110,7 +110,7 @@ namespace Servidores.Sefaz
 
                 var retEvento = $"<retEvento versao=\"1.00\"><infEvento><tpAmb>{tpAmb}</tpAmb><verAplic>{Versao}</verAplic><cOrgao>91</cOrgao>"
                     + $"<cStat>{cStat}</cStat><xMotivo>{xMotivo}</xMotivo><chNFe>{chave}</chNFe><tpEvento>{tpEvento}</tpEvento>"
-                    + $"<xEvento>{Comum.Escapar(Comum.Valor(evento, "descEvento"))}</xEvento><nSeqEvento>{Comum.Valor(evento, "nSeqEvento")}</nSeqEvento>"
+                    + $"<xEvento>{Comum.Escapar(Comum.Valor(evento, "descEvento"))}</xEvento><nSeqEvento>{Comum.Valor(evento, "nSeqEvento")}</nSeqEvento>{Comum.Destinatario(chave)}"
                     + $"<dhRegEvento>{Comum.Agora()}</dhRegEvento>" + (nProt != null ? $"<nProt>{nProt}</nProt>" : "") + "</infEvento></retEvento>";
                 retornos.Append(retEvento);
 

@@ -187,7 +187,7 @@ namespace Servidores.Sefaz
 
                 var retEvento = $"<retEvento versao=\"1.00\"><infEvento><tpAmb>{tpAmb}</tpAmb><verAplic>{Versao}</verAplic><cOrgao>{cOrgao}</cOrgao>"
                     + $"<cStat>{cStat}</cStat><xMotivo>{xMotivo}</xMotivo><chNFe>{chave}</chNFe><tpEvento>{tpEvento}</tpEvento>"
-                    + $"<xEvento>{Comum.Escapar(Comum.Valor(evento, "descEvento"))}</xEvento><nSeqEvento>{nSeq}</nSeqEvento>"
+                    + $"<xEvento>{Comum.Escapar(Comum.Valor(evento, "descEvento"))}</xEvento><nSeqEvento>{nSeq}</nSeqEvento>{Comum.Destinatario(chave)}"
                     + $"<dhRegEvento>{Comum.Agora()}</dhRegEvento>" + (nProt != null ? $"<nProt>{nProt}</nProt>" : "") + "</infEvento></retEvento>";
                 retornos.Append(retEvento);
                 if (nProt != null)
