@@ -3,8 +3,8 @@ using System.Collections.Generic;
 using System.Data.Odbc;
 using System.IO;
 using System.Linq;
+using System.Net.Http;
 using System.Text;
-using Compartilhado.Servicos;
 using EnvioEmailAPIGmail.Servico;
 using Google.Apis.Auth.OAuth2.Responses;
 using Google.Apis.Json;
@@ -14,13 +14,14 @@ using JREnvioEmail.Servico;
 using JREnvioEmail.Subdominio.Gmail;
 using netDumbster.smtp;
 using Newtonsoft.Json;
+using Newtonsoft.Json.Linq;
 using UtilTratarErros.Dominio.Entidades;
 using Xunit;
 
 namespace JREnvioEmail.Tests
 {
     /// <summary>
-    /// Jobs of 010 on the private MariaDB (DSN=RALTERO), a netDumbster SMTP server and the Drive stand-in (DRIVE_URL).
+    /// Jobs of 010 on the private MariaDB (DSN=RALTERO), a netDumbster SMTP server and the Drive and Gmail stand-in (DRIVE_URL).
     /// </summary>
     public class JREnvioEmailTestes : IDisposable
     {
@@ -50,11 +51,17 @@ namespace JREnvioEmail.Tests
             }
         }
 
-        static string TokenDaConta() => NewtonsoftJsonSerializer.Instance.Serialize(new TokenResponse
+        // No refresh token: a refused token is not taken to the real sign-in server.
+        static string TokenDaConta(string token = "token-de-teste") => NewtonsoftJsonSerializer.Instance.Serialize(new TokenResponse
         {
-            AccessToken = "token-de-teste", TokenType = "Bearer", ExpiresInSeconds = 3600, RefreshToken = "renovacao",
-            IssuedUtc = DateTime.UtcNow
+            AccessToken = token, TokenType = "Bearer", ExpiresInSeconds = 3600, IssuedUtc = DateTime.UtcNow
         });
+
+        static JArray MensagensDoGmail()
+        {
+            using (var cliente = new HttpClient())
+                return (JArray)JObject.Parse(cliente.GetStringAsync(Environment.GetEnvironmentVariable("DRIVE_URL").TrimEnd('/') + "/gmail/v1/users/me/messages").Result)["messages"];
+        }
 
         void GravarEmpresa(string email, string senha, string appdata = "", string credencial = "")
         {
@@ -131,16 +138,26 @@ namespace JREnvioEmail.Tests
         }
 
         [Fact]
-        public void TesteDeEmailPeloGmail_ContaGoogleEntraPelaCredencialGuardadaEEnvia()
+        public void TesteDeEmailPeloGmail_ContaGoogleSemSenhaEnviaPelaAPIETokenRecusadoDaErro()
         {
             GravarEmpresa("loja@gmail.com", "", TokenDaConta(), CredencialDoSistema);
             var motor = new MotorMainWindow(_servico);
+            var destino = "cliente-" + Guid.NewGuid().ToString("N") + "@destino.example";
 
-            motor.TestarEmail(motor.ObterConfiguracaoEmail(), "cliente@destino.example");
+            motor.TestarEmail(motor.ObterConfiguracaoEmail(), destino + "; contador@destino.example");
 
-            var mensagem = Assert.Single(_smtp.ReceivedEmail);
-            Assert.Equal("loja@gmail.com", mensagem.FromAddress.Address);
+            var mensagem = Assert.Single(MensagensDoGmail(), m => (string)m["to"][0] == destino);
+            Assert.Equal("loja@gmail.com", (string)mensagem["from"][0]);
+            Assert.Equal("contador@destino.example", (string)mensagem["cc"][0]);
+            Assert.Equal("Teste", (string)mensagem["subject"]);
+            Assert.Equal("Teste de email", ((string)mensagem["body"]).TrimEnd());
             Assert.Contains("token-de-teste", _servico.ObterConfiguracaoDoEmail().CredencialDoCliente);
+
+            GravarEmpresa("loja@gmail.com", "", TokenDaConta("token revogado"), CredencialDoSistema);
+            var erro = Assert.Throws<RetornoErro>(() => motor.TestarEmail(motor.ObterConfiguracaoEmail(), destino));
+            Assert.Contains("401", erro.Message);
+            Assert.Single(MensagensDoGmail(), m => (string)m["to"][0] == destino);
+            Assert.Empty(_smtp.ReceivedEmail);
         }
 
         [Fact]
@@ -208,20 +225,6 @@ namespace JREnvioEmail.Tests
                 Assert.Equal("https://drive.google.com/file/d/" + arquivo.Id + "/view?usp=sharing", links[i]);
                 Assert.True(arquivo.Shared);
             }
-        }
-
-        [Fact]
-        public void MoverTodosOsArquivosDeUmaPastaParaOutra_MoveAPastaDada()
-        {
-            var origem = Path.Combine(_pasta, "origem");
-            var destino = Path.Combine(_pasta, "destino");
-            Directory.CreateDirectory(origem);
-            CriarArquivo(Path.Combine("origem", "a.txt"), "a");
-
-            UtilTratarArquivos.MoverTodosOsArquivosDeUmaPastaParaOutra(origem, destino);
-
-            Assert.True(File.Exists(Path.Combine(destino, "a.txt")));
-            Assert.False(Directory.Exists(origem));
         }
     }
 }

@@ -1,6 +1,7 @@
-// Stand-in for the Google Drive API v3 (port 9840, DRIVE_URL) with the calls 010_JREnvioEmail makes: list with
-// a query, create folder, resumable upload (create/update), add parent, delete, batched permissions. Any
-// "Authorization: Bearer <token>" is accepted (the sign-in is not rebuilt); files and contents stay in memory.
+// Stand-in for the Google Drive API v3 and the Gmail API send (port 9840, DRIVE_URL) with the calls 010_JREnvioEmail
+// makes: list with a query, create folder, resumable upload (create/update), add parent, delete, batched permissions;
+// users.messages.send, whose decoded messages GET /gmail/v1/users/me/messages lists. The sign-in is not rebuilt: any
+// well-formed "Authorization: Bearer <token>" (RFC 6750) is taken, a malformed one refused; all stays in memory.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -8,6 +9,7 @@ using System.IO.Compression;
 using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
+using MimeKit;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;
 
@@ -34,16 +36,17 @@ namespace Servidores
 
         static readonly Dictionary<string, Arquivo> Arquivos = new Dictionary<string, Arquivo>();
         static readonly Dictionary<string, Sessao> Sessoes = new Dictionary<string, Sessao>();
+        static readonly List<object> Enviadas = new List<object>();
         static int _ultimoId;
 
         static string NovoId() => "drv" + (++_ultimoId).ToString("D6") + Guid.NewGuid().ToString("N").Substring(0, 8);
 
         static bool Autorizado(Contexto c)
         {
-            var autorizacao = c.Requisicao.Headers["Authorization"] ?? "";
-            if (autorizacao.StartsWith("Bearer ") && autorizacao.Length > 7)
+            var autorizacao = c.Requisicao.Headers["Authorization"];
+            if (autorizacao != null && Regex.IsMatch(autorizacao, @"^Bearer [A-Za-z0-9\-._~+/]+=*$"))
                 return true;
-            Erro(c, 401, "Request is missing required authentication credential.", "authError");
+            Erro(c, 401, autorizacao == null ? "Request is missing required authentication credential." : "Request had invalid authentication credentials.", "authError");
             return false;
         }
 
@@ -203,6 +206,29 @@ namespace Servidores
             a.Modificado = DateTime.UtcNow;
             return a;
         }
+
+        /// <summary>users.messages.send: the raw message (RFC 822 in base64url) is decoded and kept as sent.</summary>
+        [Rota("DRIVE", "POST", "/gmail/v1/users/me/messages/send")]
+        static void EnviarMensagem(Contexto c)
+        {
+            if (!Autorizado(c)) return;
+            var raw = ((string)Metadados(c)["raw"] ?? "").Replace('-', '+').Replace('_', '/');
+            MimeMessage m;
+            try { m = MimeMessage.Load(new MemoryStream(Convert.FromBase64String(raw.PadRight((raw.Length + 3) / 4 * 4, '=')))); }
+            catch (FormatException) { Erro(c, 400, "Invalid value for ByteString: raw", "invalidArgument"); return; }
+            if (!m.GetRecipients().Any()) { Erro(c, 400, "Recipient address required", "invalidArgument"); return; }
+            var id = NovoId();
+            var corpo = m.TextBody ?? m.HtmlBody ?? "";
+            Enviadas.Add(new
+            {
+                id, from = m.From.Mailboxes.Select(a => a.Address), to = m.To.Mailboxes.Select(a => a.Address), cc = m.Cc.Mailboxes.Select(a => a.Address),
+                subject = m.Subject, body = corpo, links = Regex.Matches(corpo, @"https://drive\.google\.com/file/d/[^\s""<]+").Cast<Match>().Select(l => l.Value)
+            });
+            c.ResponderJson(new { id, threadId = id, labelIds = new[] { "SENT" } });
+        }
+
+        [Rota("DRIVE", "GET", "/gmail/v1/users/me/messages")]
+        static void ListarMensagens(Contexto c) => c.ResponderJson(new { messages = Enviadas });
 
         /// <summary>A batch (multipart/mixed of application/http parts); each part is answered as its own request.</summary>
         [Rota("DRIVE", "POST", "/batch/drive/v3")]

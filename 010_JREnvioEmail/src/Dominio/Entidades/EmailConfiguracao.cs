@@ -55,7 +55,7 @@ namespace JREnvioEmail.Dominio.Entidades
             }
             else if ((configuracao.EhVazio || configuracao.SMTP.Contains("gmail")) || configuracao.Email.Endereco.Contains("gmail.com"))
             {
-                return TabelaDeErros.Sucesso; //Gmail não valida a conexão        
+                return TabelaDeErros.Sucesso; //A conta Google entra pela credencial e envia pela API do Gmail, sem senha
             }
             else if (!EnderecoEmail.EhValido(configuracao.Email) || (string.IsNullOrWhiteSpace(configuracao.Senha) && !configuracao.Email.Endereco.Contains("@gmail.com")))
             {

@@ -149,9 +149,9 @@ namespace JREnvioEmail.Subdominio.Gmail
         }
 
         /// <summary>
-        /// DRIVE_URL, when set, replaces the scheme, host and port of a Drive address; the path stays.
+        /// DRIVE_URL, when set, replaces the scheme, host and port of a Google API address (Drive, Gmail); the path stays.
         /// </summary>
-        static string ApontarParaODriveLocal(string endereco)
+        internal static string ApontarParaODriveLocal(string endereco)
         {
             var enderecoDrive = Environment.GetEnvironmentVariable("DRIVE_URL");
             if (string.IsNullOrWhiteSpace(enderecoDrive))

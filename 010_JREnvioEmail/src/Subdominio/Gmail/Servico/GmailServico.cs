@@ -2,16 +2,20 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Net.Http;
 using System.Runtime.CompilerServices;
 using System.Text;
 using System.Threading;
 using System.Windows;
 using Google.Apis.Auth.OAuth2;
 using Google.Apis.Drive.v3;
+using Google.Apis.Http;
 using JREnvioEmail.Dominio.Abstratas;
 using JREnvioEmail.Dominio.Entidades;
 using JREnvioEmail.Subdominio.Gmail;
 using JREnvioEmail.Subdominio.Gmail.Apresentacao;
+using MimeKit;
+using Newtonsoft.Json;
 using UtilTratarErros.Dominio.Entidades;
 
 namespace EnvioEmailAPIGmail.Servico
@@ -19,10 +23,11 @@ namespace EnvioEmailAPIGmail.Servico
     /// <summary>
     /// Sends with the Google account: the system credential (apigmail_credencial) signs the account in,
     /// its token is kept in apigmail_appdata, the attachments go to the account's Drive and their links
-    /// go in the body; the message leaves by the configured server (smtp.gmail.com).
+    /// go in the body; the message leaves by the Gmail API (users.messages.send), not by SMTP.
     /// </summary>
     public class GmailServico : BaseEmailServico
     {
+        const string EnderecoDeEnvio = "https://gmail.googleapis.com/gmail/v1/users/me/messages/send";
         private UserCredential _credencial;
 
         public GmailServico(EmailConfiguracao configuracao) : base(configuracao)
@@ -38,16 +43,27 @@ namespace EnvioEmailAPIGmail.Servico
         }
 
         /// <summary>
-        /// Without a signed-in account the files are attached to the message.
+        /// The account is signed in if it was not yet; the whole message (RFC 822) goes in base64url.
         /// </summary>
         public override void EnviarEmail(Email email)
         {
+            _credencial = _credencial ?? ObterCredencial();
             string corpo = email.Corpo;
 
-            if (_credencial != null && email.Anexos.Any())
+            if (email.Anexos.Any())
                 corpo += ObterTextoDosLinks(SubirAnexosComProgresso(email.Anexos.ToList()), email.EhHTML);
 
-            EnviarPeloServidorSMTP(email, corpo, _credencial == null);
+            using (var mensagem = new MemoryStream())
+            using (var cliente = new HttpClientFactory().CreateHttpClient(new CreateHttpClientArgs { Initializers = { _credencial } }))
+            {
+                MimeMessage.CreateFromMailMessage(CriarMensagem(email, corpo, false)).WriteTo(mensagem);
+                var raw = Convert.ToBase64String(mensagem.ToArray()).TrimEnd('=').Replace('+', '-').Replace('/', '_');
+                var resposta = cliente.PostAsync(DriverGmailServico.ApontarParaODriveLocal(EnderecoDeEnvio),
+                    new StringContent(JsonConvert.SerializeObject(new { raw }), Encoding.UTF8, "application/json")).Result;
+
+                if (!resposta.IsSuccessStatusCode)
+                    throw new RetornoErro("O Gmail recusou o e-mail: " + resposta.Content.ReadAsStringAsync().Result, 6, true);
+            }
         }
 
         public void ExibirTelaDeAnexosGmail(Window janela)
@@ -63,7 +79,7 @@ namespace EnvioEmailAPIGmail.Servico
             using (var credencialDoSistema = new MemoryStream(Encoding.UTF8.GetBytes(Configuracao.CredencialdoSistema)))
             {
                 return GoogleWebAuthorizationBroker.AuthorizeAsync(GoogleClientSecrets.FromStream(credencialDoSistema).Secrets,
-                    new[] { DriveService.Scope.DriveFile }, Configuracao.Email.Endereco, CancellationToken.None,
+                    new[] { DriveService.Scope.DriveFile, "https://www.googleapis.com/auth/gmail.send" }, Configuracao.Email.Endereco, CancellationToken.None,
                     new CredencialGoogleNaConfiguracao(Configuracao)).Result;
             }
         }
