@@ -83,6 +83,7 @@ namespace NFSE.Controllers
                 using (_rd)
                 {
                     String soapResult = _rd.ReadToEnd();
+                    _response.Close(); // frees the connection before the next request of the chain
                     
                     // Matched by text, so "4</Situacao>" also matches any value ending in 4, such
                     // as 14.

@@ -51,6 +51,7 @@ namespace NFSE.Controllers {
                 using (StreamReader rd = new StreamReader(response.GetResponseStream()))
                 {
                     string soapResult = rd.ReadToEnd();
+                    response.Close(); // frees the connection before the next request of the chain
                     // Only matches a Protocolo element with exactly this default-namespace
                     // declaration; a prefixed or differently declared element yields "".
                     string _protocolo = getBetween(soapResult, "<Protocolo xmlns=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\">", "</Protocolo>");

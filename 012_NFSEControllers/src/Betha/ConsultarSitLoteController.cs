@@ -43,6 +43,7 @@ namespace NFSE.Controllers.Betha
                 using (StreamReader rd = new StreamReader(response.GetResponseStream()))
                 {
                     string result = rd.ReadToEnd();
+                    response.Close(); // frees the connection before the next request of the chain
                     // Plain substring tests on the raw reply: a namespace prefix or whitespace
                     // inside Situacao would not match, and the reply falls through to the save
                     // branch.

@@ -55,6 +55,7 @@ namespace NFSE.Controllers.Betha
                 using (StreamReader rd = new StreamReader(response.GetResponseStream()))
                 {
                     string result = rd.ReadToEnd();
+                    response.Close(); // frees the connection before the next request of the chain
                     XmlDocument soapResultDoc = new XmlDocument();
                     // No external DTDs or entities referenced by the reply are fetched.
                     soapResultDoc.XmlResolver = null;

@@ -289,6 +289,24 @@ namespace NFSE.Controllers.Publica
                 n.Prefix = prefix;
         }
 
+        /// <summary>
+        /// The signature value of SignedInfo under the prefix, canonicalized with the namespaces
+        /// the root declares, as ComputeSignature does with the unprefixed SignedInfo.
+        /// </summary>
+        private static byte[] ValorPrefixado(SignedXml signedXml, string prefix, XmlElement raiz, AsymmetricAlgorithm chave)
+        {
+            XmlDocument info = new XmlDocument();
+            info.AppendChild(info.ImportNode(signedXml.SignedInfo.GetXml(), true));
+            SetPrefix(prefix, info.DocumentElement);
+            foreach (XmlAttribute ns in raiz.Attributes)
+                if ((ns.Prefix == "xmlns" || ns.Name == "xmlns") && !info.DocumentElement.HasAttribute(ns.Name))
+                    info.DocumentElement.SetAttributeNode((XmlAttribute)info.ImportNode(ns, true));
+            Transform c14n = signedXml.SignedInfo.CanonicalizationMethodObject;
+            c14n.LoadInput(info);
+            SignatureDescription descricao = (SignatureDescription)CryptoConfig.CreateFromName(signedXml.SignedInfo.SignatureMethod);
+            return descricao.CreateFormatter(chave).CreateSignature(c14n.GetDigestedOutput(descricao.CreateDigest()));
+        }
+
         // Método de assinatura digital NFS-e
         public XmlDocument XMLAssinatura(string XMLString, string RefUri, X509Certificate2 X509Cert, string plocalAssinatura, string prefix)
         {
@@ -338,6 +356,8 @@ namespace NFSE.Controllers.Publica
 
                 // Computa Assinatura XML a ser atribuída no Xml
                 signedXml.ComputeSignature();
+                // SignedInfo goes out under the prefix, so its value is signed again in that form.
+                if (prefix.Length > 0) signedXml.Signature.SignatureValue = ValorPrefixado(signedXml, prefix, ArqXML.DocumentElement, X509Cert.PrivateKey);
 
                 // Cria Elemento que ira armazenar a assinatura
                 XmlElement xmlSignature;

@@ -92,9 +92,11 @@ namespace NFSE.Controllers.Publica
         }
         public void CancelarNFSe(string path, Label label, X509Certificate2 certificado)
         {
-            // Hands the path to the service client; no signing or saving happens here.
+            // Sends the cancel message the file holds, signed already, and writes the reply beside it,
+            // as Cancelar does.
             ServicesClient client = new ServicesClient();
-            client.CancelarNfse(path);
+            File.WriteAllText(path.Replace("arqxml", "retorno"), client.CancelarNfse(File.ReadAllText(path)));
+            Application.Current.Shutdown();
         }
 
     }
