@@ -67,29 +67,34 @@ namespace Servidores.Nfse
 
         /// <summary>
         /// Checks each XML-DSig signature within the element against the certificate in its KeyInfo,
-        /// taking the element that holds it as its own document, whitespace between elements dropped
-        /// (the senders save their envelopes indented). With exigida, the element itself must hold one.
+        /// taking the element that holds it as its own document, or else the whole message (where the
+        /// namespaces its ancestors declare are in scope), whitespace between elements dropped (the
+        /// senders save their envelopes indented). With exigida, the element itself must hold one.
         /// </summary>
         static void ConferirAssinaturas(XmlElement raiz, bool exigida)
         {
             var assinaturas = raiz.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl).Cast<XmlElement>().ToList();
             if (exigida && !assinaturas.Any(a => a.ParentNode == raiz))
                 throw new Recusa("E2", $"{raiz.LocalName} sem assinatura");
+            var todas = raiz.OwnerDocument.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl).Cast<XmlElement>().ToList();
             foreach (var assinatura in assinaturas)
             {
                 var dono = (XmlElement)assinatura.ParentNode;
-                var doc = new XmlDocument { PreserveWhitespace = false };
-                doc.LoadXml(dono.OuterXml);
-                var propria = doc.DocumentElement.ChildNodes.OfType<XmlElement>().Last(e => e.LocalName == "Signature" && e.NamespaceURI == SignedXml.XmlDsigNamespaceUrl);
-                var signed = new SignedXml(doc);
-                signed.LoadXml(propria);
-                var certificado = signed.KeyInfo.OfType<KeyInfoX509Data>().SelectMany(d => d.Certificates.Cast<System.Security.Cryptography.X509Certificates.X509Certificate2>()).FirstOrDefault();
-                bool valida;
-                try { valida = certificado != null && signed.CheckSignature(certificado, true); }
-                catch (CryptographicException) { valida = false; }
-                if (!valida)
+                if (!Valida(dono.OuterXml, d => d.DocumentElement.ChildNodes.OfType<XmlElement>().Last(e => e.LocalName == "Signature" && e.NamespaceURI == SignedXml.XmlDsigNamespaceUrl))
+                    && !Valida(raiz.OwnerDocument.OuterXml, d => (XmlElement)d.GetElementsByTagName("Signature", SignedXml.XmlDsigNamespaceUrl)[todas.IndexOf(assinatura)]))
                     throw new Recusa("E2", $"Assinatura inválida em {dono.LocalName}");
             }
+        }
+
+        static bool Valida(string xml, Func<XmlDocument, XmlElement> assinatura)
+        {
+            var doc = new XmlDocument { PreserveWhitespace = false };
+            doc.LoadXml(xml);
+            var signed = new SignedXml(doc);
+            signed.LoadXml(assinatura(doc));
+            var certificado = signed.KeyInfo.OfType<KeyInfoX509Data>().SelectMany(d => d.Certificates.Cast<System.Security.Cryptography.X509Certificates.X509Certificate2>()).FirstOrDefault();
+            try { return certificado != null && signed.CheckSignature(certificado, true); }
+            catch (CryptographicException) { return false; }
         }
 
         /// <summary>Issues one invoice per RPS of the provider, refusing an RPS it has already issued.</summary>
