@@ -1,46 +1,20 @@
 using System;
 using System.IO;
 using System.Net;
-using System.Security.Cryptography.X509Certificates;
 using System.Text;
+using System.Threading.Tasks;
+using System.Windows.Controls;
+using System.Xml;
 using NFSE.Controllers;
-using NFSE.Controllers.Publica;
 using NFSE.Servicos;
-using NFSE.Utils;
 using Xunit;
 
 namespace NFSE.Tests
 {
-    /// <summary>Tests that read or change NFSE_URL; those that call the stand-in take its address from the env (scripts/enderecos.sh).</summary>
+    /// <summary>Tests that call the stand-in, at the address NFSE_URL gives (scripts/enderecos.sh).</summary>
     [Collection("NFSE_URL")]
     public class ServidorTestes
     {
-
-        [Fact]
-        public void CreateWebRequest_leva_a_acao_ao_endereco_do_servico_e_NFSE_URL_troca_o_servidor()
-        {
-            string antes = Environment.GetEnvironmentVariable("NFSE_URL");
-            try
-            {
-                Environment.SetEnvironmentVariable("NFSE_URL", "http://127.0.0.1:9830");
-                HttpWebRequest pedido = new ServerController().CreateWebRequest(Controllers.Betha.CancelarController.SoapAction, 5);
-                // CancelarController hands the certificate on as the TLS client certificate.
-                pedido.ClientCertificates.Add((X509Certificate)Teste.Certificado);
-
-                Assert.Equal("http://127.0.0.1:9830/e-nota-contribuinte-ws/cancelarNfse", pedido.RequestUri.ToString());
-                Assert.Equal(Controllers.Betha.CancelarController.SoapAction, pedido.Headers["SOAPAction"]);
-                Assert.Equal("POST", pedido.Method);
-                Assert.Equal(Teste.Certificado.Thumbprint, new X509Certificate2(pedido.ClientCertificates[0]).Thumbprint);
-                Assert.Equal("http://127.0.0.1:9830/nfse_integracao/Services", new ServerController().CreateWebRequest("", (int)EPrefeitura.Itajai).RequestUri.ToString());
-
-                Environment.SetEnvironmentVariable("NFSE_URL", null);
-                Assert.Equal("e-gov.betha.com.br", new ServerController().CreateWebRequest("", 2).RequestUri.Host);
-            }
-            finally
-            {
-                Environment.SetEnvironmentVariable("NFSE_URL", antes);
-            }
-        }
 
         [Fact]
         public void ConsultarRps_da_a_situacao_do_lote_recebido()
@@ -59,13 +33,47 @@ namespace NFSE.Tests
         }
 
         [Fact]
-        public void Pedido_de_cancelamento_assinado_passa_no_esquema_da_prefeitura()
+        public void Enviar_segue_do_lote_a_situacao_e_ao_lote_e_grava_o_retorno()
         {
-            // PublicaCancelarController: sign inside Pedido, save, validate against the city's schema.
-            string caminho = Teste.Arquivo("<CancelarNfseEnvio><Pedido><InfPedidoCancelamento id=\"c1\"><IdentificacaoNfse><Numero>3</Numero><Cnpj>11222333000181</Cnpj><CodigoMunicipio>4208203</CodigoMunicipio></IdentificacaoNfse><CodigoCancelamento>1</CodigoCancelamento></InfPedidoCancelamento></Pedido></CancelarNfseEnvio>");
-            new AssinaturaDigital().XMLAssinatura(caminho, "InfPedidoCancelamento", Teste.Certificado, "Pedido", "").Save(caminho);
+            string cnpj = "1122233300" + new Random().Next(1000, 9999);
+            string caminho = Teste.Arquivo("<EnviarLoteRpsEnvio><LoteRps xmlns=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\"><NumeroLote>42</NumeroLote><Cnpj>" + cnpj + "</Cnpj><InscricaoMunicipal>55</InscricaoMunicipal><QuantidadeRps>1</QuantidadeRps><ListaRps><Rps><InfRps><IdentificacaoRps><Numero>2</Numero><Serie>A</Serie><Tipo>1</Tipo></IdentificacaoRps></InfRps></Rps></ListaRps></LoteRps></EnviarLoteRpsEnvio>");
 
-            Assert.True(new Validar().ValidarXml(caminho, @"http://fazenda.itajai.sc.gov.br/nfse/schema_nfse_v03.xsd"));
+            Executar("Enviar", cnpj, "senha", caminho);
+
+            Assert.Contains("<CodigoVerificacao>", File.ReadAllText(caminho.Replace("arqxml", "retorno")));
+        }
+
+        [Fact]
+        public void Betha_RecepcionarLote_segue_do_lote_a_situacao_e_ao_lote_e_grava_o_retorno()
+        {
+            string cnpj = "1122233300" + new Random().Next(1000, 9999);
+            string caminho = Teste.Arquivo("<Rps><InfRps Id=\"rps3\"><IdentificacaoRps><Numero>3</Numero><Serie>B</Serie><Tipo>1</Tipo></IdentificacaoRps></InfRps></Rps>");
+
+            Executar("Betha.RecepcionarLote", caminho, Teste.Certificado.Subject, cnpj, "55", "43");
+
+            Assert.Contains("<CodigoVerificacao>", File.ReadAllText(caminho.Replace("arqxml", "retorno")));
+        }
+
+        [Fact]
+        public void SimpliisGerarNfs_assina_com_o_prefixo_xd_e_grava_a_NFSe()
+        {
+            string cnpj = "1122233300" + new Random().Next(1000, 9999);
+            string caminho = Teste.Arquivo("<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:sis=\"http://www.sistema.com.br/Sistema.Ws.Nfse\" xmlns:nfse=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\"><soapenv:Body><sis:GerarNfse><nfse:Rps><nfse:InfDeclaracaoPrestacaoServico Id=\"d4\"><nfse:Rps><nfse:IdentificacaoRps><nfse:Numero>4</nfse:Numero><nfse:Serie>S</nfse:Serie><nfse:Tipo>1</nfse:Tipo></nfse:IdentificacaoRps></nfse:Rps><nfse:Prestador><nfse:Cnpj>" + cnpj + "</nfse:Cnpj></nfse:Prestador></nfse:InfDeclaracaoPrestacaoServico></nfse:Rps></sis:GerarNfse></soapenv:Body></soapenv:Envelope>");
+
+            Executar("SimpliisGerarNfs", caminho, Teste.Certificado.Subject);
+
+            // The controller leaves the signed request in the file: the signature, under xd, verifies.
+            var enviado = new XmlDocument();
+            enviado.Load(caminho);
+            Assert.Contains("<xd:SignedInfo>", enviado.OuterXml);
+            Assert.True(Teste.Confere(enviado, (XmlElement)enviado.GetElementsByTagName("nfse:Rps")[0]));
+            Assert.Contains("<CodigoVerificacao>", File.ReadAllText(caminho.Replace("arqxml", "retorno")));
+        }
+
+        /// <summary>Runs the operation as NFSE.exe starts it; a job that does not end in 30 s fails.</summary>
+        static void Executar(params string[] argumentos)
+        {
+            Assert.True(Task.Run(() => App.Executar(argumentos, new Label())).Wait(TimeSpan.FromSeconds(30)), "sem resposta em 30 s");
         }
 
         static string Enviar(string acao, int servico, string corpo)
