@@ -90,18 +90,28 @@ namespace WebServiceNFe.Tests
             foreach (var nota in new ManifestoNFeRepositorio(_a.Banco, _empresa).ListaDeNotasSemCienciaDeOperacao())
                 new EventoServicos(new CienciaDaOperacao(_empresa, _certificado, EAmiente.Producao, _a.Banco), _a.Banco).EventoOPeracao(nota.Chave, "");
             var novas = new[] { _a.NovaNFe("987.65"), _a.NovaNFe() };
+            EventoDoEmitente(gravadas[0], "110110");
+            EventoDoEmitente(gravadas[1], "110111");
 
             Distribuicao().PuxarEventosVinculadosAoCNPJPorNSU();
             Distribuicao().PuxarEventosVinculadosAoCNPJPorNSU();
 
             Assert.All(gravadas, c => Assert.Equal(1, Documentos(c, "procNFe_v4.00.xsd")));
-            Assert.All(gravadas, c => Assert.Equal(1, Documentos(c, "procEventoNFe_v1.00.xsd")));
+            Assert.All(gravadas, c => Assert.Equal(2, Documentos(c, "procEventoNFe_v1.00.xsd")));
+            Assert.All(gravadas, c => Assert.Equal(1, Codigo(c)));
             var nova = Ambiente.Consultar("SELECT * FROM manifestonfe WHERE Chave = ?", novas[0]).Rows[0];
             Assert.Equal(987.65m, Convert.ToDecimal(nova["Valor"]));
             Assert.Equal(novas[0].Substring(6, 14), nova["Cnpj"]);
             Assert.NotEqual(DBNull.Value, Ambiente.Valor("SELECT Manifesto_UltimaSincronizacaoPorNSU FROM empresa"));
             Assert.Equal(novas.OrderBy(c => c), new ManifestoNFeRepositorio(_a.Banco, _empresa).ListaDeNotasSemCienciaDeOperacao().Select(n => n.Chave).OrderBy(c => c));
         }
+
+        /// <summary>Um evento do emitente (CC-e 110110, cancelamento 110111) registrado na NF-e, como a SEFAZ o distribui.</summary>
+        private static void EventoDoEmitente(string chave, string tpEvento) => Ambiente.Entregar(
+            $"<procEventoNFe xmlns=\"http://www.portalfiscal.inf.br/nfe\" versao=\"1.00\"><evento versao=\"1.00\"><infEvento Id=\"ID{tpEvento}{chave}01\">"
+            + $"<cOrgao>35</cOrgao><tpAmb>1</tpAmb><CNPJ>{chave.Substring(6, 14)}</CNPJ><chNFe>{chave}</chNFe><dhEvento>{DateTime.Now:yyyy-MM-ddTHH:mm:sszzz}</dhEvento>"
+            + $"<tpEvento>{tpEvento}</tpEvento><nSeqEvento>1</nSeqEvento><verEvento>1.00</verEvento></infEvento></evento>"
+            + $"<retEvento versao=\"1.00\"><infEvento><cStat>135</cStat><chNFe>{chave}</chNFe><tpEvento>{tpEvento}</tpEvento><nSeqEvento>1</nSeqEvento></infEvento></retEvento></procEventoNFe>");
 
         [Fact]
         public void Ciencia_TodasAsNotasSemEvento_Registradas()

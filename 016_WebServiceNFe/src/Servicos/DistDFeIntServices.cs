@@ -191,8 +191,9 @@ namespace WebServiceNFe.Servicos
                     notaFiscal.CarregarChaveDoXML(XMLdescompactado);
 
                     // Summaries and full invoices upsert the invoice row with their header data (the
-                    // status code only from summaries). Events only update its last event code. Every
-                    // document is also stored in the NSU table.
+                    // status code only from summaries). The recipient's own events update its last event
+                    // code; the issuer's (CC-e, cancellation) leave it as it is. Every document is also
+                    // stored in the NSU table.
                     if (notaFiscal.Schema.Contains("resNFe_v") || notaFiscal.Schema.Contains("procNFe_v"))
                     {
                         notaFiscal.CarregarDadosDoXML(XMLdescompactado);
@@ -203,7 +204,8 @@ namespace WebServiceNFe.Servicos
                     else if (notaFiscal.Schema.Contains("procEventoNFe"))
                     {
                         notaFiscal.CarregarCodigoDeEvento(XMLdescompactado);
-                        manifestosNFeRepositorio.SalvarEventoUltimoEvento(notaFiscal.Chave, notaFiscal.UltimoEventoCodigo);
+                        if (notaFiscal.UltimoEventoCodigo > 0)
+                            manifestosNFeRepositorio.SalvarEventoUltimoEvento(notaFiscal.Chave, notaFiscal.UltimoEventoCodigo);
                     }
 
                     manifestosNFeRepositorio.SalvarEvento(notaFiscal);
@@ -261,7 +263,8 @@ namespace WebServiceNFe.Servicos
                 else if (item.Schema.Contains("procEventoNFe"))
                 {
                     notaFiscal.CarregarCodigoDeEvento(XML);
-                    manifestosNFeRepositorio.SalvarEventoUltimoEvento(notaFiscal.Chave, notaFiscal.UltimoEventoCodigo);
+                    if (notaFiscal.UltimoEventoCodigo > 0)
+                        manifestosNFeRepositorio.SalvarEventoUltimoEvento(notaFiscal.Chave, notaFiscal.UltimoEventoCodigo);
                 }
 
                 manifestosNFeRepositorio.SalvarEvento(notaFiscal);
