@@ -22,9 +22,13 @@ Public Class CertificadoTeste
 
     Public Sub New()
         Directory.CreateDirectory(_pasta)
-        OpenSsl("req -x509 -newkey rsa:2048 -nodes -sha256 -days 30 -keyout chave.pem -out cert.pem -subj ""/C=BR/O=GALNEVO TESTE/CN=GALNEVO TESTE:11222333000181""")
-        OpenSsl("pkcs12 -export -in cert.pem -inkey chave.pem -out cert.pfx -passout pass:teste -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
-        Certificado = New X509Certificate2(Path.Combine(_pasta, "cert.pfx"), "teste", X509KeyStorageFlags.Exportable)
+        ' Mono's store gives a stored key to the certificates it hands out only when no private
+        ' part of the key begins with a zero byte (about one key in thirty): such a key is made again.
+        Do
+            OpenSsl("req -x509 -newkey rsa:2048 -nodes -sha256 -days 30 -keyout chave.pem -out cert.pem -subj ""/C=BR/O=GALNEVO TESTE/CN=GALNEVO TESTE:11222333000181""")
+            OpenSsl("pkcs12 -export -in cert.pem -inkey chave.pem -out cert.pfx -passout pass:teste -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1")
+            Certificado = New X509Certificate2(Path.Combine(_pasta, "cert.pfx"), "teste", X509KeyStorageFlags.Exportable)
+        Loop While ComecaComZero(DirectCast(Certificado.PrivateKey, RSA).ExportParameters(True))
         Serial = Certificado.SerialNumber
 
         Dim loja As New X509Store("MY", StoreLocation.CurrentUser)
@@ -55,6 +59,10 @@ Public Class CertificadoTeste
             If proc.ExitCode <> 0 Then Throw New InvalidOperationException("openssl " & argumentos)
             Return saida
         End Using
+    End Function
+
+    Private Shared Function ComecaComZero(ByVal p As RSAParameters) As Boolean
+        Return {p.D, p.P, p.Q, p.DP, p.DQ, p.InverseQ}.Any(Function(b) b(0) = 0)
     End Function
 
     Private Shared Function Hex(ByVal b As Byte()) As String
