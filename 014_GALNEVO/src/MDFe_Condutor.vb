@@ -108,9 +108,9 @@ Public Class MDFe_Condutor
         'Monta Evento de Inclusao de Condutor------------------------------------------------------------------'
         Dim idevento As String
         ' The Id is tpEvento 110114, then the manifest key, then the sequence. With nLote = 3 it
-        ' ends in "03". The "0" keeps two digits only for nLote 1 to 9. The same nLote is written
+        ' ends in "03". The sequence is padded to two digits. The same nLote is written
         ' to nSeqEvento, so the two must change together.
-        idevento = CStr(110114) & chMDFe.Trim & "0" & nLote
+        idevento = CStr(110114) & chMDFe.Trim & nLote.ToString("00")
 
         Dim ArquivoGrava As StreamWriter
         ' This is created outside the Try, so a failure to create the file reaches the caller
@@ -193,7 +193,6 @@ Public Class MDFe_Condutor
                 ' on the same manifest writes over it.
                 MDFe_Util.CriarXmlEventoMDFe(SalvaRetorno + chMDFe + "-procIncCondMDFe.xml", PastaArqTemporario + idevento + "-EventoIncCond.xml", PastaArqTemporario + idevento + "-incCond.xml")
             End If
-            Retorno_XML = True
         Catch ex As Exception
             ' Any failure after the request file is opened ends here with cStat 999 and False. A
             ' reply with no XML lands here too.
@@ -201,6 +200,7 @@ Public Class MDFe_Condutor
             Retorno.cStat = "999"
             Retorno_XML = False
         Finally
+            ArquivoGrava.Close()
             xmlDoc = Nothing
         End Try
         Return Retorno_XML
