@@ -198,13 +198,13 @@ Public Class MDFe_Encerramento
                 ' intermediate files stay in the temporary folder.
                 MDFe_Util.CriarXmlEventoMDFe(SalvaRetorno + chMDFe + "-procEncMDFe.xml", PastaArqTemporario + idevento + "-EventoEnc.xml", PastaArqTemporario + idevento + "-encProt.xml")
             End If
-            Retorno_XML = True
         Catch ex As Exception
             ' Any failure after the request file is opened ends here with cStat 999 and False.
             Retorno.xMotivo = ex.Message
             Retorno.cStat = "999"
             Retorno_XML = False
         Finally
+            ArquivoGrava.Close()
             xmlDoc = Nothing
         End Try
         Return Retorno_XML
