@@ -86,6 +86,7 @@ Public Class MDFe_Envio
             End If
         End If
         Dim xmlDoc As XmlElement
+        Dim wsproxy As MDFeAutorizacao.Recepcao = Nothing
         Try
             Dim sXml As String
             Dim sXMLAss As String
@@ -110,7 +111,7 @@ Public Class MDFe_Envio
             ArquivoXMl.Write(Estrutura)
             ArquivoXMl.Close()
             sXml = Estrutura
-            Dim wsproxy As New MDFeAutorizacao.Recepcao
+            wsproxy = New MDFeAutorizacao.Recepcao
             Dim CabecMsg As New MDFeAutorizacao.mdfeCabecMsg
             ' The endpoint depends only on Ambiente. The state goes in the cUF header.
             wsproxy.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRecepcao
@@ -152,6 +153,7 @@ Public Class MDFe_Envio
             ' Finally still runs after this Exit Function, and the function returns False.
             Exit Function
         Finally
+            If wsproxy IsNot Nothing Then wsproxy.Dispose()
             xmlDoc = Nothing
         End Try
         Return Retorno_XML
