@@ -157,13 +157,17 @@ Public Class MDFe_GeraPDF
 
                 If tipoLogo = Util.TipoLogo.Horizontal Then
                     If Trim(Logotipo) <> "" Then
-                        Gra_Saida.DrawImage(Image.FromFile(Logotipo), 5, 5, 250, 50)
+                        Using imgLogo As Image = Image.FromFile(Logotipo)
+                            Gra_Saida.DrawImage(imgLogo, 5, 5, 250, 50)
+                        End Using
                     End If
                     NoCentro.DrawString(Razao, Font8_B, Brushes.Black, New XRect(5, 56, 250, 10), XStringFormats.TopLeft)
                     NoCentro.DrawString(xTexto, Font7, Brushes.Black, New XRect(5, 65, 250, xTexto.Length), XStringFormats.TopLeft)
                 Else
                     If Trim(Logotipo) <> "" Then
-                        Gra_Saida.DrawImage(Image.FromFile(Logotipo), 5, 20, 90, 90)
+                        Using imgLogo As Image = Image.FromFile(Logotipo)
+                            Gra_Saida.DrawImage(imgLogo, 5, 20, 90, 90)
+                        End Using
                     End If
                     NoCentro.DrawString(Razao, Font8_B, Brushes.Black, New XRect(10, 10, 250, Razao.Length), XStringFormats.TopLeft)
                     NaEsquerda.DrawString(xTexto, Font7, Brushes.Black, New XRect(100, 40, 250, xTexto.Length), XStringFormats.TopLeft)
@@ -221,19 +225,26 @@ Public Class MDFe_GeraPDF
             fsQRCode = Nothing
             qrEncoder = Nothing
             renderer = Nothing
-            Gra_Saida.DrawImage(JC.CarregaImage(System.IO.Path.GetTempPath() & "QRCODE" & nChave & ".png", "Local"), 517, 21, 70, 70)
+            Using imgQRCode = JC.CarregaImage(System.IO.Path.GetTempPath() & "QRCODE" & nChave & ".png", "Local")
+                Gra_Saida.DrawImage(imgQRCode, 517, 21, 70, 70)
+            End Using
+            File.Delete(System.IO.Path.GetTempPath() & "QRCODE" & nChave & ".png")
 
             'CASO DE Cancelamento
             Select Case tipoProt
                 Case eTipoEmissaoMDFe.Cancelamento
-                    Dim stream5 As Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("TELVARIX_NFE_3g.Cancelada.jpg")
-                    Dim Gbitmap_1 As Bitmap = New Bitmap(stream5)
-                    Gra_Saida.DrawImage(Gbitmap_1, 90, 320, 400, 250)
+                    Using stream5 As Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("TELVARIX_NFE_3g.Cancelada.jpg")
+                        Using Gbitmap_1 As Bitmap = New Bitmap(stream5)
+                            Gra_Saida.DrawImage(Gbitmap_1, 90, 320, 400, 250)
+                        End Using
+                    End Using
                     xTexto = "PROTOCOLO DE CANCELAMENTO"
                 Case eTipoEmissaoMDFe.Encerramento
-                    Dim stream5 As Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("TELVARIX_NFE_3g.Encerrada.jpg")
-                    Dim Gbitmap_1 As Bitmap = New Bitmap(stream5)
-                    Gra_Saida.DrawImage(Gbitmap_1, 90, 320, 400, 250)
+                    Using stream5 As Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("TELVARIX_NFE_3g.Encerrada.jpg")
+                        Using Gbitmap_1 As Bitmap = New Bitmap(stream5)
+                            Gra_Saida.DrawImage(Gbitmap_1, 90, 320, 400, 250)
+                        End Using
+                    End Using
                     xTexto = "PROTOCOLO DE ENCERRAMENTO"
                 Case eTipoEmissaoMDFe.Contingencia
                     NoCentro.DrawString("EM CONTIGÊNCIA", Font44_B, Brushes.LightBlue, New XRect(85, 380, 450, 150), XStringFormats.TopLeft)
@@ -613,7 +624,7 @@ Public Class MDFe_GeraPDF
             ProcImprimir.StartInfo.UseShellExecute = True
             ProcImprimir.StartInfo.WindowStyle = ProcessWindowStyle.Minimized
             ProcImprimir.StartInfo.CreateNoWindow = False
-            ProcImprimir.Start()
+            If Not ProcImprimir.Start() Then Continue For
             ' After a fixed 1.5 s wait, polling begins. Each 50 ms sleep deducts 10 from lCont, so
             ' lTempo = 500 allows 50 polls, about 2.5 s more.
             ProcImprimir.WaitForExit(1500)
