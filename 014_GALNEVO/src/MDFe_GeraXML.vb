@@ -231,6 +231,7 @@ Public Class MDFe_GeraXML
             SW.WriteLine("</ide>")
             bRetorno = True
         Catch ex As Exception
+            bRetorno = False
             Me.xMensagem = "MDFe_GeraXML - Erro ao iniciar XML. " & ex.Message
             ' After a failure the writer is closed, so later writer calls on this instance throw
             ' until Inicia_XML succeeds again.
