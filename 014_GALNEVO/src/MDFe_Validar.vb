@@ -88,6 +88,7 @@ Public Class MDFe_Validar
 
         'Cria a classe que terá os objetos retorno
         Retorno = New TELVARIX_RETORNOGENERICO
+        cErro = ""
 
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
@@ -113,7 +114,7 @@ Public Class MDFe_Validar
             PastaSchema = Mid(PastaSchema, 1, Len(PastaSchema) - 1)
         End If
         ' When no type was recognized, the file name is empty and the path points at the folder
-        ' itself. File.Exists is then False, which gives cStat 3.
+        ' itself. File.Exists is then False, which gives cStat 3, or 999 after a read error.
         Dim TestarCaminhoSchema As Boolean = File.Exists(PastaSchema & "\" & strNomeArqSchema)
 
         If TestarCaminhoArqXML = True And TestarCaminhoSchema = True Then
@@ -121,7 +122,7 @@ Public Class MDFe_Validar
             Dim txtReader As Xml.XmlTextReader = Nothing         'XML reader
             Dim sConfig As Xml.XmlReaderSettings                 'Configurações de leitura
             Dim xSchemaSet As Xml.Schema.XmlSchemaSet            'Conjunto de Schema
-            Dim rwXML As Xml.XmlReader
+            Dim rwXML As Xml.XmlReader = Nothing
 
             If XMLString.Trim = "" Then
                 srReader = New StreamReader(ArquivoXML_Validar)
@@ -139,11 +140,11 @@ Public Class MDFe_Validar
             xSchemaSet = New Xml.Schema.XmlSchemaSet()
             sConfig.Schemas = xSchemaSet
 
-            xSchemaSet.Add("http://www.portalfiscal.inf.br/mdfe", PastaSchema & "\" & strNomeArqSchema)
-            AddHandler sConfig.ValidationEventHandler, AddressOf reader_ValidationEventHandler
-            rwXML = Xml.XmlReader.Create(txtReader, sConfig)
-
             Try
+                xSchemaSet.Add("http://www.portalfiscal.inf.br/mdfe", PastaSchema & "\" & strNomeArqSchema)
+                AddHandler sConfig.ValidationEventHandler, AddressOf reader_ValidationEventHandler
+                rwXML = Xml.XmlReader.Create(txtReader, sConfig)
+
                 ' Reading to the end is what drives validation. Schema errors go to the handler
                 ' instead of throwing, so only well-formedness errors reach the Catch.
                 Do While rwXML.Read
@@ -154,7 +155,7 @@ Public Class MDFe_Validar
                 Retorno.cStat = "999"
                 'Erro no parse do xml'
             Finally
-                rwXML.Close()
+                If rwXML IsNot Nothing Then rwXML.Close()
                 txtReader.Close()
                 srReader = Nothing
                 txtReader = Nothing
@@ -180,6 +181,9 @@ Public Class MDFe_Validar
             If TestarCaminhoArqXML = False Then
                 Retorno.cStat = 2
                 Retorno.xMotivo = "Arquivo XML não foi encontrado"
+            ElseIf nRetornoTipoArq = 102 Then
+                Retorno.cStat = "999"
+                Retorno.xMotivo = cRetornoTipoArq
             ElseIf TestarCaminhoSchema = False Then
                 Retorno.cStat = 3
                 Retorno.xMotivo = "Arquivo XSD (schema) não foi encontrado"
