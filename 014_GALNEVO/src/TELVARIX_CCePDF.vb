@@ -66,6 +66,7 @@ Public Class TELVARIX_CCePDF
         Dim Quantidade As Integer
         Dim ImprimeCabecalho As Boolean
         Dim NomeImpressora As String
+        Dim TempoImpressao As Integer
 
     End Structure
     Private Structure xCabeca
@@ -120,12 +121,14 @@ Public Class TELVARIX_CCePDF
 
             Config.Quantidade = iQuantVia
             Config.NomeImpressora = sNomeImpressora
+            Config.TempoImpressao = lTempoCadaImpressao
 
             'Carrega o Status
             Doc_Xml.Load(xmlAutorizado)
 
             Lista_Node_Evento = Doc_Xml.GetElementsByTagName("evento")
             dados.Bairro = Bairro
+            dados.Numero = Numero
             dados.Cep = Cep
             dados.Cidade = Cidade
             dados.Complemento = Complemento
@@ -221,9 +224,13 @@ Public Class TELVARIX_CCePDF
                 ' Without the printed issuer text, the logo gets the full 245x70 issuer block.
                 ' Otherwise a 70x60 logo sits at the left, beside the text.
                 If Not dados.ImprimeCabecalho Then
-                    Gra_Saida.DrawImage(Image.FromFile(dados.Logo), 10, 30, 245, 70)
+                    Using imgLogo As Image = Image.FromFile(dados.Logo)
+                        Gra_Saida.DrawImage(imgLogo, 10, 30, 245, 70)
+                    End Using
                 Else
-                    Gra_Saida.DrawImage(Image.FromFile(dados.Logo), 5, 40, 70, 60)
+                    Using imgLogo As Image = Image.FromFile(dados.Logo)
+                        Gra_Saida.DrawImage(imgLogo, 5, 40, 70, 60)
+                    End Using
                 End If
             End If
             Gra_Saida.DrawString("IDENTIFICAÇÃO DO EMITENTE", Font6_B, Brushes.Black, 76, 15)
@@ -348,8 +355,8 @@ Public Class TELVARIX_CCePDF
                 Process.Start(localSave)
             End If
             If Config.ImprimirDireto = True Then
-                ' The print wait is fixed at 300 units here.
-                ImpressaoPDF(localSave, CByte(Config.Quantidade), 300, Config.NomeImpressora)
+                ' The print wait comes from the caller's wait per copy.
+                ImpressaoPDF(localSave, CByte(Config.Quantidade), Config.TempoImpressao, Config.NomeImpressora)
             End If
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Atençao")
