@@ -88,8 +88,8 @@ Imports System.Web.Services.Protocols
 
         Try
 
-            ' Values are written without escaping. Text holding markup characters such as & or <
-            ' makes the file unloadable, and signing then fails.
+            ' The justification is escaped, so markup characters such as & or < in it are written
+            ' as plain text.
             tra.WriteLine("<evento versao=" & Chr(34) & VersaoEvento.Trim & Chr(34) & " xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & ">")
             ' Assinar looks up the single infEvento element and references this Id, so the ID
             ' prefix is part of the signed reference.
@@ -107,7 +107,7 @@ Imports System.Web.Services.Protocols
             tra.WriteLine("<detEvento versao=" & Chr(34) & VersaoEvento & Chr(34) & ">")
             tra.WriteLine("<descEvento>" & "Cancelamento" & "</descEvento>")
             tra.WriteLine("<nProt>" & NumeroProtocoloAutorizacao.Trim & "</nProt>")
-            tra.WriteLine("<xJust>" & Justificativa.Trim & "</xJust>")
+            tra.WriteLine("<xJust>" & System.Security.SecurityElement.Escape(Justificativa.Trim) & "</xJust>")
             tra.WriteLine("</detEvento>")
             tra.WriteLine("</infEvento>")
             tra.WriteLine("</evento>")
@@ -143,10 +143,11 @@ Imports System.Web.Services.Protocols
         TELVARIX_LoteNFe.GerarLoteNfe(PastaArqTemporario & id & "-Eventocan.xml", Util.eLote.LoteCan, PastaArqTemporario, "1.00", PastaArqTemporario, False, 0)
         ' xSalvarLoteEm is read right after GerarLoteNfe, so that call must come first.
         strXMLRetornoEnvio = Util.XmlToString(TELVARIX_LoteNFe.xSalvarLoteEm)
+        Dim CNFE As GALNEVO.recepcaoevento4.NFeRecepcaoEvento4 = Nothing
 
         Try
 
-            Dim CNFE As New GALNEVO.recepcaoevento4.NFeRecepcaoEvento4
+            CNFE = New GALNEVO.recepcaoevento4.NFeRecepcaoEvento4
             If Trim(Proxy.IP) <> "" Then
                 GALNEVO.Proxy.InicializaServicoProxy(CNFE, Proxy)
             End If
@@ -184,7 +185,6 @@ Imports System.Web.Services.Protocols
                 Util.CriarXmlAutorizado(TELVARIX_LoteNFe.xSalvarLoteEm, PastaArqTemporario & id & "-canProt.xml", SalvarAutorizado_XML_Em, id)
             End If
 
-            TELVARIX_Cancelamento = True
         Catch ex As Exception
             TELVARIX_LoteNFe.GerarLoteNfe(PastaArqTemporario & id & "-Eventocan.xml", Util.eLote.LoteCan, PastaArqTemporario, "1.00", PastaArqTemporario, True, 0)
             Retorno.xMotivo = Err.Description
@@ -192,12 +192,15 @@ Imports System.Web.Services.Protocols
             TELVARIX_Cancelamento = False
             Exit Function
         Finally
+            If CNFE IsNot Nothing Then
+                CNFE.Dispose()
+            End If
             XMLRetornoConsulta = Nothing
             assinar = Nothing
             oValidar = Nothing
-            ' Proxy is cleared after every send, so it must be set again before reusing this
+            ' Proxy is emptied after every send, so a proxy must be set again before reusing this
             ' instance.
-            Proxy = Nothing
+            Proxy = New TELVARIX_PROXY
         End Try
 
 
