@@ -78,8 +78,9 @@ Public Class TELVARIX_ConsultaCadastro
         End If
 
 
+        Dim Servico As GALNEVO.cadconsultacadastro4.CadConsultaCadastro4 = Nothing
         Try
-            Dim Servico As GALNEVO.cadconsultacadastro4.CadConsultaCadastro4 = New GALNEVO.cadconsultacadastro4.CadConsultaCadastro4()
+            Servico = New GALNEVO.cadconsultacadastro4.CadConsultaCadastro4()
             ' The state code goes to BuscaURL as decimal text, e.g. 35 becomes "35".
             Servico.Url = URL.BuscaURL(Convert.ToString(CodigoEstado), Ambiente, ContigenciaScan).UrlNfeConsultaCadastro
 
@@ -118,8 +119,12 @@ Public Class TELVARIX_ConsultaCadastro
             Retorno.cStat = "999"
             Retorno.xMotivo = Err.Description
         Finally
+            If Servico IsNot Nothing Then
+                Servico.Dispose()
+                Servico = Nothing
+            End If
             XmlDoc = Nothing
-            Proxy = Nothing
+            Proxy = New TELVARIX_PROXY()
             BubleXML = ""
         End Try
 
