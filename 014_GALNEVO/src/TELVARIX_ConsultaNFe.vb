@@ -57,6 +57,7 @@ Public Class TELVARIX_ConsultaNFe
 
         Dim BubleXML As String = ""
         Dim XmlDoc As XmlElement
+        Dim Servico As GALNEVO.NFeConsultaProtocolo4.NFeConsultaProtocolo4 = Nothing
 
         ' Using & on Ambiente writes the enum's numeric value into tpAmb; the key is inserted as
         ' given.
@@ -68,7 +69,7 @@ Public Class TELVARIX_ConsultaNFe
              "</consSitNFe>"
 
         Try
-            Dim Servico As GALNEVO.NFeConsultaProtocolo4.NFeConsultaProtocolo4 = New GALNEVO.NFeConsultaProtocolo4.NFeConsultaProtocolo4
+            Servico = New GALNEVO.NFeConsultaProtocolo4.NFeConsultaProtocolo4
 
             ' Both models use the same service class; only the URL differs.
             If Modelo = NFeNFCE.NFE Then
@@ -110,6 +111,7 @@ Public Class TELVARIX_ConsultaNFe
             Retorno.cStat = "999"
             Retorno.xMotivo = Err.Description
         Finally
+            If Servico IsNot Nothing Then Servico.Dispose()
             XmlDoc = Nothing
             BubleXML = ""
         End Try
