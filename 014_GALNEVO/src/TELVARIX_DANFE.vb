@@ -166,7 +166,11 @@ Public Class TELVARIX_DANFE
                 End If
                 DadosEmitente.MUNICIPIO = xmlE3.GetElementsByTagName("xMun")(0).InnerText
                 DadosEmitente.UF = xmlE3.GetElementsByTagName("UF")(0).InnerText
-                DadosEmitente.CNPJ = xmlE3.GetElementsByTagName("CNPJ")(0).InnerText
+                If Not xmlE3.GetElementsByTagName("CNPJ")(0) Is Nothing Then
+                    DadosEmitente.CNPJ = xmlE3.GetElementsByTagName("CNPJ")(0).InnerText
+                Else
+                    DadosEmitente.CNPJ = xmlE3.GetElementsByTagName("CPF")(0).InnerText
+                End If
                 If DadosEmitente.CNPJ.Length = 14 Then
                     DadosEmitente.CNPJ = Convert.ToDouble(DadosEmitente.CNPJ).ToString("00\.000\.000\/0000\-00")
                 Else
@@ -504,7 +508,7 @@ Public Class TELVARIX_DANFE
             Next
             nodelistISSQN = Nothing
 
-            Dim nodelistProduto As XmlNodeList = myXML.GetElementsByTagName("det")
+            Dim nodelistProduto As XmlNodeList = xmlE1.GetElementsByTagName("det")
 
             Dim xmlNodeProduto As XmlNode
             For Each xmlNodeProduto In nodelistProduto
@@ -594,7 +598,7 @@ Public Class TELVARIX_DANFE
                                         UmProduto.DOrigem = xmlNodeICMS.ChildNodes.Item(0).ChildNodes(0).InnerText
                                     Case "ICMS10"
                                         UmProduto.DCST = xmlNodeICMS.ChildNodes(0).Item("CST").InnerXml
-                                        UmProduto.DALIQUOTAICMS = xmlNodeICMS.ChildNodes(0).Item("pICMS").InnerXml
+                                        UmProduto.DALIQUOTAICMS = xmlNodeICMS.ChildNodes(0).Item("pICMS").InnerXml.Replace(".", ",")
                                         UmProduto.DVALORICMS = xmlNodeICMS.ChildNodes(0).Item("vICMS").InnerXml.Replace(".", ",")
                                         UmProduto.DBCALC_ICMS = xmlNodeICMS.ChildNodes(0).Item("vBC").InnerXml.Replace(".", ",")
                                         UmProduto.DOrigem = xmlNodeICMS.ChildNodes(0).Item("orig").InnerXml.Replace(".", ",")
@@ -636,15 +640,15 @@ Public Class TELVARIX_DANFE
                                         ' pICMS, vICMS and vBC are optional in this group, and
                                         ' each is taken only when present.
                                         If Not xmlNodeICMS.ChildNodes(0).Item("pICMS") Is Nothing Then
-                                            UmProduto.DALIQUOTAICMS = xmlNodeICMS.ChildNodes.Item(0).ChildNodes(4).InnerText.Replace(".", ",")
+                                            UmProduto.DALIQUOTAICMS = xmlNodeICMS.ChildNodes(0).Item("pICMS").InnerText.Replace(".", ",")
                                         End If
 
                                         If Not xmlNodeICMS.ChildNodes(0).Item("vICMS") Is Nothing Then
-                                            UmProduto.DVALORICMS = xmlNodeICMS.ChildNodes.Item(0).ChildNodes(5).InnerText.Replace(".", ",")
+                                            UmProduto.DVALORICMS = xmlNodeICMS.ChildNodes(0).Item("vICMS").InnerText.Replace(".", ",")
                                         End If
 
                                         If Not xmlNodeICMS.ChildNodes(0).Item("vBC") Is Nothing Then
-                                            UmProduto.DBCALC_ICMS = xmlNodeICMS.ChildNodes.Item(0).ChildNodes(3).InnerText.Replace(".", ",")
+                                            UmProduto.DBCALC_ICMS = xmlNodeICMS.ChildNodes(0).Item("vBC").InnerText.Replace(".", ",")
                                         End If
 
                                     ' Groups not listed above, including those carrying CSOSN
@@ -662,7 +666,7 @@ Public Class TELVARIX_DANFE
                                         End If
 
                                         If Not xmlNodeICMS.ChildNodes(0).Item("pICMS") Is Nothing Then
-                                            UmProduto.DALIQUOTAICMS = xmlNodeICMS.ChildNodes(0).Item("pICMS").InnerXml
+                                            UmProduto.DALIQUOTAICMS = xmlNodeICMS.ChildNodes(0).Item("pICMS").InnerXml.Replace(".", ",")
                                         Else
                                             UmProduto.DALIQUOTAICMS = "0.00"
 
@@ -733,8 +737,9 @@ Public Class TELVARIX_DANFE
                 DanfePDF.AddProdutosDanfe.Add(UmProduto)
 
             Next
-            ' Cleared per note so a file without infProt prints no protocol. With several infProt
-            ' elements the last one wins. The text is nProt and dhRecbto joined by a space.
+            ' Cleared per note so a file without infProt prints no protocol. Only infProt elements
+            ' whose chNFe is this note's key are used, and among those the last one wins. The text
+            ' is nProt and dhRecbto joined by a space.
             DanfePDF.ProtocoloAutorizacao = ""
             nodelistProduto = Nothing
 
@@ -744,6 +749,7 @@ Public Class TELVARIX_DANFE
             For Each xmlNodeProtocolo In nodelistProtocolo
                 Dim Prot As String = ""
                 Dim xmlProto As XmlElement = CType(xmlNodeProtocolo, XmlElement)
+                If xmlProto.Item("chNFe") IsNot Nothing AndAlso xmlProto.Item("chNFe").InnerText <> Mid$(xmlE1.Attributes("Id").InnerText, 4, 255) Then Continue For
                 If Not xmlProto.Item("nProt") Is Nothing Then
                     Prot = xmlProto.GetElementsByTagName("nProt")(0).InnerText
                 End If
@@ -757,7 +763,7 @@ Public Class TELVARIX_DANFE
 
             InfoCOMPLEMENTAR.LINHA1 = ""
             InfoCOMPLEMENTAR.LINHA7 = ""
-            Dim nodelistCOMPLEMENTAR As XmlNodeList = myXML.GetElementsByTagName("infAdic")
+            Dim nodelistCOMPLEMENTAR As XmlNodeList = xmlE1.GetElementsByTagName("infAdic")
 
             Dim xmlNodeCOMPLEMENTAR As XmlNode
             For Each xmlNodeCOMPLEMENTAR In nodelistCOMPLEMENTAR
@@ -774,7 +780,7 @@ Public Class TELVARIX_DANFE
             Next
             nodelistCOMPLEMENTAR = Nothing
 
-            Dim nodelistSecao As XmlNodeList = myXML.GetElementsByTagName("dup")
+            Dim nodelistSecao As XmlNodeList = xmlE1.GetElementsByTagName("dup")
             Dim xmlNodeSecao As XmlNode
             For Each xmlNodeSecao In nodelistSecao
 
@@ -799,7 +805,7 @@ Public Class TELVARIX_DANFE
             Next
             nodelistSecao = Nothing
 
-            Dim nodelistObs As XmlNodeList = myXML.GetElementsByTagName("obsCont")
+            Dim nodelistObs As XmlNodeList = xmlE1.GetElementsByTagName("obsCont")
             ' Starts at 2 because LINHA1 holds infCpl and LINHA7 holds infAdFisco. The first five
             ' obsCont entries fill LINHA2 to LINHA6, and later ones are ignored. Each line is
             ' xCampo with double quotes removed, then =, then xTexto; the xCampo attribute is
