@@ -525,9 +525,9 @@ Public Class TELVARIX_DANFE_2
             Next
             sTotalIssqn = Nothing
 
-            ' Items, protocol, notes, instalments and observations are taken from the whole
-            ' document, not only from the current infNFe.
-            Dim det As XmlNodeList = arquivoXML.GetElementsByTagName("det")
+            ' Items, notes, instalments and observations are taken from the current infNFe; the
+            ' protocol is taken from the whole document and matched to this note by key.
+            Dim det As XmlNodeList = _element.GetElementsByTagName("det")
             For Each Node1 As XmlNode In det
                 Dim element6 As Xml.XmlElement = Node1
 
@@ -625,7 +625,7 @@ Public Class TELVARIX_DANFE_2
                                         ' This group is read by element name, so its child order
                                         ' does not matter, but all five children are required.
                                         _oProduto.DCST = node9.ChildNodes(0)("CST").InnerXml
-                                        _oProduto.DALIQUOTAICMS = node9.ChildNodes(0)("pICMS").InnerXml
+                                        _oProduto.DALIQUOTAICMS = node9.ChildNodes(0)("pICMS").InnerXml.Replace(".", ",")
                                         _oProduto.DVALORICMS = node9.ChildNodes(0)("vICMS").InnerXml.Replace(".", ",")
                                         _oProduto.DBCALC_ICMS = node9.ChildNodes(0)("vBC").InnerXml.Replace(".", ",")
                                         _oProduto.DOrigem = node9.ChildNodes(0)("orig").InnerXml.Replace(".", ",")
@@ -753,7 +753,8 @@ Public Class TELVARIX_DANFE_2
 
             'Dados protocolo de autorizacao
             oNota.ProtocoloAutorizacao = ""
-            ' The protocol starts empty. With several infProt elements the last one wins.
+            ' The protocol starts empty. Only infProt elements whose chNFe matches this note's key
+            ' are used, and among those the last one wins.
             det = Nothing
 
             Dim infProt As XmlNodeList = arquivoXML.GetElementsByTagName("infProt")
@@ -761,6 +762,7 @@ Public Class TELVARIX_DANFE_2
                 Dim sProtocolo As String = ""
 
                 Dim element15 As Xml.XmlElement = node
+                If element15("chNFe") IsNot Nothing AndAlso element15("chNFe").InnerText <> Mid(_element.Attributes("Id").InnerText, 4, 255) Then Continue For
 
                 If element15("nProt") IsNot Nothing Then
                     sProtocolo = element15.GetElementsByTagName("nProt")(0).InnerText
@@ -782,7 +784,7 @@ Public Class TELVARIX_DANFE_2
             ' infCpl fills LINHA1 and infAdFisco fills LINHA7. Both start empty.
             _oInformacao.LINHA7 = ""
 
-            Dim infAdic As XmlNodeList = arquivoXML.GetElementsByTagName("infAdic")
+            Dim infAdic As XmlNodeList = _element.GetElementsByTagName("infAdic")
             For Each node As XmlNode In infAdic
                 Dim element16 As Xml.XmlElement = node
 
@@ -798,7 +800,7 @@ Public Class TELVARIX_DANFE_2
             infAdic = Nothing
 
             'Cobrança e Duplicatas
-            Dim duplicDesc As XmlNodeList = arquivoXML.GetElementsByTagName("dup")
+            Dim duplicDesc As XmlNodeList = _element.GetElementsByTagName("dup")
 
             ' Only dup elements with dVenc are listed; vDup is then required and kept with its dot
             ' decimal.
@@ -826,7 +828,7 @@ Public Class TELVARIX_DANFE_2
             Next
             duplicDesc = Nothing
 
-            Dim xObs As XmlNodeList = arquivoXML.GetElementsByTagName("obsCont")
+            Dim xObs As XmlNodeList = _element.GetElementsByTagName("obsCont")
             ' Starts at 2 so the first obsCont lands on LINHA2. Only the first five reach
             ' LINHA2–LINHA6 and later ones are ignored. Being a Byte, the counter overflows on the
             ' 254th obsCont when overflow checks are on.
