@@ -240,6 +240,7 @@ Public Class TELVARIX_DIVERSOS
             If Dir(urlImage) <> "" Then
                 ImageCarrega = Image.FromFile(urlImage)
                 bp = New Bitmap(ImageCarrega)
+                ImageCarrega.Dispose()
                 Return bp
             Else
                 Return Nothing
