@@ -234,30 +234,36 @@ Public Class TELVARIX_EnviaEmail
         objEmail.BodyEncoding = System.Text.Encoding.GetEncoding("ISO-8859-1")
 
         '-----carrega anexos-----
-        If System.IO.File.Exists(Anexo1) Then
-            anexoAux = New Attachment(Anexo1)
-            objEmail.Attachments.Add(anexoAux)
-        End If
+        Try
+            If System.IO.File.Exists(Anexo1) Then
+                anexoAux = New Attachment(Anexo1)
+                objEmail.Attachments.Add(anexoAux)
+            End If
 
-        If System.IO.File.Exists(Anexo2) Then
-            anexoAux = New Attachment(Anexo2)
-            objEmail.Attachments.Add(anexoAux)
-        End If
+            If System.IO.File.Exists(Anexo2) Then
+                anexoAux = New Attachment(Anexo2)
+                objEmail.Attachments.Add(anexoAux)
+            End If
 
-        If System.IO.File.Exists(Anexo3) Then
-            anexoAux = New Attachment(Anexo3)
-            objEmail.Attachments.Add(anexoAux)
-        End If
+            If System.IO.File.Exists(Anexo3) Then
+                anexoAux = New Attachment(Anexo3)
+                objEmail.Attachments.Add(anexoAux)
+            End If
 
-        '-----carrega objeto SmtpClient-----
-        objSmtp = New SmtpClient
-        objSmtp.Timeout = Timeout
-        objSmtp.Host = SMTP
-        ' CInt throws on a non-numeric port. This is also outside the Try.
-        objSmtp.Port = CInt(Porta)
-        objSmtp.UseDefaultCredentials = False
-        objSmtp.Credentials = New System.Net.NetworkCredential(UserName, PasswUserName, DOMINIO)
-        objSmtp.EnableSsl = ServidorSSL
+            '-----carrega objeto SmtpClient-----
+            objSmtp = New SmtpClient
+            objSmtp.Timeout = Timeout
+            objSmtp.Host = SMTP
+            ' CInt throws on a non-numeric port, and the exception still reaches the caller.
+            objSmtp.Port = CInt(Porta)
+            objSmtp.UseDefaultCredentials = False
+            objSmtp.Credentials = New System.Net.NetworkCredential(UserName, PasswUserName, DOMINIO)
+            objSmtp.EnableSsl = ServidorSSL
+        Catch
+            If objSmtp IsNot Nothing Then objSmtp.Dispose()
+            objEmail.Dispose()
+            Throw
+        End Try
 
         ' Only errors from Send are caught. Their message goes to RetornoProcesso and the result
         ' stays False.
@@ -272,6 +278,7 @@ Public Class TELVARIX_EnviaEmail
             ' files.
             objEmail.Dispose()
             objEmail = Nothing
+            objSmtp.Dispose()
             objSmtp = Nothing
             anexoAux = Nothing
         End Try
