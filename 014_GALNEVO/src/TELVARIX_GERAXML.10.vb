@@ -97,9 +97,9 @@ Partial Public Class TELVARIX_GERAXML
 
             If Trim(nDI) <> "" Then SW.WriteLine("<nDI>" & nDI.Trim & "</nDI>")
             ' Dates go through FormataCampo in Data mode, while the other fields are written
-            ' trimmed as given.
+            ' trimmed; the place and exporter texts have XML special characters escaped.
             If Trim(dDI) <> "" Then SW.WriteLine("<dDI>" & FormataCampo(dDI, FormatarEM.Data, "") & "</dDI>")
-            If Trim(xLocDesemb) <> "" Then SW.WriteLine("<xLocDesemb>" & xLocDesemb.Trim & "</xLocDesemb>")
+            If Trim(xLocDesemb) <> "" Then SW.WriteLine("<xLocDesemb>" & SecurityElement.Escape(xLocDesemb.Trim) & "</xLocDesemb>")
             If Trim(UFDesemb) <> "" Then SW.WriteLine("<UFDesemb>" & UFDesemb.Trim & "</UFDesemb>")
             If Trim(dDesemb) <> "" Then SW.WriteLine("<dDesemb>" & FormataCampo(dDesemb, FormatarEM.Data, "") & "</dDesemb>")
             If Trim(tpViaTransp) <> "" Then SW.WriteLine("<tpViaTransp>" & tpViaTransp.Trim & "</tpViaTransp>")
@@ -107,7 +107,7 @@ Partial Public Class TELVARIX_GERAXML
             If Trim(tpIntermedio) <> "" Then SW.WriteLine("<tpIntermedio>" & tpIntermedio.Trim & "</tpIntermedio>")
             If Trim(CNPJ) <> "" Then SW.WriteLine("<CNPJ>" & CNPJ.Trim & "</CNPJ>")
             If Trim(UFTerceiro) <> "" Then SW.WriteLine("<UFTerceiro>" & UFTerceiro.Trim & "</UFTerceiro>")
-            If Trim(cExportador) <> "" Then SW.WriteLine("<cExportador>" & cExportador.Trim & "</cExportador>")
+            If Trim(cExportador) <> "" Then SW.WriteLine("<cExportador>" & SecurityElement.Escape(cExportador.Trim) & "</cExportador>")
 
             ' The adi block exists only when nAdicao is filled. Otherwise nSeqAdic, cFabricante,
             ' vDescDI, nDraw and detExport are dropped even if set.
