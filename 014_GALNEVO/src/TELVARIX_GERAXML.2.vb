@@ -324,6 +324,7 @@ Partial Public Class TELVARIX_GERAXML
             MsgBox(Ex.Message, vbCritical, sTitulo)
             ' Closing the stream here leaves the partly written file on disk.
             If SW IsNot Nothing Then SW.Close()
+            blnRet = False
         End Try
 
         Return blnRet
