@@ -228,7 +228,7 @@ Partial Public Class TELVARIX_GERAXML
             End If
 
             ' Teste os Campos que não podem ser nulos
-            CNPJCPF = CStr(TiraAcentos(CNPJCPF))
+            CNPJCPF = Trim(CStr(TiraPonto(TiraAcentos(CNPJCPF))))
 
 
             ' The value is cut to 20 characters before the 5-character minimum is checked, so
