@@ -74,7 +74,7 @@ Partial Public Class TELVARIX_GERAXML
             SW.WriteLine("<xLgr>" & Logradouro & "</xLgr>")
             SW.WriteLine("<nro>" & numero & "</nro>")
             ' xCpl is optional and is left out when Complemento is empty.
-            If Complemento <> "" Then
+            If Trim(Complemento) <> "" Then
                 SW.WriteLine("<xCpl>" & Complemento & "</xCpl>")
             End If
             SW.WriteLine("<xBairro>" & Bairro & "</xBairro>")
@@ -141,7 +141,11 @@ Partial Public Class TELVARIX_GERAXML
             End If
             '
             SW.WriteLine("<entrega>")
-            SW.WriteLine("<CNPJ>" & CNPJCPF & "</CNPJ>")
+            If Len(Trim(CNPJCPF)) = 11 Then
+                SW.WriteLine("<CPF>" & Trim(CNPJCPF) & "</CPF>")
+            Else
+                SW.WriteLine("<CNPJ>" & CNPJCPF & "</CNPJ>")
+            End If
             ' Mid caps the text at the same lengths already passed to FormataCampo.
             SW.WriteLine("<xLgr>" & Mid(Logradouro, 1, 120) & "</xLgr>")
             SW.WriteLine("<nro>" & Mid(numero, 1, 60) & "</nro>")
