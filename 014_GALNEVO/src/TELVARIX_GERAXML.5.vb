@@ -250,13 +250,13 @@ Partial Public Class TELVARIX_GERAXML
                 If Combust.qBCProd.Trim <> "" And Combust.vAliqProd.Trim <> "" And Combust.vCIDE.Trim <> "" Then
                     SW.WriteLine("<CIDE>")
                     If Combust.qBCProd.Trim <> "" Then
-                        SW.WriteLine("<CqBCProd>" & Combust.qBCProd & "</CqBCProd>")
+                        SW.WriteLine("<qBCProd>" & Combust.qBCProd & "</qBCProd>")
                     End If
                     If Combust.vAliqProd.Trim <> "" Then
-                        SW.WriteLine("<CvAliqProd>" & Combust.vAliqProd & "</CvAliqProd>")
+                        SW.WriteLine("<vAliqProd>" & Combust.vAliqProd & "</vAliqProd>")
                     End If
                     If Combust.vCIDE.Trim <> "" Then
-                        SW.WriteLine("<CvCIDE>" & Combust.vCIDE & "</CvCIDE>")
+                        SW.WriteLine("<vCIDE>" & Combust.vCIDE & "</vCIDE>")
                     End If
                     SW.WriteLine("</CIDE>")
                 End If
