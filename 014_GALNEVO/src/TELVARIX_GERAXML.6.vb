@@ -448,7 +448,7 @@ Partial Public Class TELVARIX_GERAXML
                 SW.WriteLine("<CST>" & CST & "</CST>")
                 If Trim(modBCST + "") <> "" Then SW.WriteLine("<modBCST>" & modBCST & "</modBCST>")
                 If CDbl(pMVAST) > 0.0 Then SW.WriteLine("<pMVAST>" & pMVAST & "</pMVAST>")
-                If CDbl(pRedBC) > 0.0 Then SW.WriteLine("<pRedBC>" & pRedBC & "</pRedBC>")
+                If CDbl(pRedBCST) > 0.0 Then SW.WriteLine("<pRedBCST>" & pRedBCST & "</pRedBCST>")
                 SW.WriteLine("<vBCST>" & vBCST & "</vBCST>")
                 SW.WriteLine("<pICMSST>" & pICMSST & "</pICMSST>")
                 SW.WriteLine("<vICMSST>" & vICMSST & "</vICMSST>")
