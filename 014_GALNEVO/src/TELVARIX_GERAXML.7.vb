@@ -209,7 +209,14 @@ Partial Public Class TELVARIX_GERAXML
                 vPIS = ""
             End If
 
-            ' vAliqProd is not reformatted in this method. It is written exactly as received.
+            ' vAliqProd is reformatted with four decimals, as in the COFINS method.
+            If Trim(vAliqProd) <> "" Then
+                vAliqProd = CDbl(vAliqProd).ToString("###,###,##0.0000")
+                vAliqProd = TELVARIX_DIVERSOS.FormataCampo(vAliqProd, TELVARIX_DIVERSOS.FormatarEM.Valor, 15, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia)
+            Else
+                vAliqProd = ""
+            End If
+
             If Trim(qBCProd) <> "" Then
                 qBCProd = CDbl(qBCProd).ToString("###,###,##0.0000")
                 qBCProd = TELVARIX_DIVERSOS.FormataCampo(qBCProd, TELVARIX_DIVERSOS.FormatarEM.Valor, 16, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia)
