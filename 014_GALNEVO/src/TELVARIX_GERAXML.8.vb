@@ -396,6 +396,7 @@ Partial Public Class TELVARIX_GERAXML
                 ' More than 11 characters is written as CNPJ, otherwise CPF, e.g. a 14-digit
                 ' number gives <CNPJ> and an 11-digit one <CPF>. Nothing is written when the field
                 ' is blank.
+                CNPJCPF = Trim(CNPJCPF)
                 If Len(CNPJCPF) > 11 Then
                     If CNPJCPF.Trim <> "" Then SW.WriteLine("<CNPJ>" + CNPJCPF + "</CNPJ>")
                 Else
@@ -443,7 +444,7 @@ Partial Public Class TELVARIX_GERAXML
 
             'MNT 39135 - Alterado De para formatar o valor das tags
             'Quantidade de volumes transportados
-            If qVolumes <> "" Then
+            If Trim(qVolumes) <> "" Then
                 ' Round-trips through Double, so the written text is the number as VB converts it
                 ' back to a string, e.g. 005 becomes 5. A non-numeric value throws.
                 qVolumes = CDbl(qVolumes)
@@ -452,19 +453,19 @@ Partial Public Class TELVARIX_GERAXML
 
 
             'Especie dos volumes transportados	
-            If Especie <> "" Then SW.WriteLine("<esp>" + TELVARIX_DIVERSOS.TiraAcentos(Especie) + "</esp>")
+            If Trim(Especie) <> "" Then SW.WriteLine("<esp>" + TELVARIX_DIVERSOS.TiraAcentos(Especie) + "</esp>")
 
 
             'Marca dos volumes transportados	
-            If Marca <> "" Then SW.WriteLine("<marca>" + TELVARIX_DIVERSOS.TiraAcentos(Marca) + "</marca>")
+            If Trim(Marca) <> "" Then SW.WriteLine("<marca>" + TELVARIX_DIVERSOS.TiraAcentos(Marca) + "</marca>")
 
 
             'Numeracao dos volumes transportados		
-            If nVolume <> "" Then SW.WriteLine("<nVol>" + nVolume + "</nVol>")
+            If Trim(nVolume) <> "" Then SW.WriteLine("<nVol>" + nVolume + "</nVol>")
 
             'MNT 39135 - Alterado De para formatar o valor das tags
             'Peso liquido(em quilogramas) dos volumes transportados
-            If PesoLiquido <> "" Then
+            If Trim(PesoLiquido) <> "" Then
                 ' Weights use three decimals and width 12, unlike the two decimals and width 15
                 ' for money, e.g. 1234.5 gives 1,234.500 under a culture with comma grouping.
                 PesoLiquido = CDbl(PesoLiquido).ToString("###,###,##0.000")
@@ -472,7 +473,7 @@ Partial Public Class TELVARIX_GERAXML
                 SW.WriteLine("<pesoL>" + PesoLiquido + "</pesoL>")
             End If
             'Peso bruto(em quilogramas) dos volumes transportados
-            If PesoBruto <> "" Then
+            If Trim(PesoBruto) <> "" Then
                 PesoBruto = CDbl(PesoBruto).ToString("###,###,##0.000")
                 PesoBruto = TELVARIX_DIVERSOS.FormataCampo(PesoBruto, TELVARIX_DIVERSOS.FormatarEM.Valor, 12, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia)
                 SW.WriteLine("<pesoB>" + PesoBruto + "</pesoB>")
