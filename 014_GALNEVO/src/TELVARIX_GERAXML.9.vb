@@ -212,7 +212,7 @@ Partial Public Class TELVARIX_GERAXML
 			End If
 			If Trim(xPed) <> "" Then
 				xPed = TiraAcentos(xPed)
-				xNEmp = FormataCampo(xNEmp, FormatarEM.Texto, 17, eTZD.TZD_Brasilia)
+				xPed = FormataCampo(xPed, FormatarEM.Texto, 60, eTZD.TZD_Brasilia)
 			Else
 				' Blank order and contract values are still written as empty xPed and xCont
 				' elements.
