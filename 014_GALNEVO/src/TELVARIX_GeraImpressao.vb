@@ -9,6 +9,7 @@ Imports GALNEVO.TELVARIX_DIVERSOS
 Public Class TELVARIX_GeraImpressao
 
     Public _Retorno As TELVARIX_RETORNOGENERICO
+    Private _ChaveNFe As String = ""
 
     Public Sub New()
     End Sub
@@ -45,6 +46,7 @@ Public Class TELVARIX_GeraImpressao
         End If
 
         Dim strProt As String
+        _ChaveNFe = objNFe.ChaveNFe
 
         ' Inline protocol XML takes precedence over the protocol file. A load error here is not
         ' caught.
@@ -64,6 +66,10 @@ Public Class TELVARIX_GeraImpressao
             ' reported as 999.
             Dim no As XmlNode = nfe(0)
             Dim xml = no.OuterXml
+
+            If Trim(strProt) = "" Then
+                Throw New Exception("Protocolo da NFe não encontrado no retorno.")
+            End If
 
             Dim strXML As String = "<?xml version=""1.0"" encoding=""utf-8"" ?><nfeProc xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""4.00"">" + xml + strProt + "</nfeProc>"
 
@@ -116,9 +122,12 @@ Public Class TELVARIX_GeraImpressao
 
             For Each Prot As XmlNode In Prots
                 Dim ProtElement As XmlElement = CType(Prot, XmlElement)
-                ' If several protNFe elements exist, the last one wins. If none is found, an empty
-                ' string is returned.
-                xProt = ProtElement.OuterXml
+                ' Only a protNFe whose chNFe matches the invoice key is taken. If none is found, an
+                ' empty string is returned.
+                Dim Chaves As XmlNodeList = ProtElement.GetElementsByTagName("chNFe")
+                If String.IsNullOrEmpty(_ChaveNFe) OrElse (Chaves.Count > 0 AndAlso Chaves(0).InnerText.Trim() <> "" AndAlso _ChaveNFe.Trim().EndsWith(Chaves(0).InnerText.Trim())) Then
+                    xProt = ProtElement.OuterXml
+                End If
             Next
         Next
 
