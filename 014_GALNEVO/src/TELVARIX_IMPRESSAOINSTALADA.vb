@@ -122,6 +122,10 @@ Public Class TELVARIX_IMPRESSAOINSTALADA
         stringDummy.LineAlignment = StringAlignment.Center
         Printer.Graphics.DrawString(sTexto, fontLabel, Pincel, PosX, PosY)
         PosY += Printer.Graphics.MeasureString(sTexto, fontLabel).Height
+        fontLabel.Dispose()
+        Format.Dispose()
+        brushLabel.Dispose()
+        stringDummy.Dispose()
     End Sub
 
     ''' <summary>
@@ -391,6 +395,7 @@ Public Class TELVARIX_IMPRESSAOINSTALADA
         SR = File.OpenText(CaminhaExml)
         vXMLString = SR.ReadToEnd
         SR.Close()
+        If doc Is Nothing Then doc = New XmlDocument
         doc.PreserveWhitespace = False
         doc.LoadXml(vXMLString)
 
@@ -428,7 +433,7 @@ Public Class TELVARIX_IMPRESSAOINSTALADA
         Dim nChaCanc As String = ""
 
         ' Any exception from here on, such as a missing child element or an unparsable date, stops
-        ' drawing with no error reported. Whatever was drawn before that point is still printed.
+        ' drawing and is passed on to the caller of Impressao.
         Try
 
             sTexto = ""
@@ -643,9 +648,9 @@ Public Class TELVARIX_IMPRESSAOINSTALADA
                     If CDbl(element.GetElementsByTagName("vDesc")(0).InnerText) > 0 Then
                         ' PadRight(30 + (20 - length)) pads the label to 50 minus its own length:
                         ' "Subtotal" becomes 42 characters and "Total" becomes 45.
-                        sTexto = "Subtotal".PadRight(30 + (20 - "Subtotal".Length)) & element.GetElementsByTagName("vProd")(0).InnerText.PadLeft(35)
+                        sTexto = "Subtotal".PadRight(30 + (20 - "Subtotal".Length)) & element.GetElementsByTagName("vProd")(0).InnerText.PadLeft(20)
                         Escreve(sTexto, 2, , 8)
-                        sTexto = "Desconto".PadRight(30 + (20 - "Desconto".Length)) & element.GetElementsByTagName("vDesc")(0).InnerText.PadLeft(35)
+                        sTexto = "Desconto".PadRight(30 + (20 - "Desconto".Length)) & element.GetElementsByTagName("vDesc")(0).InnerText.PadLeft(20)
                         Escreve(sTexto, 2, , 8)
                         sTexto = "Total".PadRight(30 + (20 - "Total".Length)) & element.GetElementsByTagName("vNF")(0).InnerText
                         Escreve(sTexto, 2, , 8)
@@ -821,6 +826,7 @@ Public Class TELVARIX_IMPRESSAOINSTALADA
             ' The QR code is drawn 21 mm from the left edge and 11 mm below the current line, 35
             ' mm square. PosY is not moved past the image.
             Printer.Graphics.DrawImage(_Image, 21, Int(PosY + 11), 35, 35)
+            _Image.Dispose()
 
             Dim vProtocoloAutorizacao As String = ""
 
@@ -870,7 +876,7 @@ Public Class TELVARIX_IMPRESSAOINSTALADA
             SR.Close()
 
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
