@@ -114,7 +114,7 @@ Public Class TELVARIX_Inutiliza
         sArquivoXML &= "<serie>" & Convert.ToInt16(nfeSerie.Trim) & "</serie>"
         sArquivoXML &= "<nNFIni>" & nfeNumeroInicial & "</nNFIni>"
         sArquivoXML &= "<nNFFin>" & nfeNumeroFinal & "</nNFFin>"
-        sArquivoXML &= "<xJust>" & nfeJustificativa.Trim & "</xJust>"
+        sArquivoXML &= "<xJust>" & System.Security.SecurityElement.Escape(nfeJustificativa.Trim) & "</xJust>"
         sArquivoXML &= "</infInut></inutNFe>"
 
         Dim XML As String
