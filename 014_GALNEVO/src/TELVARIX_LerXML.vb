@@ -172,13 +172,13 @@ Public Class TELVARIX_LerXML
                 Else
                     CNPJ = ""
                 End If
-                ' Unlike the other dest fields, IE has no Else branch, so it is not cleared when
-                ' the tag is absent.
+                ' Like the other dest fields, IE is cleared when the tag is absent.
                 If elemTst("IE") IsNot Nothing Then
                     IE = elemTst.GetElementsByTagName("IE")(0).InnerText
-
+                Else
+                    IE = ""
                 End If
-                If elemTst("UF") IsNot Nothing Then
+                If elemTst.GetElementsByTagName("UF").Count > 0 Then
                     EstadoCliente = elemTst.GetElementsByTagName("UF")(0).InnerText
                 Else
                     EstadoCliente = ""
@@ -196,12 +196,11 @@ Public Class TELVARIX_LerXML
     End Sub
 
     ''' <summary>
-    ''' ASCIIEncoding turns every non-ASCII character, such as accented letters, into "?" before the
-    ''' stream is built.
+    ''' UTF8Encoding keeps every character, such as accented letters, when the stream is built.
     ''' </summary>
     Public Shared Function StringXmlToStream(strXml As String) As MemoryStream
         Dim bytesXml As Byte() = New Byte(strXml.Length - 1) {}
-        Dim encoding As New System.Text.ASCIIEncoding()
+        Dim encoding As New System.Text.UTF8Encoding()
         bytesXml = encoding.GetBytes(strXml)
         Dim memoryStream As New MemoryStream(bytesXml)
         memoryStream.Seek(0, SeekOrigin.Begin)
