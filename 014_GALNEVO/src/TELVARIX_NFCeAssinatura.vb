@@ -144,9 +144,9 @@ Public Class TELVARIX_NFCeAssinatura
                     If Not eDestinatario.Item("CNPJ") Is Nothing Then
                         If Trim(eDestinatario.GetElementsByTagName("CNPJ")(0).InnerText) <> "" Then
                             If eDestinatario.GetElementsByTagName("CNPJ")(0).InnerText.Length = 14 Then
-                                cpfDest = Convert.ToDouble(eDestinatario.GetElementsByTagName("CNPJ")(0).InnerText)
+                                cpfDest = eDestinatario.GetElementsByTagName("CNPJ")(0).InnerText
                             Else
-                                cpfDest = Convert.ToDouble(eDestinatario.GetElementsByTagName("CNPJ")(0).InnerText)
+                                cpfDest = eDestinatario.GetElementsByTagName("CNPJ")(0).InnerText
                             End If
                         End If
                     Else
@@ -206,7 +206,7 @@ Public Class TELVARIX_NFCeAssinatura
                 Else
                     dataEmi = Util.StringToHex(XDOC.GetElementsByTagName("dhEmi")(0).InnerText)
                     'Data sem o URL
-                    data = "chNFe=" & chNFeCupom.Trim() + "&nVersao=" & VersaoQrCode.Replace(".", "") & "00" + "&tpAmb=" + XDOC.GetElementsByTagName("tpAmb")(0).InnerText
+                    data = "chNFe=" & chNFeCupom.Trim() + "&nVersao=" & VersaoQrCode.Replace(".00", "") & "00" + "&tpAmb=" + XDOC.GetElementsByTagName("tpAmb")(0).InnerText
                     If cpfDest.Trim() <> "" Then data = data & "&cDest=" & cpfDest.Trim()
                     data = data + "&dhEmi=" & dataEmi
                     data = data + "&vNF=" & totalNota
