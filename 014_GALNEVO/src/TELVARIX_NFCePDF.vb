@@ -60,7 +60,11 @@ Public Class TELVARIX_NFCePDF
         page.Width = 220
 
         ' Carrega logotipo
-        If Not Logotipo = "" Then Gra_Saida.DrawImage(Image.FromFile(Logotipo), 6, xlinha, 50, 50)
+        If Not Logotipo = "" Then
+            Using ImgLogo As Image = Image.FromFile(Logotipo)
+                Gra_Saida.DrawImage(ImgLogo, 6, xlinha, 50, 50)
+            End Using
+        End If
 
         NoCentro = New PdfSharp.Drawing.Layout.XTextFormatter(Gra_Saida)
         NoCentro.Alignment = PdfSharp.Drawing.Layout.XParagraphAlignment.Center
@@ -216,11 +220,14 @@ Public Class TELVARIX_NFCePDF
             Gra_Saida.DrawLine(pen, 6, xlinha, 210, xlinha)
 
             Listanode = element.GetElementsByTagName("ICMSTot")
-            ' xConta is reused here as a space threshold for the totals block, 30 minus the number
-            ' of tPag elements; with two payments the block must have 28 points left or a new page
+            ' xConta is reused here as a space threshold for the totals block, 48 plus 10 per
+            ' tPag element; with two payments the block must have 68 points left or a new page
             ' starts.
-            xConta = 30 - element.GetElementsByTagName("tPag").Count
-            If CInt(page.Height) - xlinha < xConta Then NovaPagina()
+            xConta = 48 + 10 * element.GetElementsByTagName("tPag").Count
+            If CInt(page.Height) - xlinha < xConta Then
+                NovaPagina()
+                xlinha = 0
+            End If
             xlinha += 2 'xlinha do ICMTOT
             For Each node1 As XmlNode In Listanode
                 cNode = node1
@@ -247,9 +254,9 @@ Public Class TELVARIX_NFCePDF
                 NaEsquerda.DrawString(FormaPgto(cNode.GetElementsByTagName("tPag")(0).InnerText), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
                 NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vPag")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
             Next
-            ' The access-key lines, QR code and protocol need about 130 points; with less room
+            ' The access-key lines, QR code and protocol need about 205 points; with less room
             ' left they start on a new page.
-            If CInt(page.Height) - xlinha < 130 Then NovaPagina()
+            If CInt(page.Height) - xlinha < 205 Then NovaPagina()
 
             Dim Url As String = ""
 
@@ -357,7 +364,7 @@ Public Class TELVARIX_NFCePDF
             xlinha += 12
             NaEsquerda.DrawString("Lei federal 12.741/12", Font8, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 210, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
             xlinha += 10
-            NaEsquerda.DrawString(Msg, Font8, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 210, Msg.Length), PdfSharp.Drawing.XStringFormats.TopLeft)
+            NaEsquerda.DrawString(Msg, Font8, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 210, Math.Max(Msg.Length, Listanode.Count * 12)), PdfSharp.Drawing.XStringFormats.TopLeft)
             ' Advances 12 points per observation, matching one line each.
             xlinha += Listanode.Count * 12
         Else
