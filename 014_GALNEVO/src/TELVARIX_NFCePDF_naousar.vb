@@ -42,7 +42,9 @@ Public Class TELVARIX_NFCePDF_naousar
         page.Width = 220
         If Logotipo <> "" Then
             ' The logo is 50 x 50 at the top left. The issuer text starts at x=55 to clear it.
-            Gra_Saida.DrawImage(Image.FromFile(Logotipo), 6, xlinha, 50, 50)
+            Using imgLogo As Image = Image.FromFile(Logotipo)
+                Gra_Saida.DrawImage(imgLogo, 6, xlinha, 50, 50)
+            End Using
         End If
         NoCentro = New PdfSharp.Drawing.Layout.XTextFormatter(Gra_Saida)
         NoCentro.Alignment = PdfSharp.Drawing.Layout.XParagraphAlignment.Center
@@ -184,15 +186,14 @@ Public Class TELVARIX_NFCePDF_naousar
 
                 xlinha += 7
 
-                ' The XML uses a dot as decimal separator. Replacing it with a comma makes
-                ' Convert.ToDecimal read it correctly only when the current culture uses a comma
-                ' decimal. Example: "1.500" becomes "1,500", which is 1.5 under such a culture.
-                ' The same holds for every CDbl and Convert.ToDecimal on a value below.
-                NaDireita.DrawString(Convert.ToDecimal(DadosDest.GetElementsByTagName("qCom")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.000"), Font7, Brushes.Black, New XRect(70, xlinha, 50, 7), XStringFormats.TopLeft)    'quantidade
+                ' The XML uses a dot as decimal separator, so each value is read with the
+                ' invariant culture, whatever the current culture is. Example: "1.500" is 1.5.
+                ' The same holds for every value converted below.
+                NaDireita.DrawString(Convert.ToDecimal(DadosDest.GetElementsByTagName("qCom")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.000"), Font7, Brushes.Black, New XRect(70, xlinha, 50, 7), XStringFormats.TopLeft)    'quantidade
                 NaDireita.DrawString(DadosDest.GetElementsByTagName("uCom")(0).InnerText, Font7, Brushes.Black, New XRect(120, xlinha, 3, 7), XStringFormats.TopLeft)    'und medida
-                NaDireita.DrawString(Convert.ToDecimal(DadosDest.GetElementsByTagName("vUnCom")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New XRect(120, xlinha, 50, 7), XStringFormats.TopLeft)    'valor unitário
+                NaDireita.DrawString(Convert.ToDecimal(DadosDest.GetElementsByTagName("vUnCom")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New XRect(120, xlinha, 50, 7), XStringFormats.TopLeft)    'valor unitário
 
-                NaDireita.DrawString(CDbl(DadosDest.GetElementsByTagName("vProd")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New XRect(170, xlinha, 40, 7), XStringFormats.TopLeft)    'valor total
+                NaDireita.DrawString(Convert.ToDouble(DadosDest.GetElementsByTagName("vProd")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New XRect(170, xlinha, 40, 7), XStringFormats.TopLeft)    'valor total
                 ' xConta counts items drawn on the current page, 14 points each. When it reaches
                 ' xlimite the next item goes on a new page, and NovaPagina resets the count.
                 If xConta = xlimite Then
@@ -214,16 +215,16 @@ Public Class TELVARIX_NFCePDF_naousar
             For Each n As Xml.XmlNode In infAdic
                 DadosDest = n
                 NaEsquerda.DrawString("Valor total R$", Font8, Brushes.Black, New XRect(6, xlinha, 100, 8), XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(DadosDest.GetElementsByTagName("vProd")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(DadosDest.GetElementsByTagName("vProd")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
                 xlinha += 9
                 NaEsquerda.DrawString("Outros Valores R$", Font8, Brushes.Black, New XRect(6, xlinha, 100, 8), XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(DadosDest.GetElementsByTagName("vOutro")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(DadosDest.GetElementsByTagName("vOutro")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
                 xlinha += 9
                 NaEsquerda.DrawString("Desconto R$", Font8, Brushes.Black, New XRect(6, xlinha, 100, 8), XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(DadosDest.GetElementsByTagName("vDesc")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(DadosDest.GetElementsByTagName("vDesc")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
                 xlinha += 9
                 NaEsquerda.DrawString("Valor a pagar R$", Font8, Brushes.Black, New XRect(6, xlinha, 100, 8), XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(DadosDest.GetElementsByTagName("vNF")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(DadosDest.GetElementsByTagName("vNF")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
             Next
             xlinha += 11
             NaEsquerda.DrawString("Forma de pagamento", Font8, Brushes.Black, New XRect(6, xlinha, 100, 8), XStringFormats.TopLeft)
@@ -233,11 +234,11 @@ Public Class TELVARIX_NFCePDF_naousar
                 DadosDest = n
                 xlinha += 10
                 NaEsquerda.DrawString(FormaPgto(DadosDest.GetElementsByTagName("tPag")(0).InnerText), Font8, Brushes.Black, New XRect(6, xlinha, 100, 8), XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(DadosDest.GetElementsByTagName("vPag")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(DadosDest.GetElementsByTagName("vPag")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font8, Brushes.Black, New XRect(170, xlinha, 40, 8), XStringFormats.TopLeft)
             Next
-            ' Moves to a new page when fewer than 130 points remain. The QR code drawn further
-            ' down is 130 points high.
-            If CInt(page.Height) - xlinha < 130 Then
+            ' Moves to a new page when fewer than 184 points remain. The key text takes 54 points
+            ' and the QR code drawn further down is 130 points high.
+            If CInt(page.Height) - xlinha < 184 Then
                 NovaPagina()
             End If
             infNFeList = doc.GetElementsByTagName("infNFeSupl")
@@ -464,9 +465,9 @@ Public Class TELVARIX_NFCePDF_naousar
 
         NaDireita = New PdfSharp.Drawing.Layout.XTextFormatter(Gra_Saida)
         NaDireita.Alignment = PdfSharp.Drawing.Layout.XParagraphAlignment.Right
-        ' Starts below zero because every row adds its step before drawing. The first item row
-        ' lands at -1.
-        xlinha = -8
+        ' Starts near the top because every row adds its step before drawing. The first item row
+        ' lands at 8.
+        xlinha = 1
         xConta = 0
         xlimite = 53
     End Sub
