@@ -17,10 +17,10 @@ Public Class TELVARIX_Recepcao
     Private _Retorno As TELVARIX_RETORNORECEPCAO
     Private _proxy As TELVARIX_PROXY
     ''' <summary>
-    ''' Shared across all instances, so LerRetornoLote always uses the folder set by the most recent
-    ''' Recepcao call on any instance.
+    ''' Held per instance, so LerRetornoLote uses the folder set by the most recent Recepcao call on
+    ''' this instance.
     ''' </summary>
-    Private Shared PastaImpressao As String
+    Private PastaImpressao As String
 #Region "Propriedades"
     Public Property Retorno As TELVARIX_RETORNORECEPCAO
         Get
@@ -210,7 +210,7 @@ Public Class TELVARIX_Recepcao
                     ' On a blank status the raw answer is kept with a timestamp in its name before
                     ' parsing is tried again.
                     If Trim(Retorno.cStat) = "" Then
-                        Util.GravarXML(SalvaRetorno + "-InfRecERRO_VOLTOU_BRANCO-" + Format(Date.Now, "yyyyMMddhhmmss") + ".xml", TextoXML)
+                        Util.GravarXML(SalvaRetorno + "-InfRecERRO_VOLTOU_BRANCO-" + Format(Date.Now, "yyyyMMddHHmmss") + ".xml", TextoXML)
                         Retorno = RetornoRetRecepcaoLocal(TextoXML)
                     End If
 
@@ -222,7 +222,7 @@ Public Class TELVARIX_Recepcao
                             Util.GravarXML(SalvaRetorno + Retorno.nProt + "-InfRec.xml", TextoXML)
                         Else
                             'adicionar data e hora para nome do xml 
-                            Util.GravarXML(SalvaRetorno + "-InfRecERRO-" + Format(Date.Now, "yyyyMMddhhmmss") + ".xml", TextoXML)
+                            Util.GravarXML(SalvaRetorno + "-InfRecERRO-" + Format(Date.Now, "yyyyMMddHHmmss") + ".xml", TextoXML)
                         End If
                     Else
                         Util.GravarXML(SalvaArqAutorizadoEm + Retorno.nProt + "-InfRecERRO.xml", TextoXML)
