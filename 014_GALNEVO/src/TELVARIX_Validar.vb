@@ -54,7 +54,8 @@ Public Class TELVARIX_Validar
                 PastaSchema = Mid(PastaSchema, 1, Len(PastaSchema) - 1)
             End If
             ' When no type is recognised, cRotaArqXSD is "" and this path names the folder itself.
-            ' File.Exists reports False for a folder, so the call ends with cStat 3.
+            ' File.Exists reports False for a folder, so the call ends with cStat 3, or 999 after a
+            ' read error.
             bXSD_Existe = File.Exists(PastaSchema & "\" & cRotaArqXSD)
         Else
             'Se a pasta do SCHEMA Começar com (www)
@@ -72,19 +73,19 @@ Public Class TELVARIX_Validar
                 oStream = Util.StringXmlToStream(XMLString)
                 xtr = New XmlTextReader(oStream)
             End If
-            ' Stops the reader from resolving external references.
-            xtr.XmlResolver = Nothing
-            xrs = New XmlReaderSettings
-            xrs.ValidationType = ValidationType.Schema
-            'Carrega o Schema
-            Schema = New XmlSchemaSet
-            xrs.Schemas = Schema
-            ' Every schema is registered under the NFe namespace, whatever type was detected.
-            Schema.Add("http://www.portalfiscal.inf.br/nfe", PastaSchema & "\" & cRotaArqXSD)
-            'AddHandler para manipular os eventos de erros quando a validação for realizada ao ValidarXsd
-            AddHandler xrs.ValidationEventHandler, AddressOf reader_ValidationEventHandler
-            xvr = XmlReader.Create(xtr, xrs)
             Try
+                ' Stops the reader from resolving external references.
+                xtr.XmlResolver = Nothing
+                xrs = New XmlReaderSettings
+                xrs.ValidationType = ValidationType.Schema
+                'Carrega o Schema
+                Schema = New XmlSchemaSet
+                xrs.Schemas = Schema
+                ' Every schema is registered under the NFe namespace, whatever type was detected.
+                Schema.Add("http://www.portalfiscal.inf.br/nfe", PastaSchema & "\" & cRotaArqXSD)
+                'AddHandler para manipular os eventos de erros quando a validação for realizada ao ValidarXsd
+                AddHandler xrs.ValidationEventHandler, AddressOf reader_ValidationEventHandler
+                xvr = XmlReader.Create(xtr, xrs)
                 'Lê o Arquivo XML
                 Do While xvr.Read()
                 Loop
@@ -92,7 +93,7 @@ Public Class TELVARIX_Validar
                 Retorno.xMotivo = oXMLException.Message
                 Retorno.cStat = "999"
             Finally
-                xvr.Close()
+                If xvr IsNot Nothing Then xvr.Close()
                 xtr.Close()
                 tr = Nothing
                 xtr = Nothing
@@ -119,6 +120,9 @@ Public Class TELVARIX_Validar
             If bXML_Existe = False Then
                 Retorno.cStat = 2
                 Retorno.xMotivo = "Arquivo XML não foi encontrato"
+            ElseIf nRetornoTipoArq = 102 Then
+                Retorno.cStat = "999"
+                Retorno.xMotivo = cRetornoTipoArq
             ElseIf bXSD_Existe = False Then
                 Retorno.cStat = 3
                 Retorno.xMotivo = "Arquivo XSD (schema) não foi encontrato"
