@@ -371,10 +371,10 @@ Public Class MDFe_GeraPDF
             Else
                 xTexto = "TON"
             End If
-            ' The dot is replaced by a comma before CDbl, which parses with the current culture.
-            ' This relies on a culture whose decimal separator is a comma.
-            NaDireita.DrawString(CDbl(DataSaida.GetElementsByTagName("qCarga")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.0000") & "/" & xTexto, Font7, Brushes.Black, New XRect(122, xLinha, 60, 8), XStringFormats.TopLeft)
-            NaDireita.DrawString(CDbl(DataSaida.GetElementsByTagName("vCarga")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New XRect(194, xLinha, 72, 8), XStringFormats.TopLeft)
+            ' The XML's dot decimals are read with the invariant culture, whatever the current
+            ' culture is.
+            NaDireita.DrawString(Convert.ToDouble(DataSaida.GetElementsByTagName("qCarga")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.0000") & "/" & xTexto, Font7, Brushes.Black, New XRect(122, xLinha, 60, 8), XStringFormats.TopLeft)
+            NaDireita.DrawString(Convert.ToDouble(DataSaida.GetElementsByTagName("vCarga")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New XRect(194, xLinha, 72, 8), XStringFormats.TopLeft)
 
             'VEICULO
             '------

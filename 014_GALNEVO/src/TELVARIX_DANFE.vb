@@ -545,11 +545,10 @@ Public Class TELVARIX_DANFE
 
                 UmProduto.DUNID = xmlPROD.GetElementsByTagName("uCom")(0).InnerText
                 UmProduto.DQT = xmlPROD.GetElementsByTagName("qCom")(0).InnerText.Replace(".", ",")
-                ' Converting after swapping the dot for a comma assumes the current culture uses a
-                ' comma as its decimal separator; under that culture 10.5 in the XML becomes 10,5.
-                ' The value is then rounded to the number of places Util.QuantidadeCasasDecimais
-                ' returns for the same value.
-                UmProduto.DVALORUNI = CStr(Math.Round(Convert.ToDecimal(xmlPROD.GetElementsByTagName("vUnCom")(0).InnerText.Replace(".", ",")), Util.QuantidadeCasasDecimais(CDbl(xmlPROD.GetElementsByTagName("vUnCom")(0).InnerText.Replace(".", ",")))))
+                ' The XML's dot decimal is read with the invariant culture, so 10.5 in the XML is
+                ' ten and a half under any culture. The value is then rounded to the number of
+                ' places Util.QuantidadeCasasDecimais returns for the same value.
+                UmProduto.DVALORUNI = CStr(Math.Round(Convert.ToDecimal(xmlPROD.GetElementsByTagName("vUnCom")(0).InnerText, Globalization.CultureInfo.InvariantCulture), Util.QuantidadeCasasDecimais(Convert.ToDouble(xmlPROD.GetElementsByTagName("vUnCom")(0).InnerText, Globalization.CultureInfo.InvariantCulture))))
 
                 UmProduto.DVALORTOTAL = xmlPROD.GetElementsByTagName("vProd")(0).InnerText.Replace(".", ",")
                 If xmlPROD.Item("vBC") IsNot Nothing Then

@@ -200,13 +200,12 @@ Public Class TELVARIX_NFCePDF
                 NaEsquerda.DrawString(LCase(cNode.GetElementsByTagName("xProd")(0).InnerText), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(47, xlinha, 164, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
 
                 xlinha += 7
-                ' The XML uses "." as decimal separator; swapping it for "," means parsing depends
-                ' on the current culture treating "," as the decimal mark, so "1.500" reads as one
-                ' and a half.
-                NaDireita.DrawString(Convert.ToDecimal(cNode.GetElementsByTagName("qCom")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.000"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(70, xlinha, 50, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
+                ' The XML uses "." as decimal separator, so each value is read with the invariant
+                ' culture, whatever the current culture is: "1.500" reads as one and a half.
+                NaDireita.DrawString(Convert.ToDecimal(cNode.GetElementsByTagName("qCom")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.000"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(70, xlinha, 50, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
                 NaDireita.DrawString(cNode.GetElementsByTagName("uCom")(0).InnerText, Font7, Brushes.Black, New PdfSharp.Drawing.XRect(120, xlinha, 3, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(Convert.ToDecimal(cNode.GetElementsByTagName("vUnCom")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(120, xlinha, 50, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vProd")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDecimal(cNode.GetElementsByTagName("vUnCom")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(120, xlinha, 50, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vProd")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
 
                 ' A page break only ever happens between items, when the running count reaches the
                 ' budget; NovaPagina then resets both counters.
@@ -232,16 +231,16 @@ Public Class TELVARIX_NFCePDF
             For Each node1 As XmlNode In Listanode
                 cNode = node1
                 NaEsquerda.DrawString("Valor total R$", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vProd")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vProd")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
                 xlinha += 9
                 NaEsquerda.DrawString("Outros Valores R$", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vOutro")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vOutro")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
                 xlinha += 9
                 NaEsquerda.DrawString("Desconto R$", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vDesc")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vDesc")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
                 xlinha += 9
                 NaEsquerda.DrawString("Valor a pagar R$", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vNF")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vNF")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
             Next
             xlinha += 11
             NaEsquerda.DrawString("Forma de pagamento", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
@@ -252,7 +251,7 @@ Public Class TELVARIX_NFCePDF
                 cNode = node1
                 xlinha += 10
                 NaEsquerda.DrawString(FormaPgto(cNode.GetElementsByTagName("tPag")(0).InnerText), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vPag")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vPag")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
             Next
             ' The access-key lines, QR code and protocol need about 205 points; with less room
             ' left they start on a new page.
