@@ -390,7 +390,7 @@ Public Class TELVARIX_CCePDF
             p.StartInfo.UseShellExecute = True
             p.StartInfo.WindowStyle = ProcessWindowStyle.Minimized
             p.StartInfo.CreateNoWindow = True
-            p.Start()
+            If Not p.Start() Then Continue For
 
             ' Tempo loses 10 per 50 ms sleep. With 300, the loop waits at most 30 rounds, about
             ' 1.5 seconds, for the viewer to exit.

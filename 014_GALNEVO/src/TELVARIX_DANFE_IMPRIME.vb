@@ -619,14 +619,15 @@ Public Class TELVARIX_DANFE_IMPRIME
             Proc.StartInfo.Verb = "PrintTo"
             Proc.StartInfo.UseShellExecute = True
             Proc.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
-            Proc.Start()
-            Proc.WaitForExit(1500)
-            Dim Espera As Integer = TempoCadaImpressao
-            While Espera > 0 AndAlso Not Proc.HasExited
-                Thread.Sleep(50)
-                Espera -= 10
-            End While
-            If Not Proc.HasExited Then Proc.Kill()
+            If Proc.Start() Then
+                Proc.WaitForExit(1500)
+                Dim Espera As Integer = TempoCadaImpressao
+                While Espera > 0 AndAlso Not Proc.HasExited
+                    Thread.Sleep(50)
+                    Espera -= 10
+                End While
+                If Not Proc.HasExited Then Proc.Kill()
+            End If
             Proc.Dispose()
         Next
     End Sub

@@ -322,7 +322,10 @@ Public Class TELVARIX_NFCePDF
         xRenderer = Nothing
 
         xlinha += 10
-        Gra_Saida.DrawImage(Funcoes.CarregaImage(Path.GetTempPath & "QRCODE" & cNode.GetElementsByTagName("nNF")(0).InnerText & ".png", "Local"), 40, xlinha, 130, 130)
+        Using ImgQRCode = Funcoes.CarregaImage(Path.GetTempPath & "QRCODE" & cNode.GetElementsByTagName("nNF")(0).InnerText & ".png", "Local")
+            Gra_Saida.DrawImage(ImgQRCode, 40, xlinha, 130, 130)
+        End Using
+        File.Delete(Path.GetTempPath & "QRCODE" & cNode.GetElementsByTagName("nNF")(0).InnerText & ".png")
         xlinha += 120
 
         Dim ListaProt As XmlNodeList = doc.GetElementsByTagName("protNFe")
@@ -403,17 +406,18 @@ Public Class TELVARIX_NFCePDF
         MyProcesso.StartInfo.UseShellExecute = True
         MyProcesso.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
         MyProcesso.StartInfo.CreateNoWindow = False
-        MyProcesso.Start()
-        MyProcesso.WaitForExit(1500)
-        ' Each pass sleeps 50 ms but only takes 10 off the 300 budget, so this waits about 30
-        ' passes, roughly 1.5 s, after the 1.5 s WaitForExit before the print process is killed.
-        While TempoEspera > 0 AndAlso Not MyProcesso.HasExited
-            Thread.Sleep(50)
-            TempoEspera -= 10
-        End While
-        If Not MyProcesso.HasExited Then
-            MyProcesso.Kill()
-            Thread.Sleep(200)
+        If MyProcesso.Start() Then
+            MyProcesso.WaitForExit(1500)
+            ' Each pass sleeps 50 ms but only takes 10 off the 300 budget, so this waits about 30
+            ' passes, roughly 1.5 s, after the 1.5 s WaitForExit before the print process is killed.
+            While TempoEspera > 0 AndAlso Not MyProcesso.HasExited
+                Thread.Sleep(50)
+                TempoEspera -= 10
+            End While
+            If Not MyProcesso.HasExited Then
+                MyProcesso.Kill()
+                Thread.Sleep(200)
+            End If
         End If
 
         MyProcesso.Close()
