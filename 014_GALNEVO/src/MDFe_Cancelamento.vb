@@ -98,7 +98,7 @@ Public Class MDFe_Cancelamento
             _xmlDoc.WriteLine("<evCancMDFe>")
             _xmlDoc.WriteLine("<descEvento>Cancelamento</descEvento>")
             _xmlDoc.WriteLine("<nProt>" & TELVARIX_DIVERSOS.FormataCampo(nProtocolo, TELVARIX_DIVERSOS.FormatarEM.Texto, 15, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</nProt>")
-            _xmlDoc.WriteLine("<xJust>" & TELVARIX_DIVERSOS.FormataCampo(Justificativa, TELVARIX_DIVERSOS.FormatarEM.Texto, 255, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</xJust>")
+            _xmlDoc.WriteLine("<xJust>" & System.Security.SecurityElement.Escape(TELVARIX_DIVERSOS.FormataCampo(Justificativa, TELVARIX_DIVERSOS.FormatarEM.Texto, 255, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia)) & "</xJust>")
             _xmlDoc.WriteLine("</evCancMDFe>")
             _xmlDoc.WriteLine("</detEvento>")
             _xmlDoc.WriteLine("</infEvento>")
@@ -157,13 +157,13 @@ Public Class MDFe_Cancelamento
                 ' the signed event with the saved protocol, so both files must already exist.
                 MDFe_Util.CriarXmlEventoMDFe(SalvaRetorno & chMDFe & "-procCancMDFe.xml", PastaArqTemporario & IdCanc & "-EventoCanc.xml", PastaArqTemporario & IdCanc & "-canProt.xml")
             End If
-            Retorna = True
 
         Catch ex As Exception
             _Retorno.xMotivo = ex.Message
             _Retorno.cStat = "999"
             Retorna = False
         Finally
+            _xmlDoc.Close()
             _Retornado = Nothing
         End Try
         Return Retorna
