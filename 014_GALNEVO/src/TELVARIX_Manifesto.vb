@@ -143,7 +143,7 @@ Public Class TELVARIX_Manifesto
             _xmlDoc.WriteLine("<descEvento>" + descEvento.Trim + "</descEvento>")
 
             If tpEvento = TELVARIX_Manifesto.eTipoEvento.OperacaoNaoRealizada Then
-                _xmlDoc.WriteLine("<xJust>" + JustificativaOperacaoNaoRealizada.Trim + "</xJust>")
+                _xmlDoc.WriteLine("<xJust>" + System.Security.SecurityElement.Escape(JustificativaOperacaoNaoRealizada.Trim) + "</xJust>")
             End If
 
             _xmlDoc.WriteLine("</detEvento>")
