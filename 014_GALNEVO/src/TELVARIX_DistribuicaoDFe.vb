@@ -165,9 +165,8 @@ Public Class TELVARIX_DistribuicaoDFe
 
     Private Function StringXmlToStream(ByVal strXml As String) As MemoryStream
         Dim staXML(strXml.Length - 1) As Byte
-        ' ASCIIEncoding turns every character above 127 into "?", so accented text loses those
-        ' characters in the parsed document.
-        Dim encoding As New System.Text.ASCIIEncoding()
+        ' UTF8Encoding keeps every character, such as accented letters, in the parsed document.
+        Dim encoding As New System.Text.UTF8Encoding()
         staXML = encoding.GetBytes(strXml)
         Dim memoriaStream As New MemoryStream(staXML)
         memoriaStream.Seek(0, SeekOrigin.Begin)
