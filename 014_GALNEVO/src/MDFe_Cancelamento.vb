@@ -83,6 +83,7 @@ Public Class MDFe_Cancelamento
         Dim xmlEventoAssinado As String
         Dim _Retornado As XmlElement
 
+        Dim Canc As MDFeRecepcaoEvento.RecepcaoEvento = Nothing
         Try
             _xmlDoc.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
             _xmlDoc.WriteLine("<eventoMDFe xmlns=""http://www.portalfiscal.inf.br/mdfe"" versao=""" & VersaoAtualMDFe & """>")
@@ -125,7 +126,7 @@ Public Class MDFe_Cancelamento
                 Exit Function
             End If
 
-            Dim Canc As New MDFeRecepcaoEvento.RecepcaoEvento
+            Canc = New MDFeRecepcaoEvento.RecepcaoEvento
             ' The address depends only on Ambiente. codEstado reaches the service only through the
             ' message header.
             Canc.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRecepcaoEvento
@@ -163,6 +164,7 @@ Public Class MDFe_Cancelamento
             _Retorno.cStat = "999"
             Retorna = False
         Finally
+            If Canc IsNot Nothing Then Canc.Dispose()
             _xmlDoc.Close()
             _Retornado = Nothing
         End Try

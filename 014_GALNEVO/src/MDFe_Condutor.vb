@@ -116,6 +116,7 @@ Public Class MDFe_Condutor
         ' This is created outside the Try, so a failure to create the file reaches the caller
         ' instead of Retorno.
         ArquivoGrava = System.IO.File.CreateText(PastaArqTemporario + idevento + "-pedIncCond.xml")
+        Dim ws As MDFeRecepcaoEvento.RecepcaoEvento = Nothing
         Try
             ArquivoGrava.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
             ArquivoGrava.WriteLine("<eventoMDFe xmlns=""http://www.portalfiscal.inf.br/mdfe"" versao=""" + VersaoAtualMDFe + """>")
@@ -158,7 +159,7 @@ Public Class MDFe_Condutor
                 Retorno.cStat = "999"
                 Exit Function
             End If
-            Dim ws As New MDFeRecepcaoEvento.RecepcaoEvento
+            ws = New MDFeRecepcaoEvento.RecepcaoEvento
             Dim Cabec As New MDFeRecepcaoEvento.mdfeCabecMsg
             ' The endpoint depends only on Ambiente. The state travels in the cUF header.
             ws.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRecepcaoEvento
@@ -200,6 +201,7 @@ Public Class MDFe_Condutor
             Retorno.cStat = "999"
             Retorno_XML = False
         Finally
+            If ws IsNot Nothing Then ws.Dispose()
             ArquivoGrava.Close()
             xmlDoc = Nothing
         End Try

@@ -116,6 +116,7 @@ Public Class MDFe_Encerramento
         ' This is created outside the Try, so a failure to create the file reaches the caller
         ' instead of Retorno.
         ArquivoGrava = System.IO.File.CreateText(PastaArqTemporario + idevento + "-pedEnc.xml")
+        Dim ws As MDFeRecepcaoEvento.RecepcaoEvento = Nothing
         Try
             ArquivoGrava.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
             ArquivoGrava.WriteLine("<eventoMDFe xmlns=""http://www.portalfiscal.inf.br/mdfe"" versao=""" + VersaoAtualMDFe + """>")
@@ -163,7 +164,7 @@ Public Class MDFe_Encerramento
                 Retorno.cStat = "999"
                 Exit Function
             End If
-            Dim ws As New MDFeRecepcaoEvento.RecepcaoEvento
+            ws = New MDFeRecepcaoEvento.RecepcaoEvento
             Dim Cabec As New MDFeRecepcaoEvento.mdfeCabecMsg
             ' The endpoint depends only on Ambiente. The state goes in the cUF header.
             ws.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRecepcaoEvento
@@ -204,6 +205,7 @@ Public Class MDFe_Encerramento
             Retorno.cStat = "999"
             Retorno_XML = False
         Finally
+            If ws IsNot Nothing Then ws.Dispose()
             ArquivoGrava.Close()
             xmlDoc = Nothing
         End Try

@@ -49,8 +49,9 @@ Public Class MDFe_NaoEncerrados
         ' process.
         System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
+        Dim servico As MDFeConsNaoEnc.d = Nothing
         Try
-            Dim servico As MDFeConsNaoEnc.d = New MDFeConsNaoEnc.d
+            servico = New MDFeConsNaoEnc.d
 
             servico.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeConsNaoEnc
 
@@ -103,6 +104,7 @@ Public Class MDFe_NaoEncerrados
             _Retorno.cStat = "999"
             bRet = False
         Finally
+            If servico IsNot Nothing Then servico.Dispose()
             XmlRetorno = Nothing
             Xml = Nothing
         End Try

@@ -100,9 +100,10 @@ Public Class MDFe_RetornoEnvio
             GravarXML(arquivoNFEConsultaRecibo, Xml)
         End If
 
+        Dim servico As MDFeRetAutorizacao.k = Nothing
         Try
 
-            Dim servico As MDFeRetAutorizacao.k = New MDFeRetAutorizacao.k
+            servico = New MDFeRetAutorizacao.k
 
             servico.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRetRecepcao
             Dim cabecmdfe1 As MDFeRetAutorizacao.mdfeCabecMsg = New MDFeRetAutorizacao.mdfeCabecMsg
@@ -168,6 +169,7 @@ Public Class MDFe_RetornoEnvio
             RetRecepcao = False
             Exit Function
         Finally
+            If servico IsNot Nothing Then servico.Dispose()
             XmlRetorno = Nothing
             Xml = Nothing
         End Try

@@ -87,9 +87,10 @@ Public Class MDFe_StatusServico
         ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
         'Cria a conexão com o webservice da SEFAZ
+        Dim oWSSefaz As MDFeConsultaStatus.MDFeStatusServicoService = Nothing
         Try
 
-            Dim oWSSefaz As New MDFeConsultaStatus.MDFeStatusServicoService
+            oWSSefaz = New MDFeConsultaStatus.MDFeStatusServicoService
             ' The endpoint is chosen by environment alone; the state code travels in the SOAP
             ' header instead.
             oWSSefaz.Url = BuscaURLMDfe.BuscaURL(CStr(Ambiente)).MDFeStatusServico
@@ -133,6 +134,7 @@ Public Class MDFe_StatusServico
             Retorno.cStat = "999"
             StatusServico = False
         Finally
+            If oWSSefaz IsNot Nothing Then oWSSefaz.Dispose()
             oRetorno = Nothing
             xmlStr = Nothing
         End Try

@@ -125,6 +125,7 @@ Public Class TELVARIX_CCe
         ' Created before the Try so the Catch can close it. A failure to create the file
         ' propagates to the caller.
         arquivo = System.IO.File.CreateText(strPathArquivo)
+        Dim oWs As GALNEVO.recepcaoevento4.NFeRecepcaoEvento4 = Nothing
         Try
             arquivo.WriteLine("<?xml version=" & Chr(34) & "1.0" & Chr(34) & " encoding=" & Chr(34) & "UTF-8" & Chr(34) & "?>")
             arquivo.WriteLine("<evento versao=" & Chr(34) & VersaoEvento.Trim & Chr(34) & " xmlns=" & Chr(34) & "http://www.portalfiscal.inf.br/nfe" & Chr(34) & ">")
@@ -163,7 +164,7 @@ Public Class TELVARIX_CCe
             TELVARIX_LoteNFe.GerarLoteNfe(PastaArqTemporario & arqnfe & ".xml", eLote.LoteCCe, PastaArqTemporario, VersaoEvento, SalvarXMLAutorizadoEm, False, 0)
             strPathArquivoAssinado = XmlToString(TELVARIX_LoteNFe.xSalvarLoteEm)
 
-            Dim oWs As New GALNEVO.recepcaoevento4.NFeRecepcaoEvento4
+            oWs = New GALNEVO.recepcaoevento4.NFeRecepcaoEvento4
 
             ' NFe and NFCe events go to different endpoints for the same state and environment.
             If Modelo = Util.NFeNFCE.NFE Then
@@ -229,6 +230,7 @@ Public Class TELVARIX_CCe
             blnSalvar = False
             Return blnSalvar
         Finally
+            If oWs IsNot Nothing Then oWs.Dispose()
             arquivo = Nothing
         End Try
 

@@ -134,9 +134,10 @@ Public Class TELVARIX_DistribuicaoDFe
         End If
         Dim _xmlString As String = ArqXML
 
+        Dim connection As NFeDistribuicaoDFe.NFeDistribuicaoDFe = Nothing
         Try
 
-            Dim connection As New NFeDistribuicaoDFe.NFeDistribuicaoDFe
+            connection = New NFeDistribuicaoDFe.NFeDistribuicaoDFe
             connection.Url = URL.BuscaURL("", Ambiente, 99).Distribuicao
             connection.ClientCertificates.Add(TELVARIX_Certificado.oCertificado)
             connection.Timeout = 120000 ' 2 minutos
@@ -159,6 +160,8 @@ Public Class TELVARIX_DistribuicaoDFe
             Recepcao = True
         Catch ex As Exception
             MsgBox("Erro de conexão na recepção...!!!" & Chr(13) & ex.Message)
+        Finally
+            If connection IsNot Nothing Then connection.Dispose()
         End Try
 
     End Function

@@ -143,7 +143,7 @@ Public Class TELVARIX_Inutiliza
             Return bRes
         End If
 
-        Dim objWsProt As nfeinutilizacao4.NFeInutilizacao4
+        Dim objWsProt As nfeinutilizacao4.NFeInutilizacao4 = Nothing
 
         Try
             objWsProt = New nfeinutilizacao4.NFeInutilizacao4
@@ -174,6 +174,8 @@ Public Class TELVARIX_Inutiliza
             Retorno.xMotivo = ex.Message
             Retorno.cStat = "999"
             Return bRes
+        Finally
+            If objWsProt IsNot Nothing Then objWsProt.Dispose()
         End Try
 
         sRetorno = Convert.ToString(oNode.OuterXml)

@@ -199,8 +199,9 @@ Public Class TELVARIX_Manifesto
         ' Reads xSalvarLoteEm after GerarLoteNfe has run, so this must stay below that call.
         Dim LoteString As String = Util.XmlToString(TELVARIX_LoteNFe.xSalvarLoteEm)
 
+        Dim NFeManifes As NFeManifesto.NFeRecepcaoEvento4 = Nothing
         Try
-            Dim NFeManifes As New NFeManifesto.NFeRecepcaoEvento4
+            NFeManifes = New NFeManifesto.NFeRecepcaoEvento4
             NFeManifes.Url = URL.BuscaURL("", Ambiente, 99).ManifestoURL
             ' This setting is process-wide and affects every later connection in the application,
             ' not only this client.
@@ -239,6 +240,7 @@ Public Class TELVARIX_Manifesto
             Retorno.cStat = "999"
             Resultado = False
         Finally
+            If NFeManifes IsNot Nothing Then NFeManifes.Dispose()
             u = Nothing
             xAssinatura = Nothing
             xValidar = Nothing

@@ -150,8 +150,9 @@ Public Class TELVARIX_Recepcao
         Dim TextoXML As String
         TextoXML = Util.XmlToString(TELVARIX_LoteNFe.xSalvarLoteEm)
 
+        Dim cNFe As NFeAutorizacao4.NFeAutorizacao4 = Nothing
         Try
-            Dim cNFe As NFeAutorizacao4.NFeAutorizacao4 = New NFeAutorizacao4.NFeAutorizacao4
+            cNFe = New NFeAutorizacao4.NFeAutorizacao4
             ' Modelo chooses between the NF-e and NFC-e endpoints, and Contigencia chooses which
             ' authorizer serves them.
             If Modelo = NFeNFCE.NFE Then
@@ -258,6 +259,7 @@ Public Class TELVARIX_Recepcao
             Recepcao = False
             GoTo Final
         Finally
+            If cNFe IsNot Nothing Then cNFe.Dispose()
             ' Finally runs before the jump to Final.
             XDoc = Nothing
             _LerXML = Nothing
