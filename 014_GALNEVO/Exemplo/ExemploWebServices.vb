@@ -86,7 +86,7 @@ Public Module ExemploWebServices
 
     Private Function Evento(ByVal ok As Boolean, ByVal r As TELVARIX_RETORNOEVENTO, ByVal pasta As String) As Integer
         Console.WriteLine("Protocolo: " & r.nProt)
-        Return Mostra(ok AndAlso r.cStat = "135", r.cStat, r.xMotivo, Path.Combine(pasta, r.ChaveEvento & "-procEventoNfe.xml"))
+        Return Mostra(ok, r.cStat, r.xMotivo, Path.Combine(pasta, r.ChaveEvento & "-procEventoNfe.xml"))
     End Function
 
     Private Function Mostra(ByVal ok As Boolean, ByVal cStat As String, ByVal xMotivo As String, ByVal arquivo As String) As Integer
