@@ -231,8 +231,6 @@ Public Class TELVARIX_Manifesto
                 Util.CriarXmlAutorizado(TELVARIX_LoteNFe.xSalvarLoteEm, PastaArqTemporario + Arquivo + "-ProtManif.xml", xCaminho, Arquivo)
             End If
 
-            Resultado = True
-
         Catch e As Exception
             ' Err.Description holds the message of the exception caught here.
             TELVARIX_LoteNFe.GerarLoteNfe(PastaArqTemporario + Arquivo + "-EventoManif.xml", Util.eLote.LoteManif, PastaArqTemporario, "1.00", PastaArqTemporario, True, 0)
