@@ -89,6 +89,13 @@ Public Class GALNEVOTestes
         Assert.Equal("1.82", Texto(d, "vCOFINS", 1))
         Assert.Equal("2.5000000", Texto(d, "vUnCom"))
         Assert.Equal("49.00", Texto(d, "vNF"))
+
+        ' A recipient's CPF as it is usually typed, with dots and dash.
+        Dim roteiro As String = Path.Combine(_pasta, "nfe-cpf.txt")
+        File.WriteAllText(roteiro, File.ReadAllText(Dado("nfe.txt")).Replace("|44555666000199|", "|123.456.789-09|"))
+        Dim dest = Carrega(Gera(roteiro)).GetElementsByTagName("dest")(0)
+        Assert.Equal("12345678909", dest("CPF").InnerText)
+        Assert.Null(dest("CNPJ"))
     End Sub
 
     <Fact>
@@ -139,6 +146,10 @@ Public Class GALNEVOTestes
         Assert.True(v.ValidarXml("", _schemas, xml), v.Retorno.xMotivo)
         Assert.False(v.ValidarXml("", _schemas, xml.Replace("</xServ>", "")))
         Assert.Equal("999", v.Retorno.cStat)
+        ' A schema error is not carried into the next validation.
+        Assert.False(v.ValidarXml("", _schemas, xml.Replace("<xServ>", "<extra/><xServ>")))
+        Assert.Equal("1", v.Retorno.cStat)
+        Assert.True(v.ValidarXml("", _schemas, xml), v.Retorno.xMotivo)
     End Sub
 
     <Fact>
@@ -151,6 +162,10 @@ Public Class GALNEVOTestes
         Assert.Equal("3", v.Retorno.cStat)
         Dim quebrado As String = Path.Combine(_pasta, "quebrado.xml")
         File.WriteAllText(quebrado, File.ReadAllText(nfe).Replace("</infNFe>", ""))
+        Assert.False(v.ValidarXml(quebrado, _schemas))
+        Assert.Equal("999", v.Retorno.cStat)
+        ' Broken before any element the validator knows: the parse error, not a missing schema.
+        File.WriteAllText(quebrado, "<NFe")
         Assert.False(v.ValidarXml(quebrado, _schemas))
         Assert.Equal("999", v.Retorno.cStat)
     End Sub

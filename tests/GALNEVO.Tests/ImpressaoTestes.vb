@@ -130,11 +130,12 @@ Public Class ImpressaoTestes
 
     <Fact>
     Public Sub CartaDeCorrecaoEmPdf()
-        Assert.True(New GALNEVO.TELVARIX_CCePDF().XMLCCe(Dados("cceProc.xml"), False, _pasta & Path.DirectorySeparatorChar, False, "GALNEVO COMERCIO DE TESTES LTDA"))
+        Assert.True(New GALNEVO.TELVARIX_CCePDF().XMLCCe(Dados("cceProc.xml"), False, _pasta & Path.DirectorySeparatorChar, False, "GALNEVO COMERCIO DE TESTES LTDA", "RUA DAS FLORES", "123"))
 
         Dim t As String = Texto(Path.Combine(_pasta, "1101103526121122233300018155001000000123112345678001.pdf"))
         For Each esperado As String In {"CARTA DE CORREÇÃO", "GALNEVO COMERCIO DE TESTES LTDA", "35261211222333000181550010000001231123456780",
-                                        "ONDE SE LE PESO BRUTO 13,000 LEIA-SE PESO BRUTO 13,500", "135260000077777", "FOLHA 1/1", "Nº SEQ ENVIO: 001"}
+                                        "ONDE SE LE PESO BRUTO 13,000 LEIA-SE PESO BRUTO 13,500", "135260000077777", "FOLHA 1/1", "Nº SEQ ENVIO: 001",
+                                        "RUA DAS FLORES,123"}
             Assert.Contains(esperado, t)
         Next
     End Sub

@@ -144,6 +144,10 @@ Public Class MDFeTestes
         Dim proc = Carrega(Path.Combine(_ret, mdfe.Chave & "-procIncCondMDFe.xml"))
         Assert.Equal("98765432100", proc.GetElementsByTagName("CPF")(0).InnerText)
         Assert.Equal(r("nProt"), proc.GetElementsByTagName("nProt")(0).InnerText)
+        ' From the tenth driver on, the sequence in the event's Id keeps its two digits.
+        r = Evento("mdfe-condutor", mdfe.Chave, mdfe.Protocolo, "JOSE LIMA", "12345678909", "10")
+        Assert.Equal("135", r("cStat"))
+        Assert.Equal("110114" & mdfe.Chave & "10", r("ChaveEvento"))
     End Sub
 
     <Fact>
@@ -161,6 +165,7 @@ Public Class MDFeTestes
         Dim idCanc As String = "110111" & mdfe.Chave & "01"
         r = Evento("mdfe-cancelar", mdfe.Chave, mdfe.Protocolo, "CANCELAMENTO POR ERRO DE DIGITACAO")
         Assert.Equal("609", r("cStat"))
+        Assert.Equal("1", r("codigo"))
         Assert.True(File.Exists(Path.Combine(_tmp, idCanc & "-canErro.xml")))
         Assert.False(File.Exists(Path.Combine(_ret, mdfe.Chave & "-procCancMDFe.xml")))
     End Sub
@@ -221,6 +226,7 @@ Public Class MDFeTestes
 
         r = Evento("mdfe-condutor", chave, "935250000000001", "MARIA SOUZA", "98765432100", "1")
         Assert.Equal("217", r("cStat"))
+        Assert.Equal("1", r("codigo"))
         Assert.True(File.Exists(Path.Combine(_tmp, "110114" & chave & "01-incCondErro.xml")))
         Assert.False(File.Exists(Path.Combine(_ret, chave & "-procIncCondMDFe.xml")))
     End Sub

@@ -92,6 +92,17 @@ Public Class WebServicesTestes
         Assert.True(r.Codigo = 0, r.Saida)
         Dim proc = Carrega(Path.Combine(pasta, nota.Chave & "-procNFe.xml"))
         Assert.Equal("100", proc.GetElementsByTagName("protNFe")(0).Item("infProt").Item("cStat").InnerText)
+
+        ' A reply that also carries another invoice's protocol, after this one's.
+        Dim lote = Carrega(Path.Combine(_ret, nota.Protocolo & "-InfRec.xml"))
+        Dim outro As XmlElement = CType(lote.GetElementsByTagName("protNFe")(0).CloneNode(True), XmlElement)
+        outro("infProt")("chNFe").InnerText = nota.Chave.Substring(0, 25) & "9" & nota.Chave.Substring(26)
+        outro("infProt")("nProt").InnerText = "135999999999999"
+        lote.GetElementsByTagName("protNFe")(0).ParentNode.AppendChild(outro)
+        lote.Save(Path.Combine(_pasta, "lote.xml"))
+        r = Executa("procnfe", nota.Arquivo, Path.Combine(_pasta, "lote.xml"), pasta, "1")
+        Assert.True(r.Codigo = 0, r.Saida)
+        Assert.Equal(nota.Protocolo, Carrega(Path.Combine(pasta, nota.Chave & "-procNFe.xml")).GetElementsByTagName("nProt")(0).InnerText)
     End Sub
 
     <Fact>
