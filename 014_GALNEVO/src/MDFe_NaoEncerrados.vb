@@ -49,9 +49,9 @@ Public Class MDFe_NaoEncerrados
         ' process.
         System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
-        Dim servico As MDFeConsNaoEnc.d = Nothing
+        Dim servico As MDFeConsNaoEnc.ConsNaoEnc = Nothing
         Try
-            servico = New MDFeConsNaoEnc.d
+            servico = New MDFeConsNaoEnc.ConsNaoEnc
 
             servico.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeConsNaoEnc
 

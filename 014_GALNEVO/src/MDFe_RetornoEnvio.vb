@@ -100,10 +100,10 @@ Public Class MDFe_RetornoEnvio
             GravarXML(arquivoNFEConsultaRecibo, Xml)
         End If
 
-        Dim servico As MDFeRetAutorizacao.k = Nothing
+        Dim servico As MDFeRetAutorizacao.RetRecepcao = Nothing
         Try
 
-            servico = New MDFeRetAutorizacao.k
+            servico = New MDFeRetAutorizacao.RetRecepcao
 
             servico.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRetRecepcao
             Dim cabecmdfe1 As MDFeRetAutorizacao.mdfeCabecMsg = New MDFeRetAutorizacao.mdfeCabecMsg

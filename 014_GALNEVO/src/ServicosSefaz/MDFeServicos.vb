@@ -29,15 +29,15 @@ Namespace MDFeAutorizacao
 End Namespace
 
 Namespace MDFeRetAutorizacao
-    <XmlType([Namespace]:=k.Ns), XmlRoot([Namespace]:=k.Ns, IsNullable:=False)>
+    <XmlType([Namespace]:=RetRecepcao.Ns), XmlRoot([Namespace]:=RetRecepcao.Ns, IsNullable:=False)>
     Public Class mdfeCabecMsg
         Inherits SoapHeader
         Public cUF As String
         Public versaoDados As String
     End Class
 
-    <WebServiceBinding(Name:="MDFeRetRecepcaoSoap12", [Namespace]:=k.Ns)>
-    Public Class k
+    <WebServiceBinding(Name:="MDFeRetRecepcaoSoap12", [Namespace]:=RetRecepcao.Ns)>
+    Public Class RetRecepcao
         Inherits ServicoSefaz
         Public Const Ns As String = "http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeRetRecepcao"
         Public mdfeCabecMsgValue As mdfeCabecMsg
@@ -73,15 +73,15 @@ Namespace MDFeRecepcaoEvento
 End Namespace
 
 Namespace MDFeConsNaoEnc
-    <XmlType([Namespace]:=d.Ns), XmlRoot([Namespace]:=d.Ns, IsNullable:=False)>
+    <XmlType([Namespace]:=ConsNaoEnc.Ns), XmlRoot([Namespace]:=ConsNaoEnc.Ns, IsNullable:=False)>
     Public Class mdfeCabecMsg
         Inherits SoapHeader
         Public cUF As String
         Public versaoDados As String
     End Class
 
-    <WebServiceBinding(Name:="MDFeConsNaoEncSoap12", [Namespace]:=d.Ns)>
-    Public Class d
+    <WebServiceBinding(Name:="MDFeConsNaoEncSoap12", [Namespace]:=ConsNaoEnc.Ns)>
+    Public Class ConsNaoEnc
         Inherits ServicoSefaz
         Public Const Ns As String = "http://www.portalfiscal.inf.br/mdfe/wsdl/MDFeConsNaoEnc"
         Public mdfeCabecMsgValue As mdfeCabecMsg
