@@ -233,12 +233,13 @@ Public Class TELVARIX_DistribuicaoDFe
             Dim eLoteDist As XmlNodeList = doc.GetElementsByTagName("loteDistDFeInt")
             For Each e In eLoteDist
                 ' Each docZip holds base64, gzip-compressed XML. Bad base64 throws before the Try
-                ' in u1 and stops this loop, so later documents are skipped and False is returned.
-                ' Other errors in one document are swallowed there and the loop goes on.
+                ' in DescompactaDocumento and stops this loop, so later documents are skipped and
+                ' False is returned. Other errors in one document are swallowed there and the loop
+                ' goes on.
                 InfoReto = e.GetElementsByTagName("docZip")
                 For Each rEpt As XmlElement In InfoReto
                     Console.WriteLine(rEpt.InnerXml)
-                    u1(rEpt.InnerXml)
+                    DescompactaDocumento(rEpt.InnerXml)
                 Next
             Next
 
@@ -251,7 +252,7 @@ Public Class TELVARIX_DistribuicaoDFe
     ''' Decodes and unzips one document and saves it under a name built from its key. Any failure
     ''' after decoding is dropped without notice.
     ''' </summary>
-    Private Sub u1(testo As String)
+    Private Sub DescompactaDocumento(testo As String)
         Dim destr As String
         Dim myStr As Byte() = System.Convert.FromBase64String(testo)
         Try
@@ -314,8 +315,9 @@ Public Class TELVARIX_DistribuicaoDFe
 
             For Each rEpt As XmlNode In InfoReto
                 e = rEpt
-                ' A missing child element makes this throw, and the error reaches u1, which drops
-                ' the document unsaved. With several matches, the last one's values are kept.
+                ' A missing child element makes this throw, and the error reaches
+                ' DescompactaDocumento, which drops the document unsaved. With several matches, the
+                ' last one's values are kept.
                 ret.chNFe = e.GetElementsByTagName("chNFe")(0).InnerText
                 ret.CNPJ = e.GetElementsByTagName("CNPJ")(0).InnerText
                 ret.cSitNFe = e.GetElementsByTagName("cSitNFe")(0).InnerText
