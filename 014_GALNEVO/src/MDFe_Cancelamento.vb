@@ -93,7 +93,7 @@ Public Class MDFe_Cancelamento
             _xmlDoc.WriteLine("<CNPJ>" & TELVARIX_DIVERSOS.FormataCampo(CNPJ, TELVARIX_DIVERSOS.FormatarEM.SemPontos, 14, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</CNPJ>")
             _xmlDoc.WriteLine("<chMDFe>" & chMDFe & "</chMDFe>")
             _xmlDoc.WriteLine("<dhEvento>" & TELVARIX_DIVERSOS.FormataCampo(dataEvento, TELVARIX_DIVERSOS.FormatarEM.DataHora, "", TZD) & "</dhEvento>")
-            _xmlDoc.WriteLine("<tpEvento>" & 110111 & "</tpEvento>")
+            _xmlDoc.WriteLine("<tpEvento>110111</tpEvento>")
             _xmlDoc.WriteLine("<nSeqEvento>1</nSeqEvento>")
             _xmlDoc.WriteLine("<detEvento versaoEvento=""" & VersaoAtualMDFe & """>")
             _xmlDoc.WriteLine("<evCancMDFe>")
@@ -143,7 +143,7 @@ Public Class MDFe_Cancelamento
             Canc = Nothing
             CabMDFe = Nothing
             ' The same variable now holds the response XML, which is parsed and saved below.
-            xmlEventoAssinado = Convert.ToString(_Retornado.OuterXml)
+            xmlEventoAssinado = _Retornado.OuterXml
             _Retorno = MDFe_Util.RetornoEventoMDFe(xmlEventoAssinado)
 
             _Retorno.ChaveEvento = IdCanc

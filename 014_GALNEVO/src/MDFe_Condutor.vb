@@ -110,7 +110,7 @@ Public Class MDFe_Condutor
         ' The Id is tpEvento 110114, then the manifest key, then the sequence. With nLote = 3 it
         ' ends in "03". The sequence is padded to two digits. The same nLote is written
         ' to nSeqEvento, so the two must change together.
-        idevento = CStr(110114) & chMDFe.Trim & nLote.ToString("00")
+        idevento = "110114" & chMDFe.Trim & nLote.ToString("00")
 
         Dim ArquivoGrava As StreamWriter
         ' This is created outside the Try, so a failure to create the file reaches the caller
@@ -128,7 +128,7 @@ Public Class MDFe_Condutor
             ArquivoGrava.WriteLine("<CNPJ>" & TELVARIX_DIVERSOS.FormataCampo(CNPJ, TELVARIX_DIVERSOS.FormatarEM.SemPontos, 14, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</CNPJ>")
             ArquivoGrava.WriteLine("<chMDFe>" & chMDFe & "</chMDFe>")
             ArquivoGrava.WriteLine("<dhEvento>" & TELVARIX_DIVERSOS.FormataCampo(dataEvento, TELVARIX_DIVERSOS.FormatarEM.DataHora, "", TZD) & "</dhEvento>")
-            ArquivoGrava.WriteLine("<tpEvento>" & CStr(110114) & "</tpEvento>")
+            ArquivoGrava.WriteLine("<tpEvento>110114</tpEvento>")
 
             ArquivoGrava.WriteLine("<nSeqEvento>" & nLote & "</nSeqEvento>")
             ArquivoGrava.WriteLine("<detEvento versaoEvento=""" + VersaoAtualMDFe + """>")
@@ -179,7 +179,7 @@ Public Class MDFe_Condutor
             ws = Nothing
             Cabec = Nothing
 
-            Dim RetornoEvento As String = System.Convert.ToString(xmlEvento.OuterXml)
+            Dim RetornoEvento As String = xmlEvento.OuterXml
             Retorno = MDFe_Util.RetornoEventoMDFe(RetornoEvento)
             Retorno.ChaveEvento = idevento
             ' Only cStat 135 counts as accepted. Every other status, 134 included, goes to the

@@ -110,7 +110,7 @@ Public Class MDFe_Encerramento
         Dim idevento As String
         ' The Id is tpEvento 110112, then the manifest key, then "01". The closing is always sent
         ' as sequence 1, matching the nSeqEvento written below. Change both together.
-        idevento = CStr(110112) & chMDFe.Trim & "01"
+        idevento = "110112" & chMDFe.Trim & "01"
         'tpEvento + chDfe + la posição do evento
         Dim ArquivoGrava As StreamWriter
         ' This is created outside the Try, so a failure to create the file reaches the caller
@@ -128,7 +128,7 @@ Public Class MDFe_Encerramento
             ArquivoGrava.WriteLine("<CNPJ>" & TELVARIX_DIVERSOS.FormataCampo(CNPJ, TELVARIX_DIVERSOS.FormatarEM.SemPontos, 14, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</CNPJ>")
             ArquivoGrava.WriteLine("<chMDFe>" & chMDFe & "</chMDFe>")
             ArquivoGrava.WriteLine("<dhEvento>" & TELVARIX_DIVERSOS.FormataCampo(dataEvento, TELVARIX_DIVERSOS.FormatarEM.DataHora, "", TZD) & "</dhEvento>")
-            ArquivoGrava.WriteLine("<tpEvento>" & CStr(110112) & "</tpEvento>")
+            ArquivoGrava.WriteLine("<tpEvento>110112</tpEvento>")
 
             ArquivoGrava.WriteLine("<nSeqEvento>1</nSeqEvento>")
             ArquivoGrava.WriteLine("<detEvento versaoEvento=""" + VersaoAtualMDFe + """>")
@@ -184,7 +184,7 @@ Public Class MDFe_Encerramento
             ws = Nothing
             Cabec = Nothing
 
-            Dim RetornoEvento As String = System.Convert.ToString(xmlEvento.OuterXml)
+            Dim RetornoEvento As String = xmlEvento.OuterXml
             Retorno = MDFe_Util.RetornoEventoMDFe(RetornoEvento)
             Retorno.ChaveEvento = idevento
             ' Only cStat 135 counts as accepted. Every other status goes to the error file,

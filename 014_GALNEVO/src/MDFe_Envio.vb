@@ -128,7 +128,7 @@ Public Class MDFe_Envio
             wsproxy = Nothing
             CabecMsg = Nothing
             Thread.Sleep(50)
-            sXml = System.Convert.ToString(xmlDoc.OuterXml)
+            sXml = xmlDoc.OuterXml
             Thread.Sleep(50)
             If Trim(sXml & "") <> "" Then
                 Retorno = MDFe_Util.RetornoRecepcaoMDFe(sXml)

@@ -72,7 +72,7 @@ Public Class MDFe_NaoEncerrados
             servico = Nothing
             cabecmdfe1 = Nothing
 
-            Xml = Convert.ToString(XmlRetorno.OuterXml)
+            Xml = XmlRetorno.OuterXml
 
             _Retorno = RetornoStatus(Xml)
 

@@ -124,7 +124,7 @@ Public Class MDFe_RetornoEnvio
 
             System.Threading.Thread.Sleep(100)
 
-            Xml = Convert.ToString(XmlRetorno.OuterXml)
+            Xml = XmlRetorno.OuterXml
 
             If Trim(Xml & "") <> "" Then
                 ' True as soon as any non-empty reply arrives, even when cStat is not 100.

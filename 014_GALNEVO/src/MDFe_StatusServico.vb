@@ -110,7 +110,7 @@ Public Class MDFe_StatusServico
             myHeader = Nothing
 
             'Código do Status do Serviço, 107 = Normalidade
-            xmlStr = Convert.ToString(oRetorno.OuterXml)
+            xmlStr = oRetorno.OuterXml
 
             'Cria o objeto que armazena o arquivo de retorno
             Retorno = RetornoStatus(xmlStr)

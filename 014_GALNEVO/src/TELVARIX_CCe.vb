@@ -191,7 +191,7 @@ Public Class TELVARIX_CCe
             oWs.Dispose()
             oWs = Nothing
             System.Threading.Thread.Sleep(50)
-            strPathArquivoAssinado = Convert.ToString(NovoXML.OuterXml)
+            strPathArquivoAssinado = NovoXML.OuterXml
 
             If Trim(strPathArquivoAssinado) <> "" Then
                 Retorno = RetornoEvento(strPathArquivoAssinado)

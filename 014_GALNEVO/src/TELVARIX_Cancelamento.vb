@@ -169,7 +169,7 @@ Imports System.Web.Services.Protocols
             XMLRetornoConsulta = CNFE.nfeRecepcaoEvento(Util.StringTOXml(strXMLRetornoEnvio))
             CNFE.Dispose()
             CNFE = Nothing
-            strXMLRetornoEnvio = CStr(XMLRetornoConsulta.OuterXml)
+            strXMLRetornoEnvio = XMLRetornoConsulta.OuterXml
             Retorno = Util.RetornoEvento(strXMLRetornoEnvio)
             Retorno.ChaveEvento = id
             ' Only 135 and 155 count as accepted. Any other reply is saved as -sit-can_ERRO.xml.

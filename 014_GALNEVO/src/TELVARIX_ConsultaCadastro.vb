@@ -101,7 +101,7 @@ Public Class TELVARIX_ConsultaCadastro
             Servico = Nothing
 
             BubleXML = ""
-            BubleXML = Convert.ToString(XmlDoc.OuterXml)
+            BubleXML = XmlDoc.OuterXml
             Retorno = LerReciboConsulta(BubleXML)
 
             ' The reply is saved in the SalvaRetorno folder as <IE>-sitCad.xml, or as

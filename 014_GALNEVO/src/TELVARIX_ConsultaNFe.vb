@@ -94,7 +94,7 @@ Public Class TELVARIX_ConsultaNFe
             Servico.Dispose()
             Servico = Nothing
 
-            BubleXML = Convert.ToString(XmlDoc.OuterXml)
+            BubleXML = XmlDoc.OuterXml
             ' Holds the calling thread for one second before the reply is parsed.
             Thread.Sleep(1000)
             Retorno = RetornoConsulta(BubleXML)

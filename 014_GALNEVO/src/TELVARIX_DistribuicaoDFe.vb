@@ -146,7 +146,7 @@ Public Class TELVARIX_DistribuicaoDFe
             Dim xmlResult As XmlElement = connection.nfeDistDFeInteresse(Util.StringTOXml(_xmlString))
             connection.Dispose()
             System.Threading.Thread.Sleep(200)
-            _xmlString = Convert.ToString(xmlResult.OuterXml)
+            _xmlString = xmlResult.OuterXml
             ' The raw response is saved before parsing, so it exists even if reading it fails
             ' below.
             Util.GravarXML(SalvaRetorno + CNPJCPF + Format(DateTime.Now, "yyyyMMddTHHmmss") + "-Retorno.xml", _xmlString)

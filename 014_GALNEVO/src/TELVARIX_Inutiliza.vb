@@ -178,7 +178,7 @@ Public Class TELVARIX_Inutiliza
             If objWsProt IsNot Nothing Then objWsProt.Dispose()
         End Try
 
-        sRetorno = Convert.ToString(oNode.OuterXml)
+        sRetorno = oNode.OuterXml
 
         Retorno = Util.RetornoInutiliza(sRetorno)
 

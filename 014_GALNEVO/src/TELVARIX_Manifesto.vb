@@ -214,7 +214,7 @@ Public Class TELVARIX_Manifesto
             u = NFeManifes.nfeRecepcaoEventoNF(Util.StringTOXml(LoteString))
             NFeManifes.Dispose()
             NFeManifes = Nothing
-            LoteString = Convert.ToString(u.OuterXml)
+            LoteString = u.OuterXml
 
             Retorno = Util.RetornoEvento(LoteString)
             Retorno.ChaveEvento = Arquivo

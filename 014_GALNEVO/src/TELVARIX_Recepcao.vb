@@ -186,7 +186,7 @@ Public Class TELVARIX_Recepcao
             Threading.Thread.Sleep(300)
 
             'Salvar o Xml de retorno da chamada acima
-            TextoXML = Convert.ToString(XDoc.OuterXml)
+            TextoXML = XDoc.OuterXml
 
             If Trim(TextoXML) <> "" Then
                 ' An asynchronous answer carries a receipt number nRec, and the answer is saved as
