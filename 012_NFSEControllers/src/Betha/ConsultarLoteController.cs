@@ -48,18 +48,18 @@ namespace NFSE.Controllers.Betha
                     {
                         System.Console.WriteLine(soapResult);
 
-                        string newvem = path.Replace("arqxml", "retorno");
+                        string newPath = path.Replace("arqxml", "retorno");
                         // File.Copy does not overwrite, so an existing reply file makes this
                         // throw. It also throws when the path has no "arqxml", because source and
                         // destination are then the same file.
-                        File.Copy(path, newvem);
+                        File.Copy(path, newPath);
 
                         XmlDocument xmlArq = new XmlDocument();
-                        xmlArq.Load(newvem);
+                        xmlArq.Load(newPath);
                         xmlArq.RemoveAll();
 
                         // The raw SOAP reply is saved as it arrives, with no unescaping.
-                        File.WriteAllText(newvem, soapResult);
+                        File.WriteAllText(newPath, soapResult);
                         // The application closes after saving, whatever the result.
                         Application.Current.Shutdown();
                     }
@@ -67,14 +67,14 @@ namespace NFSE.Controllers.Betha
                     {
                         System.Console.WriteLine(soapResult);
 
-                        string newvem = path.Replace("arqxml", "retorno");
-                        File.Copy(path, newvem);
+                        string newPath = path.Replace("arqxml", "retorno");
+                        File.Copy(path, newPath);
 
                         XmlDocument xmlArq = new XmlDocument();
-                        xmlArq.Load(newvem);
+                        xmlArq.Load(newPath);
                         xmlArq.RemoveAll();
                    
-                        File.WriteAllText(newvem, soapResult);
+                        File.WriteAllText(newPath, soapResult);
                         Application.Current.Shutdown();
                     }
                 }

@@ -69,16 +69,16 @@ namespace NFSE.Controllers.Publica
 
                         // Without "arqxml" in the path, the output path equals the input path and
                         // the input file is replaced.
-                        string newvem = path.Replace("arqxml", "retorno");
-                        File.Delete(newvem);
-                        File.Copy(path, newvem);
+                        string newPath = path.Replace("arqxml", "retorno");
+                        File.Delete(newPath);
+                        File.Copy(path, newPath);
 
                         XmlDocument xmlArq = new XmlDocument();
-                        xmlArq.Load(newvem);
+                        xmlArq.Load(newPath);
                         xmlArq.RemoveAll();
 
                         // Replaces the copy's contents with the raw reply text.
-                        File.WriteAllText(newvem, soapResult);
+                        File.WriteAllText(newPath, soapResult);
                         Application.Current.Shutdown();
                     }
                 }

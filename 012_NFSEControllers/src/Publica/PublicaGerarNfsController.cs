@@ -85,15 +85,15 @@ namespace NFSE.Controllers.Publica
                     
                     // Without "arqxml" in the path, the output path is the input path and the
                     // signed input is lost.
-                    string newvem = path.Replace("arqxml", "retorno");
-                    File.Delete(newvem);
-                    File.Copy(path, newvem);
+                    string newPath = path.Replace("arqxml", "retorno");
+                    File.Delete(newPath);
+                    File.Copy(path, newPath);
 
                     XmlDocument xmlArq = new XmlDocument();
-                    xmlArq.Load(newvem);
+                    xmlArq.Load(newPath);
                     xmlArq.RemoveAll();
                     // The decoded reply replaces the contents of the copied file.
-                    File.WriteAllText(newvem, nova);
+                    File.WriteAllText(newPath, nova);
                     // The application closes after saving.
                     Application.Current.Shutdown();
                 }
@@ -155,15 +155,15 @@ namespace NFSE.Controllers.Publica
                         System.Console.WriteLine(nova);
 
                         // The reply goes into retorno.xml in the input file's folder.
-                        string newvem = Path.GetDirectoryName(path) + "\\retorno.xml";
-                        File.Delete(newvem);
-                        File.Copy(path, newvem);
+                        string newPath = Path.GetDirectoryName(path) + "\\retorno.xml";
+                        File.Delete(newPath);
+                        File.Copy(path, newPath);
 
                         XmlDocument xmlArq = new XmlDocument();
-                        xmlArq.Load(newvem);
+                        xmlArq.Load(newPath);
                         xmlArq.RemoveAll();
          
-                        File.WriteAllText(newvem, nova);
+                        File.WriteAllText(newPath, nova);
                         // The application closes after the reply is saved.
                         Application.Current.Shutdown();
                     }

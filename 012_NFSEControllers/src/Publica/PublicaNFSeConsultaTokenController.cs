@@ -90,15 +90,15 @@ namespace NFSE.Controllers.Publica
                     // Every "arqxml" in the path is replaced. If the path has none, the output
                     // path equals the input path, and the input is deleted and rewritten with the
                     // reply.
-                    string newvem = path.Replace("arqxml", "retorno");
-                    File.Delete(newvem);
-                    File.Copy(path, newvem);
+                    string newPath = path.Replace("arqxml", "retorno");
+                    File.Delete(newPath);
+                    File.Copy(path, newPath);
 
                     XmlDocument xmlArq = new XmlDocument();
-                    xmlArq.Load(newvem);
+                    xmlArq.Load(newPath);
                     xmlArq.RemoveAll();
 
-                    File.WriteAllText(newvem, nova);
+                    File.WriteAllText(newPath, nova);
                     // The application closes once the reply is saved.
                     Application.Current.Shutdown();
                 }

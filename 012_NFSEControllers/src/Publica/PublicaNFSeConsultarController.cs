@@ -97,19 +97,19 @@ namespace NFSE.Controllers.Publica
 
                         // If the path has no "arqxml", the output path is the input file itself,
                         // which gets deleted and replaced.
-                        string newvem = path.Replace("arqxml", "retorno");
-                        File.Delete(newvem);
+                        string newPath = path.Replace("arqxml", "retorno");
+                        File.Delete(newPath);
                         // The copy is loaded as XML once before being overwritten, so a broken
                         // copy throws here.
-                        File.Copy(path, newvem);
+                        File.Copy(path, newPath);
 
                         XmlDocument xmlArq = new XmlDocument();
-                        xmlArq.Load(newvem);
+                        xmlArq.Load(newPath);
                         xmlArq.RemoveAll();
                         
                         // Replaces the file contents with the decoded reply; the in-memory
                         // document is not saved.
-                        File.WriteAllText(newvem, nova);
+                        File.WriteAllText(newPath, nova);
                         Application.Current.Shutdown();
                     }
                 }
