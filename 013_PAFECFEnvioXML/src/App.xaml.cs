@@ -164,27 +164,27 @@ namespace PAFECF_EnvioXML
 						// date in the current culture.
 						if (mArgs.Length == 2)
 						{
-							EnvioEstoque_Pendente eaRZ = new EnvioEstoque_Pendente(Convert.ToString(mArgs[1]));
-							eaRZ.Activate();
-							eaRZ.Topmost = true;
-							eaRZ.ShowDialog();
+							EnvioEstoque_Pendente envioEstoque = new EnvioEstoque_Pendente(Convert.ToString(mArgs[1]));
+							envioEstoque.Activate();
+							envioEstoque.Topmost = true;
+							envioEstoque.ShowDialog();
 						}
 						else
 						{
-							EnviandoEstoque_Aguarde eRZ = new EnviandoEstoque_Aguarde(Convert.ToDateTime(mArgs[1]), Convert.ToString(mArgs[2]));
-							eRZ.Activate();
-							eRZ.Topmost = true;
-							eRZ.ShowDialog();
+							EnviandoEstoque_Aguarde enviandoEstoque = new EnviandoEstoque_Aguarde(Convert.ToDateTime(mArgs[1]), Convert.ToString(mArgs[2]));
+							enviandoEstoque.Activate();
+							enviandoEstoque.Topmost = true;
+							enviandoEstoque.ShowDialog();
 						}
 					}
 
 					if (mArgs[0] == "PROTOCOLO")
 					{
-						PAFECF_EnvioXML.ConsultaProtocolo Orelatorio = new PAFECF_EnvioXML.ConsultaProtocolo(Convert.ToString(mArgs[1]), Convert.ToString(mArgs[2]));
+						PAFECF_EnvioXML.ConsultaProtocolo consultaProtocolo = new PAFECF_EnvioXML.ConsultaProtocolo(Convert.ToString(mArgs[1]), Convert.ToString(mArgs[2]));
 
-						Orelatorio.Activate();
-						Orelatorio.Topmost = true;
-						Orelatorio.ShowDialog();
+						consultaProtocolo.Activate();
+						consultaProtocolo.Topmost = true;
+						consultaProtocolo.ShowDialog();
 					}
 
 					if(mArgs[0] == "PENDENCIA")
@@ -196,13 +196,13 @@ namespace PAFECF_EnvioXML
 						// the list window as a filter.
 						if(mArgs[1] == "JRPDV")
 						{
-							PAFECF_EnvioXML.View.PendenciasContribuinte eaRZ = new PAFECF_EnvioXML.View.PendenciasContribuinte();
-							eaRZ.ShowDialog();
+							PAFECF_EnvioXML.View.PendenciasContribuinte pendencias = new PAFECF_EnvioXML.View.PendenciasContribuinte();
+							pendencias.ShowDialog();
 						}
 						else
 						{
-							PAFECF_EnvioXML.View.PendenciasContribuinte_Lista eaRZ = new PAFECF_EnvioXML.View.PendenciasContribuinte_Lista(mArgs[1]);
-							eaRZ.ShowDialog();
+							PAFECF_EnvioXML.View.PendenciasContribuinte_Lista lista = new PAFECF_EnvioXML.View.PendenciasContribuinte_Lista(mArgs[1]);
+							lista.ShowDialog();
 						}
 
 					}
@@ -210,8 +210,8 @@ namespace PAFECF_EnvioXML
 					if(mArgs[0] == "REDUCOES_PENDENTE_NO_FISCO")
 					{
 						int iQuantidadeArquivoPendenteReducaoZ = 0;
-						var EnvioParte1 = new EnvioRZ_RequisitoLVIII(Convert.ToString(mArgs[1]), System.AppDomain.CurrentDomain.BaseDirectory);
-						iQuantidadeArquivoPendenteReducaoZ = EnvioParte1.Pendencias_ConsultaQuantidadePendente(Convert.ToString(mArgs[2]));
+						var requisitoLVIII = new EnvioRZ_RequisitoLVIII(Convert.ToString(mArgs[1]), System.AppDomain.CurrentDomain.BaseDirectory);
+						iQuantidadeArquivoPendenteReducaoZ = requisitoLVIII.Pendencias_ConsultaQuantidadePendente(Convert.ToString(mArgs[2]));
 						String sMesagem = "";
 						// Thresholds: 1 to 4 informs, 5 to 8 also asks to contact the supplier, 9
 						// warns that the 10th pending item blocks the program, and 10 or more
@@ -260,8 +260,8 @@ namespace PAFECF_EnvioXML
 					if (mArgs[0] == "ESTOQUES_PENDENTES_NO_FISCO")
 					{
 						int iQuantidadeArquivoPendenteEstoque = 0;
-						var EnvioParte1 = new EnvioEstoque_RequisitoLIX(System.AppDomain.CurrentDomain.BaseDirectory);
-						iQuantidadeArquivoPendenteEstoque = EnvioParte1.ConsultaEstoquesPendentes();
+						var requisitoLIX = new EnvioEstoque_RequisitoLIX(System.AppDomain.CurrentDomain.BaseDirectory);
+						iQuantidadeArquivoPendenteEstoque = requisitoLIX.ConsultaEstoquesPendentes();
 						String sMesagem = "";
 						// Uses the same 1–4 / 5–8 / 9 / 10+ thresholds as the Reduction Z check
 						// above.

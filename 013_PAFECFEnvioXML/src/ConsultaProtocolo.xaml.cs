@@ -28,14 +28,14 @@ namespace PAFECF_EnvioXML
 		{
 			// Runs on a worker thread, so the query blocks neither rendering nor the "Aguarde"
 			// label.
-			var EnvioParte1 = new EnvioDeArquivosXML.ConsultaProtocolo(_conexao, AppDomain.CurrentDomain.BaseDirectory, _protocolo);
+			var consulta = new EnvioDeArquivosXML.ConsultaProtocolo(_conexao, AppDomain.CurrentDomain.BaseDirectory, _protocolo);
 
 			// No error (null or empty) and the literal "Sucesso" both count as success; anything else
 			// shows the error text.
-			if (string.IsNullOrEmpty(EnvioParte1._Erro) || EnvioParte1._Erro == "Sucesso")
-				MessageBox.Show("Protocolo " + _protocolo + "\nSituação=" + EnvioParte1.codigoSituacao + "\nMensagem=" + EnvioParte1.mensagem, "Retorno da consulta", MessageBoxButton.OK, MessageBoxImage.Information);
+			if (string.IsNullOrEmpty(consulta._Erro) || consulta._Erro == "Sucesso")
+				MessageBox.Show("Protocolo " + _protocolo + "\nSituação=" + consulta.codigoSituacao + "\nMensagem=" + consulta.mensagem, "Retorno da consulta", MessageBoxButton.OK, MessageBoxImage.Information);
 			else
-				MessageBox.Show(EnvioParte1._Erro, "Erro!", MessageBoxButton.OK, MessageBoxImage.Stop);
+				MessageBox.Show(consulta._Erro, "Erro!", MessageBoxButton.OK, MessageBoxImage.Stop);
 
 			// Close must be marshalled to the UI thread because this method runs on a background
 			// thread.
