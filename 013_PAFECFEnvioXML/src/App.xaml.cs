@@ -80,7 +80,7 @@ namespace PAFECF_EnvioXML
 					if (mArgs.Length == 4)
 					{
 
-						PAFECF_EnvioXML.View.EnvioRZ orelatorioRZ = new PAFECF_EnvioXML.View.EnvioRZ(Convert.ToString(mArgs[2]), Convert.ToString(mArgs[3]), true, Convert.ToString(mArgs[1]));
+						PAFECF_EnvioXML.View.EnvioRZ orelatorioRZ = new PAFECF_EnvioXML.View.EnvioRZ(mArgs[2], mArgs[3], true, mArgs[1]);
 						orelatorioRZ.Activate();
 						orelatorioRZ.Topmost = true;
 						orelatorioRZ.ShowDialog();
@@ -94,7 +94,7 @@ namespace PAFECF_EnvioXML
 
 						// Convert.ToInt16 throws on a value that is not numeric or does not fit in
 						// Int16, for example "40000".
-						EnviandoRZ_Aguarde eaRZ = new EnviandoRZ_Aguarde(Convert.ToString(mArgs[2]), Convert.ToInt16(mArgs[3]), Convert.ToString(mArgs[4]), true, mArgs[1], _bEnviarUltimaRZIndividualmente);
+						EnviandoRZ_Aguarde eaRZ = new EnviandoRZ_Aguarde(mArgs[2], Convert.ToInt16(mArgs[3]), mArgs[4], true, mArgs[1], _bEnviarUltimaRZIndividualmente);
 						eaRZ.Activate();
 						eaRZ.Topmost = true;
 						eaRZ.ShowDialog();
@@ -117,7 +117,7 @@ namespace PAFECF_EnvioXML
 					// is true.
 					if (mArgs.Length == 4)
 					{
-						ConsultaRZ orelatorioRZ = new ConsultaRZ(Convert.ToString(mArgs[2]), Convert.ToString(mArgs[3]), Convert.ToString(mArgs[1]));
+						ConsultaRZ orelatorioRZ = new ConsultaRZ(mArgs[2], mArgs[3], mArgs[1]);
 
 						orelatorioRZ.Activate();
 						orelatorioRZ.Topmost = true;
@@ -125,14 +125,14 @@ namespace PAFECF_EnvioXML
 					}
 					else if( mArgs.Length == 6 && !_bEnviarUltimaRZIndividualmente )
 					{
-						EnvioRZ_RequisitoLVIII RequisitoLVIII = new EnvioRZ_RequisitoLVIII(Convert.ToString(mArgs[2]), Convert.ToInt16(mArgs[3]), Convert.ToString(mArgs[4]), Convert.ToString(mArgs[1]), AppDomain.CurrentDomain.BaseDirectory);
+						EnvioRZ_RequisitoLVIII RequisitoLVIII = new EnvioRZ_RequisitoLVIII(mArgs[2], Convert.ToInt16(mArgs[3]), mArgs[4], mArgs[1], AppDomain.CurrentDomain.BaseDirectory);
 						RequisitoLVIII.RZ_Conulta();
 
 						System.Windows.Application.Current.Shutdown(); //Sem esta linha, o windows não finaliza a task do aplicativo. 
 					}
 					else
 					{
-						EnviandoRZ_Aguarde eaRZ = new EnviandoRZ_Aguarde(Convert.ToString(mArgs[2]), Convert.ToInt16(mArgs[3]), Convert.ToString(mArgs[4]), false, Convert.ToString(mArgs[1]), _bEnviarUltimaRZIndividualmente);
+						EnviandoRZ_Aguarde eaRZ = new EnviandoRZ_Aguarde(mArgs[2], Convert.ToInt16(mArgs[3]), mArgs[4], false, mArgs[1], _bEnviarUltimaRZIndividualmente);
 						eaRZ.Topmost = false;
 						eaRZ.Activate();
 						if (_bEnviarUltimaRZIndividualmente)
@@ -145,12 +145,12 @@ namespace PAFECF_EnvioXML
 				// CANCELARZ and REPROCESSAR need five arguments and exit once the call returns.
 				if (mArgs[0] == "CANCELARZ")
 				{
-					EnvioRZ_RequisitoLVIII RequisitoLVIII = new EnvioRZ_RequisitoLVIII(Convert.ToString(mArgs[2]), Convert.ToInt16(mArgs[3]), Convert.ToString(mArgs[4]), Convert.ToString(mArgs[1]), AppDomain.CurrentDomain.BaseDirectory);
+					EnvioRZ_RequisitoLVIII RequisitoLVIII = new EnvioRZ_RequisitoLVIII(mArgs[2], Convert.ToInt16(mArgs[3]), mArgs[4], mArgs[1], AppDomain.CurrentDomain.BaseDirectory);
 					RequisitoLVIII.Cancelar();
 					System.Windows.Application.Current.Shutdown(); //Sem esta linha, o windows não finaliza a task do aplicativo. 
 				}else if (mArgs[0] == "REPROCESSAR")
 				{
-					EnvioRZ_RequisitoLVIII RequisitoLVIII = new EnvioRZ_RequisitoLVIII(Convert.ToString(mArgs[2]), Convert.ToInt16(mArgs[3]), Convert.ToString(mArgs[4]), Convert.ToString(mArgs[1]), AppDomain.CurrentDomain.BaseDirectory);
+					EnvioRZ_RequisitoLVIII RequisitoLVIII = new EnvioRZ_RequisitoLVIII(mArgs[2], Convert.ToInt16(mArgs[3]), mArgs[4], mArgs[1], AppDomain.CurrentDomain.BaseDirectory);
 					RequisitoLVIII.Reprocessar();
 					System.Windows.Application.Current.Shutdown(); //Sem esta linha, o windows não finaliza a task do aplicativo. 
 				}
@@ -164,14 +164,14 @@ namespace PAFECF_EnvioXML
 						// date in the current culture.
 						if (mArgs.Length == 2)
 						{
-							EnvioEstoque_Pendente envioEstoque = new EnvioEstoque_Pendente(Convert.ToString(mArgs[1]));
+							EnvioEstoque_Pendente envioEstoque = new EnvioEstoque_Pendente(mArgs[1]);
 							envioEstoque.Activate();
 							envioEstoque.Topmost = true;
 							envioEstoque.ShowDialog();
 						}
 						else
 						{
-							EnviandoEstoque_Aguarde enviandoEstoque = new EnviandoEstoque_Aguarde(Convert.ToDateTime(mArgs[1]), Convert.ToString(mArgs[2]));
+							EnviandoEstoque_Aguarde enviandoEstoque = new EnviandoEstoque_Aguarde(Convert.ToDateTime(mArgs[1]), mArgs[2]);
 							enviandoEstoque.Activate();
 							enviandoEstoque.Topmost = true;
 							enviandoEstoque.ShowDialog();
@@ -180,7 +180,7 @@ namespace PAFECF_EnvioXML
 
 					if (mArgs[0] == "PROTOCOLO")
 					{
-						PAFECF_EnvioXML.ConsultaProtocolo consultaProtocolo = new PAFECF_EnvioXML.ConsultaProtocolo(Convert.ToString(mArgs[1]), Convert.ToString(mArgs[2]));
+						PAFECF_EnvioXML.ConsultaProtocolo consultaProtocolo = new PAFECF_EnvioXML.ConsultaProtocolo(mArgs[1], mArgs[2]);
 
 						consultaProtocolo.Activate();
 						consultaProtocolo.Topmost = true;
@@ -210,8 +210,8 @@ namespace PAFECF_EnvioXML
 					if(mArgs[0] == "REDUCOES_PENDENTE_NO_FISCO")
 					{
 						int iQuantidadeArquivoPendenteReducaoZ = 0;
-						var requisitoLVIII = new EnvioRZ_RequisitoLVIII(Convert.ToString(mArgs[1]), System.AppDomain.CurrentDomain.BaseDirectory);
-						iQuantidadeArquivoPendenteReducaoZ = requisitoLVIII.Pendencias_ConsultaQuantidadePendente(Convert.ToString(mArgs[2]));
+						var requisitoLVIII = new EnvioRZ_RequisitoLVIII(mArgs[1], System.AppDomain.CurrentDomain.BaseDirectory);
+						iQuantidadeArquivoPendenteReducaoZ = requisitoLVIII.Pendencias_ConsultaQuantidadePendente(mArgs[2]);
 						String sMesagem = "";
 						// Thresholds: 1 to 4 informs, 5 to 8 also asks to contact the supplier, 9
 						// warns that the 10th pending item blocks the program, and 10 or more
