@@ -138,9 +138,9 @@ namespace JR_Download_WPF
 
             storyboardWindow.Begin(Formulario);
 
-            var transformGroup = (Transform)btRevelar.RenderTransform;
+            var rotacao = btRevelar.RenderTransform;
 
-            transformGroup.BeginAnimation(RotateTransform.AngleProperty, ObterAnimacaoBotao());
+            rotacao.BeginAnimation(RotateTransform.AngleProperty, ObterAnimacaoBotao());
 
             // Toggled only after both animations are built, because each reads _revelado to pick
             // its target. While hidden, the window grows to 420 and the arrow turns to 180.
