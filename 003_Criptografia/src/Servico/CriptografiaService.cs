@@ -14,9 +14,9 @@ namespace Criptografia.Servico
             IV = Encoding.ASCII.GetBytes("KEY_HERE")
         };
 
-        public string CriptografarString(string bytes)
+        public string CriptografarString(string texto)
         {
-            if (string.IsNullOrEmpty(bytes))
+            if (string.IsNullOrEmpty(texto))
                 throw new ArgumentNullException("Sem Valores para criptografia!");
 
             var ms = new MemoryStream();
@@ -24,7 +24,7 @@ namespace Criptografia.Servico
             var encryptStream = new CryptoStream(ms, desEncrypt, CryptoStreamMode.Write);
             var sw = new StreamWriter(encryptStream);
 
-            sw.Write(bytes);
+            sw.Write(texto);
             sw.Flush();
             encryptStream.FlushFinalBlock();
             sw.Flush();
@@ -35,9 +35,9 @@ namespace Criptografia.Servico
         public string DescriptografarString(string cryptedString)
         {
             var ms = new MemoryStream(Convert.FromBase64String(cryptedString));
-            ICryptoTransform desEncrypt = DesCryptoServiceProvider.CreateDecryptor();
-            var encryptStream = new CryptoStream(ms, desEncrypt, CryptoStreamMode.Read);
-            var sr = new StreamReader(encryptStream);
+            ICryptoTransform desDecrypt = DesCryptoServiceProvider.CreateDecryptor();
+            var decryptStream = new CryptoStream(ms, desDecrypt, CryptoStreamMode.Read);
+            var sr = new StreamReader(decryptStream);
 
             return sr.ReadToEnd();
         }
