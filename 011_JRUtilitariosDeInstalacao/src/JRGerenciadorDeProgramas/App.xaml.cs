@@ -12,7 +12,7 @@ namespace JRGerenciadorDeProgramas
     /// <summary>
     /// Interaction logic for App.xaml
     /// </summary>
-    public partial class App2 : Application
+    public partial class App : Application
     {
     }
 }
