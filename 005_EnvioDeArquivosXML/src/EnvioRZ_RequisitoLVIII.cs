@@ -345,10 +345,10 @@ namespace EnvioDeArquivosXML
                     throw new Exception("Não foram encontrados registros na Reg05! \nContate o suporte.");
 
             if (registro_reg02.VendaBrutaDiaria != decTotalVBR_Reg03)
-                if (Math.Abs(registro_reg02.VendaBrutaDiaria - decTotalVBR_Reg03) > Convert.ToDecimal(0.5))
+                if (Math.Abs(registro_reg02.VendaBrutaDiaria - decTotalVBR_Reg03) > 0.5m)
                     throw new Exception("O valor da venda bruta diaria na Reg02 (" + registro_reg02.VendaBrutaDiaria.ToString() + "), não bate com o valor total da Reg03(" + decTotalVBR_Reg03.ToString() + ")! \nContate o suporte.");
 
-            if (Math.Abs(decTotalVBR_Reg05- decTotalVBR_Reg03) > Convert.ToDecimal(0.5))
+            if (Math.Abs(decTotalVBR_Reg05- decTotalVBR_Reg03) > 0.5m)
                 throw new Exception("O valor da venda bruta diaria na Reg03 (" + decTotalVBR_Reg03.ToString() + "), não bate com o valor total da Reg05 (" + decTotalVBR_Reg05.ToString() + ")! \nContate o suporte.");
 
             return true;

@@ -46,6 +46,6 @@ namespace JR_EtiquetaPersonalizada.Util
         /// <param name="twips"></param>
         /// <returns>valor em centímetros</returns>
         public static decimal ConverterTwipsParaCentimetros(this int twips) =>
-            Convert.ToDecimal(Math.Round(Convert.ToDecimal(twips / Convert.ToDecimal(TaxaDeConversaoDeTwipsParaCentimetros)), decimals: 2));
+            Math.Round(twips / TaxaDeConversaoDeTwipsParaCentimetros, decimals: 2);
     }
 }

@@ -188,7 +188,7 @@ namespace WebServiceNFe.Repositorio
                     sql.Append(" Protocolo = ?");
                     parametros.Add(nota.Protocolo);
                 }
-                if ((int) nota.UltimoEventoCodigo > 0)
+                if (nota.UltimoEventoCodigo > 0)
                 {
                     // OperacaoNaoRealizada also hides the invoice.
                     if (nota.UltimoEventoCodigo == ETipoEvento.OperacaoNaoRealizada)

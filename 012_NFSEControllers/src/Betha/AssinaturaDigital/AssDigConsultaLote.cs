@@ -55,8 +55,8 @@ namespace NFSE.Controllers.Betha.AssinaturaDigital
                 X509Certificate2Collection col = store.Certificates;
                 // With validOnly false, only the validity period is tested, not the chain or
                 // revocation.
-                X509Certificate2Collection fcollection = (X509Certificate2Collection)col.Find(X509FindType.FindByTimeValid, DateTime.Now, false);
-                X509Certificate2Collection scollection = (X509Certificate2Collection)fcollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, false);
+                X509Certificate2Collection fcollection = col.Find(X509FindType.FindByTimeValid, DateTime.Now, false);
+                X509Certificate2Collection scollection = fcollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, false);
 
                 // Only the empty string opens the picker; any other value is matched as an exact
                 // subject distinguished name, keeping the first match.
@@ -125,7 +125,7 @@ namespace NFSE.Controllers.Betha.AssinaturaDigital
                 store.Open(OpenFlags.OpenExistingOnly);
 
                 X509Certificate2Collection col = store.Certificates;
-                X509Certificate2Collection collection = (X509Certificate2Collection)col.Find(X509FindType.FindBySubjectDistinguishedName, vCertSubjectName, false);
+                X509Certificate2Collection collection = col.Find(X509FindType.FindBySubjectDistinguishedName, vCertSubjectName, false);
                 if (collection.Count == 0)
                 {
                     erro = 2;
