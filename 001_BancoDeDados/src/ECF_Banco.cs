@@ -93,7 +93,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -136,7 +136,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -181,7 +181,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -216,7 +216,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -273,7 +273,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -321,7 +321,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -410,7 +410,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -454,7 +454,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -499,7 +499,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -530,7 +530,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }

@@ -445,7 +445,7 @@ namespace BancoDeDados
             {
                 // Any failure, including the explicit one above, is rethrown as a new Exception
                 // whose text carries the HResult and the message.
-                throw new Exception("Erro ao inserir registro! \nCódigo :" + ex.HResult.ToString() + "\nMensagem : " + ex.Message.ToString());
+                throw new Exception("Erro ao inserir registro! \nCódigo :" + ex.HResult.ToString() + "\nMensagem : " + ex.Message);
             }
         }
 
@@ -704,7 +704,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -822,7 +822,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -865,7 +865,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }
@@ -909,7 +909,7 @@ namespace BancoDeDados
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }

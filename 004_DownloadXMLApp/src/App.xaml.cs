@@ -24,7 +24,7 @@ namespace DownloadXMLApp
         {
             Exception ExceptionSistema = (Exception)e.ExceptionObject;
 
-            MessageBox.Show(ExceptionSistema.Message.ToString(), "Erro!", MessageBoxButton.OK, MessageBoxImage.Stop);
+            MessageBox.Show(ExceptionSistema.Message, "Erro!", MessageBoxButton.OK, MessageBoxImage.Stop);
         }
 
         private void Application_Startup(object sender, StartupEventArgs e)

@@ -70,13 +70,13 @@ namespace DownloadXMLApp
                             if (lExibirMensagem)
                                 MessageBox.Show(ex.Message, "Atenção!", MessageBoxButton.OK, MessageBoxImage.Warning);
                             else
-                                jrLogController.EnviarErro(ex.Message.ToString());
+                                jrLogController.EnviarErro(ex.Message);
                         }
                         catch (Exception ex)
                         {
                             // Other exceptions are always logged and never shown, even when the
                             // flag is set.
-                            jrLogController.EnviarErro(ex.Message.ToString());
+                            jrLogController.EnviarErro(ex.Message);
                         }
                     }
                     else if (App.mArgs[1].ToString().ToUpper() == "CIENCIA")
@@ -93,7 +93,7 @@ namespace DownloadXMLApp
                         }
                         catch (Exception ex)
                         {
-                            jrLogController.EnviarErro(ex.Message.ToString());
+                            jrLogController.EnviarErro(ex.Message);
                         }
                     }
                     else if (App.mArgs[1].ToString().ToUpper() == "DOWNLOADXML")
@@ -125,11 +125,11 @@ namespace DownloadXMLApp
                             if (lExibirMensagem)
                                 MessageBox.Show(ex.Message, "Atenção!", MessageBoxButton.OK, MessageBoxImage.Warning);
                             else
-                                jrLogController.EnviarErro(ex.Message.ToString());
+                                jrLogController.EnviarErro(ex.Message);
                         }
                         catch (Exception ex)
                         {
-                            jrLogController.EnviarErro(ex.Message.ToString());
+                            jrLogController.EnviarErro(ex.Message);
                         }
                     }
                     else

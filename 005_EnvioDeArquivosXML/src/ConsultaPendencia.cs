@@ -92,7 +92,7 @@ namespace EnvioDeArquivosXML
 
                 // Any failure is reported only through _Erro and a null return, the same result as
                 // an empty or failed response.
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return null;
             }
         }

@@ -140,7 +140,7 @@ namespace EnvioDeArquivosXML
             catch (Exception ex)
             {
 
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return false;
             }
 
@@ -250,7 +250,7 @@ namespace EnvioDeArquivosXML
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return false;
             }
         }

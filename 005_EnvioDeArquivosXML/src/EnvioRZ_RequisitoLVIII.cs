@@ -237,7 +237,7 @@ namespace EnvioDeArquivosXML
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString());
+                throw new Exception(ex.Message);
             }
         }
         public Boolean RZ_Conulta()
@@ -268,7 +268,7 @@ namespace EnvioDeArquivosXML
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return false;
             }
         }
@@ -471,7 +471,7 @@ namespace EnvioDeArquivosXML
                 ArquivoXML.Load(xDoc.CreateReader());
 
                 XmlDocument mensagemelemento = AssinarArquivo("Mensagem", ArquivoXML,"Manutencao");
-                ArquivoXML.LoadXml(mensagemelemento.InnerXml.ToString());
+                ArquivoXML.LoadXml(mensagemelemento.InnerXml);
                 if (CancelarArquivo())
 				{
                     Reg02 registro = new Reg02();
@@ -488,7 +488,7 @@ namespace EnvioDeArquivosXML
 			}
             catch(Exception e)
 			{ 
-                _Erro = e.Message.ToString(); 
+                _Erro = e.Message; 
             }
             return false;
         }
@@ -514,7 +514,7 @@ namespace EnvioDeArquivosXML
 
            
                 XmlDocument mensagemelemento = AssinarArquivo("Mensagem", ArquivoXML, "Manutencao");
-                ArquivoXML.LoadXml(mensagemelemento.InnerXml.ToString());
+                ArquivoXML.LoadXml(mensagemelemento.InnerXml);
                 if (ReprocessarArquivo())
                 {
                     Reg02 registro = new Reg02();
@@ -531,7 +531,7 @@ namespace EnvioDeArquivosXML
             }
             catch (Exception e)
             { 
-                _Erro = e.Message.ToString();               
+                _Erro = e.Message;               
             }
             return false;
 

@@ -36,7 +36,7 @@ namespace PAFECF_EnvioXML
 		{
 			Exception ExceptionSistema = (Exception)e.ExceptionObject;
 
-			MessageBox.Show(ExceptionSistema.Message.ToString(), "Erro!", MessageBoxButton.OK, MessageBoxImage.Stop);
+			MessageBox.Show(ExceptionSistema.Message, "Erro!", MessageBoxButton.OK, MessageBoxImage.Stop);
 		}
 
 		[System.Runtime.InteropServices.DllImport("msvcr71.dll", CallingConvention = System.Runtime.InteropServices.CallingConvention.Cdecl)]

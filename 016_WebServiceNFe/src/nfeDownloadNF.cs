@@ -326,7 +326,7 @@ namespace WebServiceNFe {
                 return ConverteStringParaXML(_xmlRetorno.ToString());
             }
             catch (Exception ex) {
-                new JRLogController(_empresa).EnviarErro("Local : BaixarListaNSU\nMensagem : " + ex.Message.ToString());
+                new JRLogController(_empresa).EnviarErro("Local : BaixarListaNSU\nMensagem : " + ex.Message);
             }
             return null;
         }

@@ -47,7 +47,7 @@ namespace BancoDeDados.Base
       catch (Exception any)
       {
          // Errors are reported through the return value and _Erro, never thrown.
-         _Erro = any.Message.ToString();
+         _Erro = any.Message;
         return false;
       }
     }
@@ -65,7 +65,7 @@ namespace BancoDeDados.Base
       }
       catch (Exception any)
       {
-        _Erro = any.Message.ToString();
+        _Erro = any.Message;
         return false; 
       }
     } 
@@ -93,7 +93,7 @@ namespace BancoDeDados.Base
         // On failure the connection is closed before rethrowing, so the caller must reopen it
         // before the next query.
         _dbConnection.Close();
-        throw new Exception("Erro ao selecionar registros. \nMotivo: " + any.Message.ToString());
+        throw new Exception("Erro ao selecionar registros. \nMotivo: " + any.Message);
       }
     }
 
@@ -118,7 +118,7 @@ namespace BancoDeDados.Base
       catch (Exception any)
       {
         _dbConnection.Close();
-        throw new Exception("Erro ao selecionar registros. \nMotivo: " + any.Message.ToString());
+        throw new Exception("Erro ao selecionar registros. \nMotivo: " + any.Message);
       }
     }    
 
@@ -143,7 +143,7 @@ namespace BancoDeDados.Base
       {
         // An error here closes the connection but does not throw.
         _dbConnection.Close();
-        _Erro = any.Message.ToString();
+        _Erro = any.Message;
         return 0;
       }
     }
@@ -165,7 +165,7 @@ namespace BancoDeDados.Base
       }
       catch (Exception any)
       {
-        _Erro = any.Message.ToString();
+        _Erro = any.Message;
       }
     }
 
@@ -186,7 +186,7 @@ namespace BancoDeDados.Base
       }
       catch (Exception any)
       {
-        _Erro = any.Message.ToString();
+        _Erro = any.Message;
         return false;
       }
     }

@@ -334,7 +334,7 @@ namespace NFSE.Controllers.Publica
                 XmlAttributeCollection elemAtrib = ArqXML.GetElementsByTagName(RefUri).Item(0).Attributes;
                 // Uses the first attribute of the first matching element, whatever its name. For
                 // example, <InfRps Id="r1"> gives "#r1".
-                reference.Uri = "#" + elemAtrib.Item(0).InnerXml.ToString();
+                reference.Uri = "#" + elemAtrib.Item(0).InnerXml;
 
                 reference.AddTransform(new XmlDsigEnvelopedSignatureTransform());
                 // This canonicalization keeps comments, unlike the other two signing methods.
@@ -399,7 +399,7 @@ namespace NFSE.Controllers.Publica
 
             // get Uri which needs to be signed.;
             XmlAttributeCollection elemAtrib = Document.GetElementsByTagName(RefUri).Item(0).Attributes;
-            reference.Uri = "#" + elemAtrib.Item(0).InnerXml.ToString();
+            reference.Uri = "#" + elemAtrib.Item(0).InnerXml;
 
             // true makes the enveloped transform keep comments.
             XmlDsigEnvelopedSignatureTransform env = new XmlDsigEnvelopedSignatureTransform(true);

@@ -258,7 +258,7 @@ namespace NFSE.Controllers.Betha.AssinaturaDigital
 
                 // Takes the first attribute whatever its name; an element with no attributes
                 // throws, and the method returns null.
-                reference.Uri = "#" + _Uri.Item(0).InnerXml.ToString();
+                reference.Uri = "#" + _Uri.Item(0).InnerXml;
 
 
                 XmlDsigEnvelopedSignatureTransform env = new XmlDsigEnvelopedSignatureTransform();
