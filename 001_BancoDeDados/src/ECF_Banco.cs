@@ -51,7 +51,7 @@ namespace BancoDeDados
             OdbcDataReader dr = _Banco.Selecao(query);
             dr.Read();
 
-            return Convert.ToDateTime(dr.GetDateTime(dr.GetOrdinal("BlocoX_Inicio")));
+            return dr.GetDateTime(dr.GetOrdinal("BlocoX_Inicio"));
         }
 
         public IList<Reg02> Reg02_SelecaoRegistro(string where)
@@ -72,19 +72,19 @@ namespace BancoDeDados
                 {
                     var registrosimpressora02 = new Reg02
                     {
-                        SerieImpressora = Convert.ToString(dr.GetString(dr.GetOrdinal("SerieImpressora"))),
-                        CRZ = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("CRZ"))),
-                        COO = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("COO"))),
-                        CRO = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("CRO"))),
-                        DataMovimentacao = Convert.ToDateTime(dr.GetDateTime(dr.GetOrdinal("DataMov"))),
+                        SerieImpressora = dr.GetString(dr.GetOrdinal("SerieImpressora")),
+                        CRZ = dr.GetInt32(dr.GetOrdinal("CRZ")),
+                        COO = dr.GetInt32(dr.GetOrdinal("COO")),
+                        CRO = dr.GetInt32(dr.GetOrdinal("CRO")),
+                        DataMovimentacao = dr.GetDateTime(dr.GetOrdinal("DataMov")),
                         DataEmissao = Convert.ToDateTime(dr.GetString(dr.GetOrdinal("DataEmissao")) + " " + dr.GetString(dr.GetOrdinal("HoraEmissao"))),
-                        VendaBrutaDiaria = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("VendaBrutaDiaria"))),
-                        COOIni = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("COOIni"))),
-                        COOFin = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("CooFin"))),
-                        GTAtual = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("GTAtual"))),
-                        DigVerPaf = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("digverpaf"))),
-                        NrECF = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("nrecf"))),
-                        Protocolo = Convert.ToString(dr.GetString(dr.GetOrdinal("Protocolo")))
+                        VendaBrutaDiaria = dr.GetDecimal(dr.GetOrdinal("VendaBrutaDiaria")),
+                        COOIni = dr.GetInt32(dr.GetOrdinal("COOIni")),
+                        COOFin = dr.GetInt32(dr.GetOrdinal("CooFin")),
+                        GTAtual = dr.GetDecimal(dr.GetOrdinal("GTAtual")),
+                        DigVerPaf = dr.GetInt32(dr.GetOrdinal("digverpaf")),
+                        NrECF = dr.GetInt32(dr.GetOrdinal("nrecf")),
+                        Protocolo = dr.GetString(dr.GetOrdinal("Protocolo"))
                     };
 
                     listaregistrosimpressora02.Add(registrosimpressora02);
@@ -120,13 +120,13 @@ namespace BancoDeDados
                 {
                     var registrosimpressora03 = new Reg03
                     {
-                        SerieImpressora = Convert.ToString(dr.GetString(dr.GetOrdinal("SerieImpressora"))),
-                        DataMovimentacao = Convert.ToDateTime(dr.GetDateTime(dr.GetOrdinal("DataMov"))),
-                        CRZ = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("CRZ"))),
-                        TotalizadorParcial = Convert.ToString(dr.GetString(dr.GetOrdinal("TotalizadorParcial"))),
-                        ValorAcumulado = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("ValorAcumulado"))),
-                        DigVerPaf = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("digverpaf"))),
-                        NrECF = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("nrecf")))
+                        SerieImpressora = dr.GetString(dr.GetOrdinal("SerieImpressora")),
+                        DataMovimentacao = dr.GetDateTime(dr.GetOrdinal("DataMov")),
+                        CRZ = dr.GetInt32(dr.GetOrdinal("CRZ")),
+                        TotalizadorParcial = dr.GetString(dr.GetOrdinal("TotalizadorParcial")),
+                        ValorAcumulado = dr.GetDecimal(dr.GetOrdinal("ValorAcumulado")),
+                        DigVerPaf = dr.GetInt32(dr.GetOrdinal("digverpaf")),
+                        NrECF = dr.GetInt32(dr.GetOrdinal("nrecf"))
                     };
 
                     listaRegistrosImpressora.Add(registrosimpressora03);
@@ -159,21 +159,21 @@ namespace BancoDeDados
                 {
                     var registrosimpressora04 = new Reg04
                     {
-                        SerieImpressora = Convert.ToString(dr.GetString(dr.GetOrdinal("SerieImpressora"))),
-                        DataMovimentacao = Convert.ToDateTime(dr.GetDateTime(dr.GetOrdinal("DataMov"))),
-                        CCF = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("CCF"))),
-                        COO = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("COO"))),
-                        SubTotalDoc = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("SubTotalDoc"))),
-                        Desconto = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("Desconto"))),
-                        Acrescimo = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("Acrescimo"))),
-                        ValorTotalAliq = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("ValorTotalLiq"))),
+                        SerieImpressora = dr.GetString(dr.GetOrdinal("SerieImpressora")),
+                        DataMovimentacao = dr.GetDateTime(dr.GetOrdinal("DataMov")),
+                        CCF = dr.GetInt32(dr.GetOrdinal("CCF")),
+                        COO = dr.GetInt32(dr.GetOrdinal("COO")),
+                        SubTotalDoc = dr.GetDecimal(dr.GetOrdinal("SubTotalDoc")),
+                        Desconto = dr.GetDecimal(dr.GetOrdinal("Desconto")),
+                        Acrescimo = dr.GetDecimal(dr.GetOrdinal("Acrescimo")),
+                        ValorTotalAliq = dr.GetDecimal(dr.GetOrdinal("ValorTotalLiq")),
                         Cancelado = Convert.ToChar(dr.GetChar(dr.GetOrdinal("Cancelado"))),
-                        NomeCliente = Convert.ToString(dr.GetString(dr.GetOrdinal("nomecliente"))),
-                        CnpjCpf = Convert.ToString(dr.GetString(dr.GetOrdinal("cnpj_cpf"))),
-                        DigVerPaf = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("digverpaf"))),
-                        NrECF = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("nrecf"))),
-                        OperadorId = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("Operador"))),
-                        OperadorNome = Convert.ToString(dr.GetString(dr.GetOrdinal("NomeOperador")))
+                        NomeCliente = dr.GetString(dr.GetOrdinal("nomecliente")),
+                        CnpjCpf = dr.GetString(dr.GetOrdinal("cnpj_cpf")),
+                        DigVerPaf = dr.GetInt32(dr.GetOrdinal("digverpaf")),
+                        NrECF = dr.GetInt32(dr.GetOrdinal("nrecf")),
+                        OperadorId = dr.GetInt32(dr.GetOrdinal("Operador")),
+                        OperadorNome = dr.GetString(dr.GetOrdinal("NomeOperador"))
                     };
                     listaRegistrosImpressora.Add(registrosimpressora04);
                 }
@@ -204,10 +204,10 @@ namespace BancoDeDados
                 {
                     var registrosimpressora03 = new Reg03
                     {
-                        SerieImpressora = Convert.ToString(dr.GetString(dr.GetOrdinal("SerieImpressora"))),
+                        SerieImpressora = dr.GetString(dr.GetOrdinal("SerieImpressora")),
                         DataMovimentacao = Convert.ToDateTime(dr.GetDate(dr.GetOrdinal("DataMov")).ToString("dd-MM-yyyy")),
-                        TotalizadorParcial = Convert.ToString(dr.GetString(dr.GetOrdinal("Tx_Icms"))),
-                        ValorAcumulado = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("ValorTotalLiquido")))
+                        TotalizadorParcial = dr.GetString(dr.GetOrdinal("Tx_Icms")),
+                        ValorAcumulado = dr.GetDecimal(dr.GetOrdinal("ValorTotalLiquido"))
                     };
 
                     listaRegistrosImpressora.Add(registrosimpressora03);
@@ -243,29 +243,29 @@ namespace BancoDeDados
 
                     var registrosimpressora05 = new Reg05
                     {
-                        SerieImpressora = Convert.ToString(dr.GetString(dr.GetOrdinal("SerieImpressora"))),
+                        SerieImpressora = dr.GetString(dr.GetOrdinal("SerieImpressora")),
                         DataMovimentacao = Convert.ToDateTime(dr.GetDate(dr.GetOrdinal("DataMov")).ToString("dd-MM-yyyy") + " " + dr.GetString(dr.GetOrdinal("Horario"))),
                         COO = Convert.ToInt32(dr.GetDecimal(dr.GetOrdinal("COO"))),
                         CCF = Convert.ToInt32(dr.GetDecimal(dr.GetOrdinal("CCF"))),
-                        NumeroItem = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("NumeroItem"))),
-                        CodigoProduto = Convert.ToString(dr.GetString(dr.GetOrdinal("CodigoProd"))),
-                        Descricao = Convert.ToString(dr.GetString(dr.GetOrdinal("descricao"))),
-                        Quantidade = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("Quantidade"))),
-                        Unidade = Convert.ToString(dr.GetString(dr.GetOrdinal("Unidade"))),
-                        ValorUnitario = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("ValorUnitario"))),
-                        ValortotalLiquido = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("ValorTotalLiquido"))),
-                        TxICMS = Convert.ToString(dr.GetString(dr.GetOrdinal("Tx_ICMS"))),
+                        NumeroItem = dr.GetInt32(dr.GetOrdinal("NumeroItem")),
+                        CodigoProduto = dr.GetString(dr.GetOrdinal("CodigoProd")),
+                        Descricao = dr.GetString(dr.GetOrdinal("descricao")),
+                        Quantidade = dr.GetDecimal(dr.GetOrdinal("Quantidade")),
+                        Unidade = dr.GetString(dr.GetOrdinal("Unidade")),
+                        ValorUnitario = dr.GetDecimal(dr.GetOrdinal("ValorUnitario")),
+                        ValortotalLiquido = dr.GetDecimal(dr.GetOrdinal("ValorTotalLiquido")),
+                        TxICMS = dr.GetString(dr.GetOrdinal("Tx_ICMS")),
                         IAT = string.IsNullOrWhiteSpace(strIAT) ? 'A' : Convert.ToChar(strIAT),
                         IPPT = string.IsNullOrWhiteSpace(strIPPT) ? 'T' : Convert.ToChar(strIPPT),
                         Cancelado = string.IsNullOrWhiteSpace(strCancelado) ? 'N' : Convert.ToChar(strCancelado),
-                        CST = Convert.ToString(dr.GetString(dr.GetOrdinal("cst"))),
-                        CFOP = Convert.ToString(dr.GetString(dr.GetOrdinal("cfop"))),
-                        CSTPIS = Convert.ToString(dr.GetString(dr.GetOrdinal("cstpis"))),
-                        ValorPis = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("valorpis"))),
-                        ValorCofins = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("valorcofins"))),
-                        DigVerPaf = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("digverpaf"))),
-                        NrECF = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("nrecf"))),
-                        Desconto = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("desconto"))),
+                        CST = dr.GetString(dr.GetOrdinal("cst")),
+                        CFOP = dr.GetString(dr.GetOrdinal("cfop")),
+                        CSTPIS = dr.GetString(dr.GetOrdinal("cstpis")),
+                        ValorPis = dr.GetDecimal(dr.GetOrdinal("valorpis")),
+                        ValorCofins = dr.GetDecimal(dr.GetOrdinal("valorcofins")),
+                        DigVerPaf = dr.GetInt32(dr.GetOrdinal("digverpaf")),
+                        NrECF = dr.GetInt32(dr.GetOrdinal("nrecf")),
+                        Desconto = dr.GetDecimal(dr.GetOrdinal("desconto")),
                     };
                     listaRegistrosImpressora.Add(registrosimpressora05);
                 }
@@ -303,14 +303,14 @@ namespace BancoDeDados
                 {
                     var registrosimpressora05 = new Reg05
                     {
-                        Descricao = Convert.ToString(dr.GetString(dr.GetOrdinal("descricao"))),
-                        CodigoProduto = Convert.ToString(dr.GetString(dr.GetOrdinal("CodigoProd"))),
-                        Cest = Convert.ToString(dr.GetString(dr.GetOrdinal("cest"))),
-                        Classfiscal = Convert.ToString(dr.GetString(dr.GetOrdinal("classfiscal"))),
-                        Quantidade = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("Quantidade"))),
-                        Unidade = Convert.ToString(dr.GetString(dr.GetOrdinal("Unidade"))),
-                        Desconto = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("desconto"))),
-                        Acrescimo = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("acrescimo"))),
+                        Descricao = dr.GetString(dr.GetOrdinal("descricao")),
+                        CodigoProduto = dr.GetString(dr.GetOrdinal("CodigoProd")),
+                        Cest = dr.GetString(dr.GetOrdinal("cest")),
+                        Classfiscal = dr.GetString(dr.GetOrdinal("classfiscal")),
+                        Quantidade = dr.GetDecimal(dr.GetOrdinal("Quantidade")),
+                        Unidade = dr.GetString(dr.GetOrdinal("Unidade")),
+                        Desconto = dr.GetDecimal(dr.GetOrdinal("desconto")),
+                        Acrescimo = dr.GetDecimal(dr.GetOrdinal("acrescimo")),
                     };
 
                     registrosimpressora05.ValortotalLiquido = Reg05_SelecaoRegistroCanceladoSUM(where + " AND CodigoProd = '" + Escapar(registrosimpressora05.CodigoProduto) + "'" + " AND CANCELADO IN ('N')");
@@ -341,7 +341,7 @@ namespace BancoDeDados
 
                 while (dr.Read())
                 {
-                    total = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("TotalCancelado")));
+                    total = dr.GetDecimal(dr.GetOrdinal("TotalCancelado"));
                 }
                 return total;
             }
@@ -366,7 +366,7 @@ namespace BancoDeDados
             {
                 var registrosimpressora03 = new Reg03
                 {
-                    TotalizadorParcial = Convert.ToString(dr.GetString(dr.GetOrdinal("Tx_ICMS")))
+                    TotalizadorParcial = dr.GetString(dr.GetOrdinal("Tx_ICMS"))
                 };
 
                 listaRegistrosImpressora.Add(registrosimpressora03);
@@ -392,16 +392,16 @@ namespace BancoDeDados
                 {
                     var registrosimpressora06 = new Reg06
                     {
-                        SerieImpressora = Convert.ToString(dr.GetString(dr.GetOrdinal("SerieImpressora"))),
+                        SerieImpressora = dr.GetString(dr.GetOrdinal("SerieImpressora")),
                         DataMovimentacao = Convert.ToDateTime(dr.GetString(dr.GetOrdinal("DataMov")) + " " + dr.GetString(dr.GetOrdinal("HoraMov"))),
-                        COO = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("COO"))),
-                        GNF = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("GNF"))),
-                        GRG = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("GRG"))),
-                        CDC = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("CDC"))),
-                        CodigoOperacao = Convert.ToString(dr.GetString(dr.GetOrdinal("CodigoOper"))),
-                        DigVerPaf = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("digverpaf"))),
-                        NrECF = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("nrecf"))),
-                        Transmitido = Convert.ToString(dr.GetString(dr.GetOrdinal("Trasmitido")))
+                        COO = dr.GetInt32(dr.GetOrdinal("COO")),
+                        GNF = dr.GetInt32(dr.GetOrdinal("GNF")),
+                        GRG = dr.GetInt32(dr.GetOrdinal("GRG")),
+                        CDC = dr.GetInt32(dr.GetOrdinal("CDC")),
+                        CodigoOperacao = dr.GetString(dr.GetOrdinal("CodigoOper")),
+                        DigVerPaf = dr.GetInt32(dr.GetOrdinal("digverpaf")),
+                        NrECF = dr.GetInt32(dr.GetOrdinal("nrecf")),
+                        Transmitido = dr.GetString(dr.GetOrdinal("Trasmitido"))
                     };
 
                     listaregistrosimpressora06.Add(registrosimpressora06);
@@ -433,19 +433,19 @@ namespace BancoDeDados
                 {
                     var registrosimpressora07 = new Reg07
                     {
-                        SerieImpressora = Convert.ToString(dr.GetString(0)),
-                        DataMovimentacao = Convert.ToDateTime(dr.GetDateTime(1)),
-                        COO = Convert.ToInt32(dr.GetInt32(2)),
-                        CCF = Convert.ToInt32(dr.GetInt32(3)),
-                        GNF = Convert.ToInt32(dr.GetInt32(4)),
-                        MeiosDePagamento = Convert.ToString(dr.GetString(5)),
-                        ValorPago = Convert.ToDecimal(dr.GetDecimal(6)),
+                        SerieImpressora = dr.GetString(0),
+                        DataMovimentacao = dr.GetDateTime(1),
+                        COO = dr.GetInt32(2),
+                        CCF = dr.GetInt32(3),
+                        GNF = dr.GetInt32(4),
+                        MeiosDePagamento = dr.GetString(5),
+                        ValorPago = dr.GetDecimal(6),
                         Cancelado = Convert.ToChar(dr.GetString(7)),
-                        DigVerPaf = Convert.ToInt32(dr.GetInt32(8)),
-                        NrECF = Convert.ToInt32(dr.GetInt32(9)),
-                        OperadorId = Convert.ToInt32(dr.GetInt32(10)),
-                        OperadorNome = Convert.ToString(dr.GetString(11)),
-                        Transmitido = Convert.ToString(dr.GetString(dr.GetOrdinal("Trasmitido")))
+                        DigVerPaf = dr.GetInt32(8),
+                        NrECF = dr.GetInt32(9),
+                        OperadorId = dr.GetInt32(10),
+                        OperadorNome = dr.GetString(11),
+                        Transmitido = dr.GetString(dr.GetOrdinal("Trasmitido"))
                     };
 
                     listaRegistrosImpressora.Add(registrosimpressora07);
@@ -476,22 +476,22 @@ namespace BancoDeDados
                 {
                     var registrosimpressoraCadECF = new CadECF
                     {
-                        Fabricante = Convert.ToString(dr.GetString(dr.GetOrdinal("Fabricante"))),
-                        Modelo = Convert.ToString(dr.GetString(dr.GetOrdinal("Modelo"))),
-                        Serie = Convert.ToString(dr.GetString(dr.GetOrdinal("Serie"))),
-                        TipoECF = Convert.ToString(dr.GetString(dr.GetOrdinal("TipoECF"))),
-                        MfAdicional = Convert.ToString(dr.GetString(dr.GetOrdinal("MF_Adicional"))),
-                        NrPropr = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("NrPropr"))),
-                        VersaoSB = Convert.ToString(dr.GetString(dr.GetOrdinal("VersaoSB"))),
+                        Fabricante = dr.GetString(dr.GetOrdinal("Fabricante")),
+                        Modelo = dr.GetString(dr.GetOrdinal("Modelo")),
+                        Serie = dr.GetString(dr.GetOrdinal("Serie")),
+                        TipoECF = dr.GetString(dr.GetOrdinal("TipoECF")),
+                        MfAdicional = dr.GetString(dr.GetOrdinal("MF_Adicional")),
+                        NrPropr = dr.GetInt32(dr.GetOrdinal("NrPropr")),
+                        VersaoSB = dr.GetString(dr.GetOrdinal("VersaoSB")),
                         DataInstSBHoraInstSB = Convert.ToDateTime(dr.GetDate(dr.GetOrdinal("DataInstSB")).ToString() + " " + dr.GetDateTime(dr.GetOrdinal("HoraInstSB")).ToString()),
                         DataCadECFHoraCadECF = Convert.ToDateTime(dr.GetDate(dr.GetOrdinal("DataCadECF")).ToString() + " " + dr.GetDateTime(dr.GetOrdinal("HoraCadECF")).ToString()),
-                        CNPJUsuario = Convert.ToString(dr.GetString(dr.GetOrdinal("CNPJUsuario"))),
-                        InscEst = Convert.ToString(dr.GetString(dr.GetOrdinal("InscEst"))),
-                        PrefixoArquivo = Convert.ToString(dr.GetString(dr.GetOrdinal("PrefixoArquivo"))),
-                        CRO = Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("CRO"))),
-                        NrECF = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("NrECF"))),
+                        CNPJUsuario = dr.GetString(dr.GetOrdinal("CNPJUsuario")),
+                        InscEst = dr.GetString(dr.GetOrdinal("InscEst")),
+                        PrefixoArquivo = dr.GetString(dr.GetOrdinal("PrefixoArquivo")),
+                        CRO = dr.GetDecimal(dr.GetOrdinal("CRO")),
+                        NrECF = dr.GetInt32(dr.GetOrdinal("NrECF")),
                         DataestanterHoraestanter = Convert.ToDateTime(dr.GetString(dr.GetOrdinal("dataestanter")) + " " + dr.GetString(dr.GetOrdinal("horaestanter"))),
-                        Digverpaf = Convert.ToInt32(dr.GetInt32(dr.GetOrdinal("digverpaf")))
+                        Digverpaf = dr.GetInt32(dr.GetOrdinal("digverpaf"))
                     };
                     listaRegistrosImpressora.Add(registrosimpressoraCadECF);
                 }
@@ -521,7 +521,7 @@ namespace BancoDeDados
                     var Empresa = new Empresa
                     {
                         IE_RG = Convert.ToString(dr.GetString(dr.GetOrdinal("IE_RG")).Replace("/", "").Replace(".", "").Replace("-", "")),
-                        NomeCertificado = Convert.ToString(dr.GetString(dr.GetOrdinal("NomeCertificado"))),
+                        NomeCertificado = dr.GetString(dr.GetOrdinal("NomeCertificado")),
                     };
 
                     listaEmpresa.Add(Empresa);
@@ -545,7 +545,7 @@ namespace BancoDeDados
 
             OdbcDataReader dr = _Banco.Selecao(Convert.ToString(strSQL));
 
-            return dr.Read() ? Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("Total"))) : 0;
+            return dr.Read() ? dr.GetDecimal(dr.GetOrdinal("Total")) : 0;
         }
 
         public decimal Reg05_SelecaoTotalVendaBrutaSUM(string where)
@@ -559,7 +559,7 @@ namespace BancoDeDados
 
             try
             {
-                return dr.Read() ? Convert.ToDecimal(dr.GetDecimal(dr.GetOrdinal("Total"))) : 0;
+                return dr.Read() ? dr.GetDecimal(dr.GetOrdinal("Total")) : 0;
             }
             catch
             {
@@ -578,7 +578,7 @@ namespace BancoDeDados
 
                 OdbcDataReader dr = _Banco.Selecao(Convert.ToString(strSQL));
 
-                return dr.Read() ? Convert.ToString(dr.GetString(dr.GetOrdinal("classfiscal"))) : "00000000";
+                return dr.Read() ? dr.GetString(dr.GetOrdinal("classfiscal")) : "00000000";
             }
             catch
             {

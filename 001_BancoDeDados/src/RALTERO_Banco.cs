@@ -58,7 +58,7 @@ namespace BancoDeDados
                     {
                         CNPJ_CPF = Convert.ToString(reader.GetString(reader.GetOrdinal("cnpj_cpf")).Replace("/", "").Replace(".", "").Replace("-", "")),
                         IE_RG = Convert.ToString(reader.GetString(reader.GetOrdinal("IE_RG")).Replace("/", "").Replace(".", "").Replace("-", "")),
-                        NomeCertificado = Convert.ToString(reader.GetString(reader.GetOrdinal("NomeCertificado")))
+                        NomeCertificado = reader.GetString(reader.GetOrdinal("NomeCertificado"))
                     };
                     lista.Add(registro);
                 }
@@ -94,24 +94,24 @@ namespace BancoDeDados
             {
                 Produto produto = new Produto
                 {
-                    Codigoint = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("codigoint"))),
-                    CodFabr = Convert.ToString(reader.GetString(reader.GetOrdinal("CodFabr"))),
-                    Descricao = Convert.ToString(reader.GetString(reader.GetOrdinal("Descricao"))),
-                    CodigoCEST = Convert.ToString(reader.GetString(reader.GetOrdinal("cest"))),
-                    CodigoNCM = Convert.ToString(reader.GetString(reader.GetOrdinal("classfiscal"))),
-                    Quantidade = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("quantidade"))),
+                    Codigoint = reader.GetInt32(reader.GetOrdinal("codigoint")),
+                    CodFabr = reader.GetString(reader.GetOrdinal("CodFabr")),
+                    Descricao = reader.GetString(reader.GetOrdinal("Descricao")),
+                    CodigoCEST = reader.GetString(reader.GetOrdinal("cest")),
+                    CodigoNCM = reader.GetString(reader.GetOrdinal("classfiscal")),
+                    Quantidade = reader.GetDecimal(reader.GetOrdinal("quantidade")),
                     QuantidadeTotalAquisicao = 0m,
-                    Unidade = Convert.ToString(reader.GetString(reader.GetOrdinal("Unidade"))),
-                    ValorUnitario = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("venda"))),
+                    Unidade = reader.GetString(reader.GetOrdinal("Unidade")),
+                    ValorUnitario = reader.GetDecimal(reader.GetOrdinal("venda")),
                     ValorTotalAquisicao = 0m,
                     ValorTotalICMSDebitoFornecedor = 0m,
                     ValorBaseCalculoICMSST = 0m,
                     ValorTotalICMSST = 0m,
-                    SituacaoTributaria = Convert.ToString(reader.GetString(reader.GetOrdinal("codicms"))),
+                    SituacaoTributaria = reader.GetString(reader.GetOrdinal("codicms")),
                     Aliquota = 0m,
                     IsArredondado = true,
-                    IPPT = Convert.ToString(reader.GetString(reader.GetOrdinal("IPPT"))),
-                    CST2 = Convert.ToString(reader.GetString(reader.GetOrdinal("CST2")))
+                    IPPT = reader.GetString(reader.GetOrdinal("IPPT")),
+                    CST2 = reader.GetString(reader.GetOrdinal("CST2"))
                 };
                 lista.Add(produto);
             }
@@ -132,7 +132,7 @@ namespace BancoDeDados
                 while (reader.Read())
                 {
                     // If several rows match, the last one wins. No rows, or any error, gives 0.
-                    qnt = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("quantidade")));
+                    qnt = reader.GetDecimal(reader.GetOrdinal("quantidade"));
                 }
                 return qnt;
             }
@@ -394,7 +394,7 @@ namespace BancoDeDados
                     p.ValorBaseCalculoICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorBaseCalculoICMSST")), CultureInfo.InvariantCulture);
                     p.ValorTotalICMSST = Convert.ToDecimal(reader.GetString(reader.GetOrdinal("ValorTotalICMSST")), CultureInfo.InvariantCulture);
                     // Each entry is keyed by codigo, and that value is stored in CodFabr.
-                    p.CodFabr = Convert.ToString(reader.GetString(reader.GetOrdinal("codigo")));
+                    p.CodFabr = reader.GetString(reader.GetOrdinal("codigo"));
                     lstProduto.Add(p);
                 }
             }
@@ -435,7 +435,7 @@ namespace BancoDeDados
                     OdbcDataReader reader = _Banco.Selecao("Select max(id) as  UltimoIDLocal FROM EstoqueXML");
                     while (reader.Read())
                     {
-                        return Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("UltimoIDLocal")));
+                        return reader.GetInt32(reader.GetOrdinal("UltimoIDLocal"));
                     }
                     return _Banco.UltimoID();
                 }
@@ -483,8 +483,8 @@ namespace BancoDeDados
             {
                 RetornoEnvioXML retorno = new RetornoEnvioXML
                 {
-                    DataReferencia = Convert.ToDateTime(reader.GetDateTime(reader.GetOrdinal("DataReferencia"))),
-                    Id = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("Id")))
+                    DataReferencia = reader.GetDateTime(reader.GetOrdinal("DataReferencia")),
+                    Id = reader.GetInt32(reader.GetOrdinal("Id"))
                 };
 
                 lista.Add(retorno);
@@ -570,13 +570,13 @@ namespace BancoDeDados
             {
                 Reg03 registro = new Reg03
                 {
-                    SerieImpressora = Convert.ToString(reader.GetString(reader.GetOrdinal("SerieImpressora"))),
-                    DataMovimentacao = Convert.ToDateTime(reader.GetDateTime(reader.GetOrdinal("DataMov"))),
+                    SerieImpressora = reader.GetString(reader.GetOrdinal("SerieImpressora")),
+                    DataMovimentacao = reader.GetDateTime(reader.GetOrdinal("DataMov")),
                     CRZ = Convert.ToInt32(reader.GetDecimal(reader.GetOrdinal("CRZ"))),
-                    TotalizadorParcial = Convert.ToString(reader.GetString(reader.GetOrdinal("TotalizadorParcial"))).Trim(),
-                    ValorAcumulado = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("ValorAcumulado"))),
-                    DigVerPaf = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("digverpaf"))),
-                    NrECF = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("nrecf"))),
+                    TotalizadorParcial = reader.GetString(reader.GetOrdinal("TotalizadorParcial")).Trim(),
+                    ValorAcumulado = reader.GetDecimal(reader.GetOrdinal("ValorAcumulado")),
+                    DigVerPaf = reader.GetInt32(reader.GetOrdinal("digverpaf")),
+                    NrECF = reader.GetInt32(reader.GetOrdinal("nrecf")),
                 };
 
                 lista.Add(registro);
@@ -600,21 +600,21 @@ namespace BancoDeDados
             {
                 Reg04 registro = new Reg04
                 {
-                    SerieImpressora = Convert.ToString(reader.GetString(reader.GetOrdinal("SerieImpressora"))),
-                    DataMovimentacao = Convert.ToDateTime(reader.GetDateTime(reader.GetOrdinal("DataMov"))),
-                    CCF = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("CCF"))),
-                    COO = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("COO"))),
-                    SubTotalDoc = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("SubTotalDoc"))),
-                    Desconto = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("Desconto"))),
-                    Acrescimo = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("Acrescimo"))),
-                    ValorTotalAliq = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("ValorTotalLiq"))),
+                    SerieImpressora = reader.GetString(reader.GetOrdinal("SerieImpressora")),
+                    DataMovimentacao = reader.GetDateTime(reader.GetOrdinal("DataMov")),
+                    CCF = reader.GetInt32(reader.GetOrdinal("CCF")),
+                    COO = reader.GetInt32(reader.GetOrdinal("COO")),
+                    SubTotalDoc = reader.GetDecimal(reader.GetOrdinal("SubTotalDoc")),
+                    Desconto = reader.GetDecimal(reader.GetOrdinal("Desconto")),
+                    Acrescimo = reader.GetDecimal(reader.GetOrdinal("Acrescimo")),
+                    ValorTotalAliq = reader.GetDecimal(reader.GetOrdinal("ValorTotalLiq")),
                     Cancelado = Convert.ToChar(reader.GetChar(reader.GetOrdinal("Cancelado"))),
-                    NomeCliente = Convert.ToString(reader.GetString(reader.GetOrdinal("nomecliente"))),
-                    CnpjCpf = Convert.ToString(reader.GetString(reader.GetOrdinal("cnpj_cpf"))),
-                    DigVerPaf = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("digverpaf"))),
-                    NrECF = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("nrecf"))),
-                    OperadorId = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("Operador"))),
-                    OperadorNome = Convert.ToString(reader.GetString(reader.GetOrdinal("NomeOperador"))),
+                    NomeCliente = reader.GetString(reader.GetOrdinal("nomecliente")),
+                    CnpjCpf = reader.GetString(reader.GetOrdinal("cnpj_cpf")),
+                    DigVerPaf = reader.GetInt32(reader.GetOrdinal("digverpaf")),
+                    NrECF = reader.GetInt32(reader.GetOrdinal("nrecf")),
+                    OperadorId = reader.GetInt32(reader.GetOrdinal("Operador")),
+                    OperadorNome = reader.GetString(reader.GetOrdinal("NomeOperador")),
                 };
 
                 lista.Add(registro);
@@ -638,10 +638,10 @@ namespace BancoDeDados
             {
                 Reg03 registro = new Reg03
                 {
-                    SerieImpressora = Convert.ToString(reader.GetString(reader.GetOrdinal("SerieImpressora"))),
+                    SerieImpressora = reader.GetString(reader.GetOrdinal("SerieImpressora")),
                     DataMovimentacao = Convert.ToDateTime(reader.GetDate(reader.GetOrdinal("DataMov")).ToString("dd-MM-yyyy")),
-                    TotalizadorParcial = Convert.ToString(reader.GetString(reader.GetOrdinal("Tx_Icms"))),
-                    ValorAcumulado = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("ValorTotalLiquido")))
+                    TotalizadorParcial = reader.GetString(reader.GetOrdinal("Tx_Icms")),
+                    ValorAcumulado = reader.GetDecimal(reader.GetOrdinal("ValorTotalLiquido"))
                 };
 
                 lista.Add(registro);
@@ -672,29 +672,29 @@ namespace BancoDeDados
                     string cancelado = reader.GetString(reader.GetOrdinal("Cancelado"));
                     Reg05 registro = new Reg05
                     {
-                        SerieImpressora = Convert.ToString(reader.GetString(reader.GetOrdinal("SerieImpressora"))),
+                        SerieImpressora = reader.GetString(reader.GetOrdinal("SerieImpressora")),
                         DataMovimentacao = Convert.ToDateTime(reader.GetDate(reader.GetOrdinal("DataMov")).ToString("dd-MM-yyyy") + " " + reader.GetString(reader.GetOrdinal("Horario"))),
                         COO = Convert.ToInt32(reader.GetDecimal(reader.GetOrdinal("COO"))),
                         CCF = Convert.ToInt32(reader.GetDecimal(reader.GetOrdinal("CCF"))),
-                        NumeroItem = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("NumeroItem"))),
-                        CodigoProduto = Convert.ToString(reader.GetString(reader.GetOrdinal("CodigoProd"))),
-                        Descricao = Convert.ToString(reader.GetString(reader.GetOrdinal("descricao"))),
-                        Quantidade = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("Quantidade"))),
-                        Unidade = Convert.ToString(reader.GetString(reader.GetOrdinal("Unidade"))),
-                        ValorUnitario = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("ValorUnitario"))),
-                        ValortotalLiquido = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("ValorTotalLiquido"))),
-                        TxICMS = Convert.ToString(reader.GetString(reader.GetOrdinal("Tx_ICMS"))),
+                        NumeroItem = reader.GetInt32(reader.GetOrdinal("NumeroItem")),
+                        CodigoProduto = reader.GetString(reader.GetOrdinal("CodigoProd")),
+                        Descricao = reader.GetString(reader.GetOrdinal("descricao")),
+                        Quantidade = reader.GetDecimal(reader.GetOrdinal("Quantidade")),
+                        Unidade = reader.GetString(reader.GetOrdinal("Unidade")),
+                        ValorUnitario = reader.GetDecimal(reader.GetOrdinal("ValorUnitario")),
+                        ValortotalLiquido = reader.GetDecimal(reader.GetOrdinal("ValorTotalLiquido")),
+                        TxICMS = reader.GetString(reader.GetOrdinal("Tx_ICMS")),
                         IAT = string.IsNullOrWhiteSpace(iat) ? 'A' : Convert.ToChar(iat),
                         IPPT = string.IsNullOrWhiteSpace(ippt) ? 'T' : Convert.ToChar(ippt),
                         Cancelado = string.IsNullOrWhiteSpace(cancelado) ? 'N' : Convert.ToChar(cancelado),
-                        CST = Convert.ToString(reader.GetString(reader.GetOrdinal("cst"))),
-                        CFOP = Convert.ToString(reader.GetString(reader.GetOrdinal("cfop"))),
-                        CSTPIS = Convert.ToString(reader.GetString(reader.GetOrdinal("cstpis"))),
-                        ValorPis = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("valorpis"))),
-                        ValorCofins = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("valorcofins"))),
-                        DigVerPaf = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("digverpaf"))),
-                        NrECF = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("nrecf"))),
-                        Desconto = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("desconto"))),
+                        CST = reader.GetString(reader.GetOrdinal("cst")),
+                        CFOP = reader.GetString(reader.GetOrdinal("cfop")),
+                        CSTPIS = reader.GetString(reader.GetOrdinal("cstpis")),
+                        ValorPis = reader.GetDecimal(reader.GetOrdinal("valorpis")),
+                        ValorCofins = reader.GetDecimal(reader.GetOrdinal("valorcofins")),
+                        DigVerPaf = reader.GetInt32(reader.GetOrdinal("digverpaf")),
+                        NrECF = reader.GetInt32(reader.GetOrdinal("nrecf")),
+                        Desconto = reader.GetDecimal(reader.GetOrdinal("desconto")),
                     };
 
                     lista.Add(registro);
@@ -726,14 +726,14 @@ namespace BancoDeDados
             {
                 Reg05 registro = new Reg05
                 {
-                    Descricao = Convert.ToString(reader.GetString(reader.GetOrdinal("descricao"))),
-                    CodigoProduto = Convert.ToString(reader.GetString(reader.GetOrdinal("CodigoProd"))),
-                    Cest = Convert.ToString(reader.GetString(reader.GetOrdinal("cest"))),
-                    Classfiscal = Convert.ToString(reader.GetString(reader.GetOrdinal("classfiscal"))),
-                    Unidade = Convert.ToString(reader.GetString(reader.GetOrdinal("Unidade"))),
-                    Desconto = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("desconto"))),
-                    DescontoNoItem = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("DescontoNoItem"))),
-                    Acrescimo = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("acrescimo"))),
+                    Descricao = reader.GetString(reader.GetOrdinal("descricao")),
+                    CodigoProduto = reader.GetString(reader.GetOrdinal("CodigoProd")),
+                    Cest = reader.GetString(reader.GetOrdinal("cest")),
+                    Classfiscal = reader.GetString(reader.GetOrdinal("classfiscal")),
+                    Unidade = reader.GetString(reader.GetOrdinal("Unidade")),
+                    Desconto = reader.GetDecimal(reader.GetOrdinal("desconto")),
+                    DescontoNoItem = reader.GetDecimal(reader.GetOrdinal("DescontoNoItem")),
+                    Acrescimo = reader.GetDecimal(reader.GetOrdinal("acrescimo")),
                 };
                 // Each grouped row triggers three more queries. where must begin with WHERE
                 // because AND conditions are appended to it.
@@ -756,7 +756,7 @@ namespace BancoDeDados
                 OdbcDataReader reader = _Banco.Selecao("SELECT Sum(quantidade) as quantidade FROM reg05 " + where);
 
                 // A NULL sum makes GetDecimal throw, and that case returns 0 as well.
-                return reader.Read() ? Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("quantidade"))) : 0m;
+                return reader.Read() ? reader.GetDecimal(reader.GetOrdinal("quantidade")) : 0m;
             }
             catch { return 0m; }
         }
@@ -769,7 +769,7 @@ namespace BancoDeDados
                 // = 95. The alias is used for both the cancelled and the non-cancelled totals.
                 OdbcDataReader reader = _Banco.Selecao("SELECT Sum(Valortotalliquido + acrescimo - desconto) as TotalCancelado FROM reg05 " + where);
 
-                return reader.Read() ? Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("TotalCancelado"))) : 0m;
+                return reader.Read() ? reader.GetDecimal(reader.GetOrdinal("TotalCancelado")) : 0m;
             }
             catch { return 0m; }
         }
@@ -782,7 +782,7 @@ namespace BancoDeDados
 
             // This yields one entry per distinct ICMS rate matching the filter.
             while (reader.Read())
-                lista.Add(new Reg03(Convert.ToString(reader.GetString(reader.GetOrdinal("Tx_ICMS")))));
+                lista.Add(new Reg03(reader.GetString(reader.GetOrdinal("Tx_ICMS"))));
 
             return lista;
         }
@@ -804,16 +804,16 @@ namespace BancoDeDados
                 {
                     Reg06 registro = new Reg06
                     {
-                        SerieImpressora = Convert.ToString(reader.GetString(reader.GetOrdinal("SerieImpressora"))),
+                        SerieImpressora = reader.GetString(reader.GetOrdinal("SerieImpressora")),
                         DataMovimentacao = Convert.ToDateTime(reader.GetString(reader.GetOrdinal("DataMov")) + " " + reader.GetString(reader.GetOrdinal("HoraMov"))),
-                        COO = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("COO"))),
-                        GNF = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("GNF"))),
-                        GRG = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("GRG"))),
-                        CDC = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("CDC"))),
-                        CodigoOperacao = Convert.ToString(reader.GetString(reader.GetOrdinal("CodigoOper"))),
-                        DigVerPaf = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("digverpaf"))),
-                        NrECF = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("nrecf"))),
-                        Transmitido = Convert.ToString(reader.GetString(reader.GetOrdinal("Trasmitido"))),
+                        COO = reader.GetInt32(reader.GetOrdinal("COO")),
+                        GNF = reader.GetInt32(reader.GetOrdinal("GNF")),
+                        GRG = reader.GetInt32(reader.GetOrdinal("GRG")),
+                        CDC = reader.GetInt32(reader.GetOrdinal("CDC")),
+                        CodigoOperacao = reader.GetString(reader.GetOrdinal("CodigoOper")),
+                        DigVerPaf = reader.GetInt32(reader.GetOrdinal("digverpaf")),
+                        NrECF = reader.GetInt32(reader.GetOrdinal("nrecf")),
+                        Transmitido = reader.GetString(reader.GetOrdinal("Trasmitido")),
                     };
 
                     lista.Add(registro);
@@ -844,19 +844,19 @@ namespace BancoDeDados
                 {
                     Reg07 registro = new Reg07
                     {
-                        SerieImpressora = Convert.ToString(reader.GetString(0)),
-                        DataMovimentacao = Convert.ToDateTime(reader.GetDateTime(1)),
-                        COO = Convert.ToInt32(reader.GetInt32(2)),
-                        CCF = Convert.ToInt32(reader.GetInt32(3)),
-                        GNF = Convert.ToInt32(reader.GetInt32(4)),
-                        MeiosDePagamento = Convert.ToString(reader.GetString(5)),
-                        ValorPago = Convert.ToDecimal(reader.GetDecimal(6)),
+                        SerieImpressora = reader.GetString(0),
+                        DataMovimentacao = reader.GetDateTime(1),
+                        COO = reader.GetInt32(2),
+                        CCF = reader.GetInt32(3),
+                        GNF = reader.GetInt32(4),
+                        MeiosDePagamento = reader.GetString(5),
+                        ValorPago = reader.GetDecimal(6),
                         Cancelado = Convert.ToChar(reader.GetString(7)),
-                        DigVerPaf = Convert.ToInt32(reader.GetInt32(8)),
-                        NrECF = Convert.ToInt32(reader.GetInt32(9)),
-                        OperadorId = Convert.ToInt32(reader.GetInt32(10)),
-                        OperadorNome = Convert.ToString(reader.GetString(11)),
-                        Transmitido = Convert.ToString(reader.GetString(reader.GetOrdinal("Trasmitido"))),
+                        DigVerPaf = reader.GetInt32(8),
+                        NrECF = reader.GetInt32(9),
+                        OperadorId = reader.GetInt32(10),
+                        OperadorNome = reader.GetString(11),
+                        Transmitido = reader.GetString(reader.GetOrdinal("Trasmitido")),
                     };
 
                     lista.Add(registro);
@@ -886,22 +886,22 @@ namespace BancoDeDados
                 {
                     CadECF registro = new CadECF
                     {
-                        Fabricante = Convert.ToString(reader.GetString(reader.GetOrdinal("Fabricante"))),
-                        Modelo = Convert.ToString(reader.GetString(reader.GetOrdinal("Modelo"))),
-                        Serie = Convert.ToString(reader.GetString(reader.GetOrdinal("Serie"))),
-                        TipoECF = Convert.ToString(reader.GetString(reader.GetOrdinal("TipoECF"))),
-                        MfAdicional = Convert.ToString(reader.GetString(reader.GetOrdinal("MF_Adicional"))),
-                        NrPropr = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("NrPropr"))),
-                        VersaoSB = Convert.ToString(reader.GetString(reader.GetOrdinal("VersaoSB"))),
+                        Fabricante = reader.GetString(reader.GetOrdinal("Fabricante")),
+                        Modelo = reader.GetString(reader.GetOrdinal("Modelo")),
+                        Serie = reader.GetString(reader.GetOrdinal("Serie")),
+                        TipoECF = reader.GetString(reader.GetOrdinal("TipoECF")),
+                        MfAdicional = reader.GetString(reader.GetOrdinal("MF_Adicional")),
+                        NrPropr = reader.GetInt32(reader.GetOrdinal("NrPropr")),
+                        VersaoSB = reader.GetString(reader.GetOrdinal("VersaoSB")),
                         DataInstSBHoraInstSB = Convert.ToDateTime(reader.GetDate(reader.GetOrdinal("DataInstSB")) + " " + reader.GetDateTime(reader.GetOrdinal("HoraInstSB"))),
                         DataCadECFHoraCadECF = Convert.ToDateTime(reader.GetDate(reader.GetOrdinal("DataCadECF")) + " " + reader.GetDateTime(reader.GetOrdinal("HoraCadECF"))),
-                        CNPJUsuario = Convert.ToString(reader.GetString(reader.GetOrdinal("CNPJUsuario"))),
-                        InscEst = Convert.ToString(reader.GetString(reader.GetOrdinal("InscEst"))),
-                        PrefixoArquivo = Convert.ToString(reader.GetString(reader.GetOrdinal("PrefixoArquivo"))),
-                        CRO = Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("CRO"))),
-                        NrECF = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("NrECF"))),
+                        CNPJUsuario = reader.GetString(reader.GetOrdinal("CNPJUsuario")),
+                        InscEst = reader.GetString(reader.GetOrdinal("InscEst")),
+                        PrefixoArquivo = reader.GetString(reader.GetOrdinal("PrefixoArquivo")),
+                        CRO = reader.GetDecimal(reader.GetOrdinal("CRO")),
+                        NrECF = reader.GetInt32(reader.GetOrdinal("NrECF")),
                         DataestanterHoraestanter = Convert.ToDateTime(reader.GetString(reader.GetOrdinal("dataestanter")) + " " + reader.GetString(reader.GetOrdinal("horaestanter"))),
-                        Digverpaf = Convert.ToInt32(reader.GetInt32(reader.GetOrdinal("digverpaf")))
+                        Digverpaf = reader.GetInt32(reader.GetOrdinal("digverpaf"))
                     };
                     lista.Add(registro);
                 }
@@ -1015,7 +1015,7 @@ namespace BancoDeDados
                 sql.Append(where);
                 OdbcDataReader reader = _Banco.Selecao(sql.ToString());
 
-                return reader.Read() ? Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("Total"))) : 0m;
+                return reader.Read() ? reader.GetDecimal(reader.GetOrdinal("Total")) : 0m;
             }
             catch
             {
@@ -1034,7 +1034,7 @@ namespace BancoDeDados
             OdbcDataReader reader = _Banco.Selecao("SELECT SUM(ValorTotalLiquido+acrescimo+descontonoitem) as Total FROM reg05 " + where);
             try
             {
-                return reader.Read() ? Convert.ToDecimal(reader.GetDecimal(reader.GetOrdinal("Total"))) : 0m;
+                return reader.Read() ? reader.GetDecimal(reader.GetOrdinal("Total")) : 0m;
             }
             catch
             {
@@ -1054,7 +1054,7 @@ namespace BancoDeDados
 
                 // If the product is missing or the lookup fails, the method returns the eight-zero
                 // NCM.
-                return reader.Read() ? Convert.ToString(reader.GetString(reader.GetOrdinal("classfiscal"))) : "00000000";
+                return reader.Read() ? reader.GetString(reader.GetOrdinal("classfiscal")) : "00000000";
             }
             catch { return "00000000"; }
         }

@@ -137,7 +137,7 @@ namespace BancoDeDados.Base
         // Zero means no row or an error, and cannot be told apart from a real zero id.
         if (!dataReader.Read())
           return 0;
-        return Convert.ToInt32(dataReader.GetInt32(dataReader.GetOrdinal("UltimoIDLocal")));
+        return dataReader.GetInt32(dataReader.GetOrdinal("UltimoIDLocal"));
       }
       catch (Exception any)
       {

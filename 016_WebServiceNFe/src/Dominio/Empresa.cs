@@ -25,13 +25,13 @@ namespace WebServiceNFe.Dominio
             {
                 if (odbcDataReader.Read())
                 {
-                    Nome = System.Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("razaosocial")));
-                    Fantasia = System.Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("fantasia")));
-                    Cidade = System.Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("cidade")));
+                    Nome = odbcDataReader.GetString(odbcDataReader.GetOrdinal("razaosocial"));
+                    Fantasia = odbcDataReader.GetString(odbcDataReader.GetOrdinal("fantasia"));
+                    Cidade = odbcDataReader.GetString(odbcDataReader.GetOrdinal("cidade"));
                     // Dots, slashes and dashes are removed, so the CNPJ goes into requests as
                     // digits only.
                     Cnpj = System.Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("cnpj_cpf")).Replace("/", "").Replace(".", "").Replace("-", ""));
-                    Certificado = System.Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("NomeCertificado")));
+                    Certificado = odbcDataReader.GetString(odbcDataReader.GetOrdinal("NomeCertificado"));
                     IE = System.Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("ie_rg")).Replace("/", "").Replace(".", "").Replace("-", ""));
                 }
             }

@@ -40,7 +40,7 @@ namespace WebServiceNFe.Repositorio
             while (odbcDataReader.Read())
             {
                 NotaFiscalEletronica notaFiscal = new NotaFiscalEletronica();
-                notaFiscal.Chave = Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("Chave")));
+                notaFiscal.Chave = odbcDataReader.GetString(odbcDataReader.GetOrdinal("Chave"));
                 notaFiscal.UltimoEventoCodigo = ETipoEvento.CienciaDaOperacaoPeloDestinatario;
                 resultado.Add(notaFiscal);
             }
@@ -66,7 +66,7 @@ namespace WebServiceNFe.Repositorio
             while (odbcDataReader.Read())
             {
                 NotaFiscalEletronica notaFiscal = new NotaFiscalEletronica();
-                notaFiscal.Chave = Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("Chave")));
+                notaFiscal.Chave = odbcDataReader.GetString(odbcDataReader.GetOrdinal("Chave"));
                 resultado.Add(notaFiscal);
             }
             return resultado;
