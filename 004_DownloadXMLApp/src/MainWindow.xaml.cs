@@ -207,8 +207,7 @@ namespace DownloadXMLApp
                 // The digits are parsed as a number and then masked. For example, "12345678000190"
                 // becomes "12.345.678/0001-90". Zero placeholders restore leading zeros, so
                 // "1234567000190" becomes "01.234.567/0001-90". Any non-digit input throws.
-                string tempCnpj = string.Format(@"{0:00\.000\.000\/0000\-00}", Convert.ToInt64(cnpj));
-                return tempCnpj;
+                return string.Format(@"{0:00\.000\.000\/0000\-00}", Convert.ToInt64(cnpj));
             }
             else return cnpj;
         }

@@ -13,9 +13,7 @@ namespace NFSE.Controllers {
             
             NfseService ws = new NfseService();
 
-            ConsultarSituacaoLoteRpsResposta retorno = ws.ConsultarSituacaoLoteRps(consultar, credenciais);
-
-            return retorno;
+            return ws.ConsultarSituacaoLoteRps(consultar, credenciais);
 
         }
 

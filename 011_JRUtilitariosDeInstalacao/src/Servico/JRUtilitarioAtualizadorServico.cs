@@ -92,18 +92,16 @@ namespace JRUtilitariosDeInstalacao.Servico
             if (_atualizacaoAtual == null)
                 return new EtapaUtilitario(_erro, 0, null, false);
 
-            var retorno = new EtapaUtilitario(
+            return new EtapaUtilitario(
                 "Aguarde atualizando o " +
                 (_atualizacaoAtual.ObterNome() == "RALTERO" ? "VALLAREN Gerente" : _atualizacaoAtual.ObterNome()),
                 TratarProcentagem(_atualizacaoAtual.ObterEtapaAtual().Porcentagem), null, false);
-            return retorno;
         }
 
         private double TratarProcentagem(double porcentagem)
         {
             var porcentagemJaAtualizada = _listaAtualizacoes.Where(i => i.ObterEstahConluido() == true).Count();
-            double totalRetorno = Math.Truncate((porcentagem + (porcentagemJaAtualizada * 100)) / _totalEtapas);
-            return totalRetorno;
+            return Math.Truncate((porcentagem + (porcentagemJaAtualizada * 100)) / _totalEtapas);
         }
 
         public bool ObterSeFoiFinalizado()

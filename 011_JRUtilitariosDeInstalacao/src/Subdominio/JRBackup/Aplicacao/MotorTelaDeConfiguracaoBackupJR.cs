@@ -118,8 +118,7 @@ namespace JRUtilitariosDeInstalacao.Subdominio.JRBackup.Aplicacao
             if (string.IsNullOrEmpty(dialog.FileName) || dialog.FileName.Equals("Selecione a Pasta"))
                 return "";
 
-            string folderPath = new FileInfo(dialog.FileName).DirectoryName;
-            return folderPath;
+            return new FileInfo(dialog.FileName).DirectoryName;
         }
 
         public string ObterDiscoDeOrigem()
