@@ -70,13 +70,13 @@ namespace DownloadXMLApp
                             if (lExibirMensagem)
                                 MessageBox.Show(ex.Message, "Atenção!", MessageBoxButton.OK, MessageBoxImage.Warning);
                             else
-                                jrLogController.EnviarErro(ex.Message.ToString());
+                                jrLogController.EnviarErro(ex.Message);
                         }
                         catch (Exception ex)
                         {
                             // Other exceptions are always logged and never shown, even when the
                             // flag is set.
-                            jrLogController.EnviarErro(ex.Message.ToString());
+                            jrLogController.EnviarErro(ex.Message);
                         }
                     }
                     else if (App.mArgs[1].ToString().ToUpper() == "CIENCIA")
@@ -93,7 +93,7 @@ namespace DownloadXMLApp
                         }
                         catch (Exception ex)
                         {
-                            jrLogController.EnviarErro(ex.Message.ToString());
+                            jrLogController.EnviarErro(ex.Message);
                         }
                     }
                     else if (App.mArgs[1].ToString().ToUpper() == "DOWNLOADXML")
@@ -125,11 +125,11 @@ namespace DownloadXMLApp
                             if (lExibirMensagem)
                                 MessageBox.Show(ex.Message, "Atenção!", MessageBoxButton.OK, MessageBoxImage.Warning);
                             else
-                                jrLogController.EnviarErro(ex.Message.ToString());
+                                jrLogController.EnviarErro(ex.Message);
                         }
                         catch (Exception ex)
                         {
-                            jrLogController.EnviarErro(ex.Message.ToString());
+                            jrLogController.EnviarErro(ex.Message);
                         }
                     }
                     else
@@ -207,8 +207,7 @@ namespace DownloadXMLApp
                 // The digits are parsed as a number and then masked. For example, "12345678000190"
                 // becomes "12.345.678/0001-90". Zero placeholders restore leading zeros, so
                 // "1234567000190" becomes "01.234.567/0001-90". Any non-digit input throws.
-                string tempCnpj = string.Format(@"{0:00\.000\.000\/0000\-00}", Convert.ToInt64(cnpj));
-                return tempCnpj;
+                return string.Format(@"{0:00\.000\.000\/0000\-00}", Convert.ToInt64(cnpj));
             }
             else return cnpj;
         }

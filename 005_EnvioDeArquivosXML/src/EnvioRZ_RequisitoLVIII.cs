@@ -237,7 +237,7 @@ namespace EnvioDeArquivosXML
             }
             catch (Exception ex)
             {
-                throw new Exception(ex.Message.ToString());
+                throw new Exception(ex.Message);
             }
         }
         public Boolean RZ_Conulta()
@@ -268,7 +268,7 @@ namespace EnvioDeArquivosXML
             }
             catch (Exception ex)
             {
-                _Erro = ex.Message.ToString();
+                _Erro = ex.Message;
                 return false;
             }
         }
@@ -345,10 +345,10 @@ namespace EnvioDeArquivosXML
                     throw new Exception("Não foram encontrados registros na Reg05! \nContate o suporte.");
 
             if (registro_reg02.VendaBrutaDiaria != decTotalVBR_Reg03)
-                if (Math.Abs(registro_reg02.VendaBrutaDiaria - decTotalVBR_Reg03) > Convert.ToDecimal(0.5))
+                if (Math.Abs(registro_reg02.VendaBrutaDiaria - decTotalVBR_Reg03) > 0.5m)
                     throw new Exception("O valor da venda bruta diaria na Reg02 (" + registro_reg02.VendaBrutaDiaria.ToString() + "), não bate com o valor total da Reg03(" + decTotalVBR_Reg03.ToString() + ")! \nContate o suporte.");
 
-            if (Math.Abs(decTotalVBR_Reg05- decTotalVBR_Reg03) > Convert.ToDecimal(0.5))
+            if (Math.Abs(decTotalVBR_Reg05- decTotalVBR_Reg03) > 0.5m)
                 throw new Exception("O valor da venda bruta diaria na Reg03 (" + decTotalVBR_Reg03.ToString() + "), não bate com o valor total da Reg05 (" + decTotalVBR_Reg05.ToString() + ")! \nContate o suporte.");
 
             return true;
@@ -471,7 +471,7 @@ namespace EnvioDeArquivosXML
                 ArquivoXML.Load(xDoc.CreateReader());
 
                 XmlDocument mensagemelemento = AssinarArquivo("Mensagem", ArquivoXML,"Manutencao");
-                ArquivoXML.LoadXml(mensagemelemento.InnerXml.ToString());
+                ArquivoXML.LoadXml(mensagemelemento.InnerXml);
                 if (CancelarArquivo())
 				{
                     Reg02 registro = new Reg02();
@@ -488,7 +488,7 @@ namespace EnvioDeArquivosXML
 			}
             catch(Exception e)
 			{ 
-                _Erro = e.Message.ToString(); 
+                _Erro = e.Message; 
             }
             return false;
         }
@@ -514,7 +514,7 @@ namespace EnvioDeArquivosXML
 
            
                 XmlDocument mensagemelemento = AssinarArquivo("Mensagem", ArquivoXML, "Manutencao");
-                ArquivoXML.LoadXml(mensagemelemento.InnerXml.ToString());
+                ArquivoXML.LoadXml(mensagemelemento.InnerXml);
                 if (ReprocessarArquivo())
                 {
                     Reg02 registro = new Reg02();
@@ -531,7 +531,7 @@ namespace EnvioDeArquivosXML
             }
             catch (Exception e)
             { 
-                _Erro = e.Message.ToString();               
+                _Erro = e.Message;               
             }
             return false;
 

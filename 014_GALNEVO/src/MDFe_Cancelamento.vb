@@ -83,6 +83,7 @@ Public Class MDFe_Cancelamento
         Dim xmlEventoAssinado As String
         Dim _Retornado As XmlElement
 
+        Dim Canc As MDFeRecepcaoEvento.RecepcaoEvento = Nothing
         Try
             _xmlDoc.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
             _xmlDoc.WriteLine("<eventoMDFe xmlns=""http://www.portalfiscal.inf.br/mdfe"" versao=""" & VersaoAtualMDFe & """>")
@@ -92,13 +93,13 @@ Public Class MDFe_Cancelamento
             _xmlDoc.WriteLine("<CNPJ>" & TELVARIX_DIVERSOS.FormataCampo(CNPJ, TELVARIX_DIVERSOS.FormatarEM.SemPontos, 14, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</CNPJ>")
             _xmlDoc.WriteLine("<chMDFe>" & chMDFe & "</chMDFe>")
             _xmlDoc.WriteLine("<dhEvento>" & TELVARIX_DIVERSOS.FormataCampo(dataEvento, TELVARIX_DIVERSOS.FormatarEM.DataHora, "", TZD) & "</dhEvento>")
-            _xmlDoc.WriteLine("<tpEvento>" & 110111 & "</tpEvento>")
+            _xmlDoc.WriteLine("<tpEvento>110111</tpEvento>")
             _xmlDoc.WriteLine("<nSeqEvento>1</nSeqEvento>")
             _xmlDoc.WriteLine("<detEvento versaoEvento=""" & VersaoAtualMDFe & """>")
             _xmlDoc.WriteLine("<evCancMDFe>")
             _xmlDoc.WriteLine("<descEvento>Cancelamento</descEvento>")
             _xmlDoc.WriteLine("<nProt>" & TELVARIX_DIVERSOS.FormataCampo(nProtocolo, TELVARIX_DIVERSOS.FormatarEM.Texto, 15, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</nProt>")
-            _xmlDoc.WriteLine("<xJust>" & TELVARIX_DIVERSOS.FormataCampo(Justificativa, TELVARIX_DIVERSOS.FormatarEM.Texto, 255, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</xJust>")
+            _xmlDoc.WriteLine("<xJust>" & System.Security.SecurityElement.Escape(TELVARIX_DIVERSOS.FormataCampo(Justificativa, TELVARIX_DIVERSOS.FormatarEM.Texto, 255, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia)) & "</xJust>")
             _xmlDoc.WriteLine("</evCancMDFe>")
             _xmlDoc.WriteLine("</detEvento>")
             _xmlDoc.WriteLine("</infEvento>")
@@ -125,7 +126,7 @@ Public Class MDFe_Cancelamento
                 Exit Function
             End If
 
-            Dim Canc As New MDFeRecepcaoEvento.RecepcaoEvento
+            Canc = New MDFeRecepcaoEvento.RecepcaoEvento
             ' The address depends only on Ambiente. codEstado reaches the service only through the
             ' message header.
             Canc.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRecepcaoEvento
@@ -142,7 +143,7 @@ Public Class MDFe_Cancelamento
             Canc = Nothing
             CabMDFe = Nothing
             ' The same variable now holds the response XML, which is parsed and saved below.
-            xmlEventoAssinado = Convert.ToString(_Retornado.OuterXml)
+            xmlEventoAssinado = _Retornado.OuterXml
             _Retorno = MDFe_Util.RetornoEventoMDFe(xmlEventoAssinado)
 
             _Retorno.ChaveEvento = IdCanc
@@ -157,13 +158,14 @@ Public Class MDFe_Cancelamento
                 ' the signed event with the saved protocol, so both files must already exist.
                 MDFe_Util.CriarXmlEventoMDFe(SalvaRetorno & chMDFe & "-procCancMDFe.xml", PastaArqTemporario & IdCanc & "-EventoCanc.xml", PastaArqTemporario & IdCanc & "-canProt.xml")
             End If
-            Retorna = True
 
         Catch ex As Exception
             _Retorno.xMotivo = ex.Message
             _Retorno.cStat = "999"
             Retorna = False
         Finally
+            If Canc IsNot Nothing Then Canc.Dispose()
+            _xmlDoc.Close()
             _Retornado = Nothing
         End Try
         Return Retorna

@@ -108,14 +108,15 @@ Public Class MDFe_Condutor
         'Monta Evento de Inclusao de Condutor------------------------------------------------------------------'
         Dim idevento As String
         ' The Id is tpEvento 110114, then the manifest key, then the sequence. With nLote = 3 it
-        ' ends in "03". The "0" keeps two digits only for nLote 1 to 9. The same nLote is written
+        ' ends in "03". The sequence is padded to two digits. The same nLote is written
         ' to nSeqEvento, so the two must change together.
-        idevento = CStr(110114) & chMDFe.Trim & "0" & nLote
+        idevento = "110114" & chMDFe.Trim & nLote.ToString("00")
 
         Dim ArquivoGrava As StreamWriter
         ' This is created outside the Try, so a failure to create the file reaches the caller
         ' instead of Retorno.
         ArquivoGrava = System.IO.File.CreateText(PastaArqTemporario + idevento + "-pedIncCond.xml")
+        Dim ws As MDFeRecepcaoEvento.RecepcaoEvento = Nothing
         Try
             ArquivoGrava.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
             ArquivoGrava.WriteLine("<eventoMDFe xmlns=""http://www.portalfiscal.inf.br/mdfe"" versao=""" + VersaoAtualMDFe + """>")
@@ -127,7 +128,7 @@ Public Class MDFe_Condutor
             ArquivoGrava.WriteLine("<CNPJ>" & TELVARIX_DIVERSOS.FormataCampo(CNPJ, TELVARIX_DIVERSOS.FormatarEM.SemPontos, 14, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</CNPJ>")
             ArquivoGrava.WriteLine("<chMDFe>" & chMDFe & "</chMDFe>")
             ArquivoGrava.WriteLine("<dhEvento>" & TELVARIX_DIVERSOS.FormataCampo(dataEvento, TELVARIX_DIVERSOS.FormatarEM.DataHora, "", TZD) & "</dhEvento>")
-            ArquivoGrava.WriteLine("<tpEvento>" & CStr(110114) & "</tpEvento>")
+            ArquivoGrava.WriteLine("<tpEvento>110114</tpEvento>")
 
             ArquivoGrava.WriteLine("<nSeqEvento>" & nLote & "</nSeqEvento>")
             ArquivoGrava.WriteLine("<detEvento versaoEvento=""" + VersaoAtualMDFe + """>")
@@ -158,7 +159,7 @@ Public Class MDFe_Condutor
                 Retorno.cStat = "999"
                 Exit Function
             End If
-            Dim ws As New MDFeRecepcaoEvento.RecepcaoEvento
+            ws = New MDFeRecepcaoEvento.RecepcaoEvento
             Dim Cabec As New MDFeRecepcaoEvento.mdfeCabecMsg
             ' The endpoint depends only on Ambiente. The state travels in the cUF header.
             ws.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRecepcaoEvento
@@ -178,7 +179,7 @@ Public Class MDFe_Condutor
             ws = Nothing
             Cabec = Nothing
 
-            Dim RetornoEvento As String = System.Convert.ToString(xmlEvento.OuterXml)
+            Dim RetornoEvento As String = xmlEvento.OuterXml
             Retorno = MDFe_Util.RetornoEventoMDFe(RetornoEvento)
             Retorno.ChaveEvento = idevento
             ' Only cStat 135 counts as accepted. Every other status, 134 included, goes to the
@@ -193,7 +194,6 @@ Public Class MDFe_Condutor
                 ' on the same manifest writes over it.
                 MDFe_Util.CriarXmlEventoMDFe(SalvaRetorno + chMDFe + "-procIncCondMDFe.xml", PastaArqTemporario + idevento + "-EventoIncCond.xml", PastaArqTemporario + idevento + "-incCond.xml")
             End If
-            Retorno_XML = True
         Catch ex As Exception
             ' Any failure after the request file is opened ends here with cStat 999 and False. A
             ' reply with no XML lands here too.
@@ -201,6 +201,8 @@ Public Class MDFe_Condutor
             Retorno.cStat = "999"
             Retorno_XML = False
         Finally
+            If ws IsNot Nothing Then ws.Dispose()
+            ArquivoGrava.Close()
             xmlDoc = Nothing
         End Try
         Return Retorno_XML

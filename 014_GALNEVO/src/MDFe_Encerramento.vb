@@ -110,12 +110,13 @@ Public Class MDFe_Encerramento
         Dim idevento As String
         ' The Id is tpEvento 110112, then the manifest key, then "01". The closing is always sent
         ' as sequence 1, matching the nSeqEvento written below. Change both together.
-        idevento = CStr(110112) & chMDFe.Trim & "01"
+        idevento = "110112" & chMDFe.Trim & "01"
         'tpEvento + chDfe + la posição do evento
         Dim ArquivoGrava As StreamWriter
         ' This is created outside the Try, so a failure to create the file reaches the caller
         ' instead of Retorno.
         ArquivoGrava = System.IO.File.CreateText(PastaArqTemporario + idevento + "-pedEnc.xml")
+        Dim ws As MDFeRecepcaoEvento.RecepcaoEvento = Nothing
         Try
             ArquivoGrava.WriteLine("<?xml version=""1.0"" encoding=""utf-8""?>")
             ArquivoGrava.WriteLine("<eventoMDFe xmlns=""http://www.portalfiscal.inf.br/mdfe"" versao=""" + VersaoAtualMDFe + """>")
@@ -127,7 +128,7 @@ Public Class MDFe_Encerramento
             ArquivoGrava.WriteLine("<CNPJ>" & TELVARIX_DIVERSOS.FormataCampo(CNPJ, TELVARIX_DIVERSOS.FormatarEM.SemPontos, 14, TELVARIX_DIVERSOS.eTZD.TZD_Brasilia) & "</CNPJ>")
             ArquivoGrava.WriteLine("<chMDFe>" & chMDFe & "</chMDFe>")
             ArquivoGrava.WriteLine("<dhEvento>" & TELVARIX_DIVERSOS.FormataCampo(dataEvento, TELVARIX_DIVERSOS.FormatarEM.DataHora, "", TZD) & "</dhEvento>")
-            ArquivoGrava.WriteLine("<tpEvento>" & CStr(110112) & "</tpEvento>")
+            ArquivoGrava.WriteLine("<tpEvento>110112</tpEvento>")
 
             ArquivoGrava.WriteLine("<nSeqEvento>1</nSeqEvento>")
             ArquivoGrava.WriteLine("<detEvento versaoEvento=""" + VersaoAtualMDFe + """>")
@@ -163,7 +164,7 @@ Public Class MDFe_Encerramento
                 Retorno.cStat = "999"
                 Exit Function
             End If
-            Dim ws As New MDFeRecepcaoEvento.RecepcaoEvento
+            ws = New MDFeRecepcaoEvento.RecepcaoEvento
             Dim Cabec As New MDFeRecepcaoEvento.mdfeCabecMsg
             ' The endpoint depends only on Ambiente. The state goes in the cUF header.
             ws.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRecepcaoEvento
@@ -183,7 +184,7 @@ Public Class MDFe_Encerramento
             ws = Nothing
             Cabec = Nothing
 
-            Dim RetornoEvento As String = System.Convert.ToString(xmlEvento.OuterXml)
+            Dim RetornoEvento As String = xmlEvento.OuterXml
             Retorno = MDFe_Util.RetornoEventoMDFe(RetornoEvento)
             Retorno.ChaveEvento = idevento
             ' Only cStat 135 counts as accepted. Every other status goes to the error file,
@@ -198,13 +199,14 @@ Public Class MDFe_Encerramento
                 ' intermediate files stay in the temporary folder.
                 MDFe_Util.CriarXmlEventoMDFe(SalvaRetorno + chMDFe + "-procEncMDFe.xml", PastaArqTemporario + idevento + "-EventoEnc.xml", PastaArqTemporario + idevento + "-encProt.xml")
             End If
-            Retorno_XML = True
         Catch ex As Exception
             ' Any failure after the request file is opened ends here with cStat 999 and False.
             Retorno.xMotivo = ex.Message
             Retorno.cStat = "999"
             Retorno_XML = False
         Finally
+            If ws IsNot Nothing Then ws.Dispose()
+            ArquivoGrava.Close()
             xmlDoc = Nothing
         End Try
         Return Retorno_XML

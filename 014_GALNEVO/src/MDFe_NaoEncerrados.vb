@@ -49,8 +49,9 @@ Public Class MDFe_NaoEncerrados
         ' process.
         System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
+        Dim servico As MDFeConsNaoEnc.ConsNaoEnc = Nothing
         Try
-            Dim servico As MDFeConsNaoEnc.d = New MDFeConsNaoEnc.d
+            servico = New MDFeConsNaoEnc.ConsNaoEnc
 
             servico.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeConsNaoEnc
 
@@ -71,7 +72,7 @@ Public Class MDFe_NaoEncerrados
             servico = Nothing
             cabecmdfe1 = Nothing
 
-            Xml = Convert.ToString(XmlRetorno.OuterXml)
+            Xml = XmlRetorno.OuterXml
 
             _Retorno = RetornoStatus(Xml)
 
@@ -103,6 +104,7 @@ Public Class MDFe_NaoEncerrados
             _Retorno.cStat = "999"
             bRet = False
         Finally
+            If servico IsNot Nothing Then servico.Dispose()
             XmlRetorno = Nothing
             Xml = Nothing
         End Try

@@ -100,9 +100,10 @@ Public Class MDFe_RetornoEnvio
             GravarXML(arquivoNFEConsultaRecibo, Xml)
         End If
 
+        Dim servico As MDFeRetAutorizacao.RetRecepcao = Nothing
         Try
 
-            Dim servico As MDFeRetAutorizacao.k = New MDFeRetAutorizacao.k
+            servico = New MDFeRetAutorizacao.RetRecepcao
 
             servico.Url = BuscaURLMDfe.BuscaURL(Ambiente).MDFeRetRecepcao
             Dim cabecmdfe1 As MDFeRetAutorizacao.mdfeCabecMsg = New MDFeRetAutorizacao.mdfeCabecMsg
@@ -123,7 +124,7 @@ Public Class MDFe_RetornoEnvio
 
             System.Threading.Thread.Sleep(100)
 
-            Xml = Convert.ToString(XmlRetorno.OuterXml)
+            Xml = XmlRetorno.OuterXml
 
             If Trim(Xml & "") <> "" Then
                 ' True as soon as any non-empty reply arrives, even when cStat is not 100.
@@ -168,6 +169,7 @@ Public Class MDFe_RetornoEnvio
             RetRecepcao = False
             Exit Function
         Finally
+            If servico IsNot Nothing Then servico.Dispose()
             XmlRetorno = Nothing
             Xml = Nothing
         End Try

@@ -134,9 +134,10 @@ Public Class TELVARIX_DistribuicaoDFe
         End If
         Dim _xmlString As String = ArqXML
 
+        Dim connection As NFeDistribuicaoDFe.NFeDistribuicaoDFe = Nothing
         Try
 
-            Dim connection As New NFeDistribuicaoDFe.NFeDistribuicaoDFe
+            connection = New NFeDistribuicaoDFe.NFeDistribuicaoDFe
             connection.Url = URL.BuscaURL("", Ambiente, 99).Distribuicao
             connection.ClientCertificates.Add(TELVARIX_Certificado.oCertificado)
             connection.Timeout = 120000 ' 2 minutos
@@ -145,7 +146,7 @@ Public Class TELVARIX_DistribuicaoDFe
             Dim xmlResult As XmlElement = connection.nfeDistDFeInteresse(Util.StringTOXml(_xmlString))
             connection.Dispose()
             System.Threading.Thread.Sleep(200)
-            _xmlString = Convert.ToString(xmlResult.OuterXml)
+            _xmlString = xmlResult.OuterXml
             ' The raw response is saved before parsing, so it exists even if reading it fails
             ' below.
             Util.GravarXML(SalvaRetorno + CNPJCPF + Format(DateTime.Now, "yyyyMMddTHHmmss") + "-Retorno.xml", _xmlString)
@@ -159,15 +160,16 @@ Public Class TELVARIX_DistribuicaoDFe
             Recepcao = True
         Catch ex As Exception
             MsgBox("Erro de conexão na recepção...!!!" & Chr(13) & ex.Message)
+        Finally
+            If connection IsNot Nothing Then connection.Dispose()
         End Try
 
     End Function
 
     Private Function StringXmlToStream(ByVal strXml As String) As MemoryStream
         Dim staXML(strXml.Length - 1) As Byte
-        ' ASCIIEncoding turns every character above 127 into "?", so accented text loses those
-        ' characters in the parsed document.
-        Dim encoding As New System.Text.ASCIIEncoding()
+        ' UTF8Encoding keeps every character, such as accented letters, in the parsed document.
+        Dim encoding As New System.Text.UTF8Encoding()
         staXML = encoding.GetBytes(strXml)
         Dim memoriaStream As New MemoryStream(staXML)
         memoriaStream.Seek(0, SeekOrigin.Begin)
@@ -231,12 +233,13 @@ Public Class TELVARIX_DistribuicaoDFe
             Dim eLoteDist As XmlNodeList = doc.GetElementsByTagName("loteDistDFeInt")
             For Each e In eLoteDist
                 ' Each docZip holds base64, gzip-compressed XML. Bad base64 throws before the Try
-                ' in u1 and stops this loop, so later documents are skipped and False is returned.
-                ' Other errors in one document are swallowed there and the loop goes on.
+                ' in DescompactaDocumento and stops this loop, so later documents are skipped and
+                ' False is returned. Other errors in one document are swallowed there and the loop
+                ' goes on.
                 InfoReto = e.GetElementsByTagName("docZip")
                 For Each rEpt As XmlElement In InfoReto
                     Console.WriteLine(rEpt.InnerXml)
-                    u1(rEpt.InnerXml)
+                    DescompactaDocumento(rEpt.InnerXml)
                 Next
             Next
 
@@ -249,7 +252,7 @@ Public Class TELVARIX_DistribuicaoDFe
     ''' Decodes and unzips one document and saves it under a name built from its key. Any failure
     ''' after decoding is dropped without notice.
     ''' </summary>
-    Private Sub u1(testo As String)
+    Private Sub DescompactaDocumento(testo As String)
         Dim destr As String
         Dim myStr As Byte() = System.Convert.FromBase64String(testo)
         Try
@@ -312,8 +315,9 @@ Public Class TELVARIX_DistribuicaoDFe
 
             For Each rEpt As XmlNode In InfoReto
                 e = rEpt
-                ' A missing child element makes this throw, and the error reaches u1, which drops
-                ' the document unsaved. With several matches, the last one's values are kept.
+                ' A missing child element makes this throw, and the error reaches
+                ' DescompactaDocumento, which drops the document unsaved. With several matches, the
+                ' last one's values are kept.
                 ret.chNFe = e.GetElementsByTagName("chNFe")(0).InnerText
                 ret.CNPJ = e.GetElementsByTagName("CNPJ")(0).InnerText
                 ret.cSitNFe = e.GetElementsByTagName("cSitNFe")(0).InnerText

@@ -114,7 +114,7 @@ Public Class TELVARIX_Inutiliza
         sArquivoXML &= "<serie>" & Convert.ToInt16(nfeSerie.Trim) & "</serie>"
         sArquivoXML &= "<nNFIni>" & nfeNumeroInicial & "</nNFIni>"
         sArquivoXML &= "<nNFFin>" & nfeNumeroFinal & "</nNFFin>"
-        sArquivoXML &= "<xJust>" & nfeJustificativa.Trim & "</xJust>"
+        sArquivoXML &= "<xJust>" & System.Security.SecurityElement.Escape(nfeJustificativa.Trim) & "</xJust>"
         sArquivoXML &= "</infInut></inutNFe>"
 
         Dim XML As String
@@ -143,7 +143,7 @@ Public Class TELVARIX_Inutiliza
             Return bRes
         End If
 
-        Dim objWsProt As nfeinutilizacao4.NFeInutilizacao4
+        Dim objWsProt As nfeinutilizacao4.NFeInutilizacao4 = Nothing
 
         Try
             objWsProt = New nfeinutilizacao4.NFeInutilizacao4
@@ -174,9 +174,11 @@ Public Class TELVARIX_Inutiliza
             Retorno.xMotivo = ex.Message
             Retorno.cStat = "999"
             Return bRes
+        Finally
+            If objWsProt IsNot Nothing Then objWsProt.Dispose()
         End Try
 
-        sRetorno = Convert.ToString(oNode.OuterXml)
+        sRetorno = oNode.OuterXml
 
         Retorno = Util.RetornoInutiliza(sRetorno)
 

@@ -143,7 +143,7 @@ Public Class TELVARIX_Manifesto
             _xmlDoc.WriteLine("<descEvento>" + descEvento.Trim + "</descEvento>")
 
             If tpEvento = TELVARIX_Manifesto.eTipoEvento.OperacaoNaoRealizada Then
-                _xmlDoc.WriteLine("<xJust>" + JustificativaOperacaoNaoRealizada.Trim + "</xJust>")
+                _xmlDoc.WriteLine("<xJust>" + System.Security.SecurityElement.Escape(JustificativaOperacaoNaoRealizada.Trim) + "</xJust>")
             End If
 
             _xmlDoc.WriteLine("</detEvento>")
@@ -199,8 +199,9 @@ Public Class TELVARIX_Manifesto
         ' Reads xSalvarLoteEm after GerarLoteNfe has run, so this must stay below that call.
         Dim LoteString As String = Util.XmlToString(TELVARIX_LoteNFe.xSalvarLoteEm)
 
+        Dim NFeManifes As NFeManifesto.NFeRecepcaoEvento4 = Nothing
         Try
-            Dim NFeManifes As New NFeManifesto.NFeRecepcaoEvento4
+            NFeManifes = New NFeManifesto.NFeRecepcaoEvento4
             NFeManifes.Url = URL.BuscaURL("", Ambiente, 99).ManifestoURL
             ' This setting is process-wide and affects every later connection in the application,
             ' not only this client.
@@ -213,7 +214,7 @@ Public Class TELVARIX_Manifesto
             u = NFeManifes.nfeRecepcaoEventoNF(Util.StringTOXml(LoteString))
             NFeManifes.Dispose()
             NFeManifes = Nothing
-            LoteString = Convert.ToString(u.OuterXml)
+            LoteString = u.OuterXml
 
             Retorno = Util.RetornoEvento(LoteString)
             Retorno.ChaveEvento = Arquivo
@@ -230,8 +231,6 @@ Public Class TELVARIX_Manifesto
                 Util.CriarXmlAutorizado(TELVARIX_LoteNFe.xSalvarLoteEm, PastaArqTemporario + Arquivo + "-ProtManif.xml", xCaminho, Arquivo)
             End If
 
-            Resultado = True
-
         Catch e As Exception
             ' Err.Description holds the message of the exception caught here.
             TELVARIX_LoteNFe.GerarLoteNfe(PastaArqTemporario + Arquivo + "-EventoManif.xml", Util.eLote.LoteManif, PastaArqTemporario, "1.00", PastaArqTemporario, True, 0)
@@ -239,6 +238,7 @@ Public Class TELVARIX_Manifesto
             Retorno.cStat = "999"
             Resultado = False
         Finally
+            If NFeManifes IsNot Nothing Then NFeManifes.Dispose()
             u = Nothing
             xAssinatura = Nothing
             xValidar = Nothing

@@ -60,7 +60,11 @@ Public Class TELVARIX_NFCePDF
         page.Width = 220
 
         ' Carrega logotipo
-        If Not Logotipo = "" Then Gra_Saida.DrawImage(Image.FromFile(Logotipo), 6, xlinha, 50, 50)
+        If Not Logotipo = "" Then
+            Using ImgLogo As Image = Image.FromFile(Logotipo)
+                Gra_Saida.DrawImage(ImgLogo, 6, xlinha, 50, 50)
+            End Using
+        End If
 
         NoCentro = New PdfSharp.Drawing.Layout.XTextFormatter(Gra_Saida)
         NoCentro.Alignment = PdfSharp.Drawing.Layout.XParagraphAlignment.Center
@@ -196,13 +200,12 @@ Public Class TELVARIX_NFCePDF
                 NaEsquerda.DrawString(LCase(cNode.GetElementsByTagName("xProd")(0).InnerText), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(47, xlinha, 164, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
 
                 xlinha += 7
-                ' The XML uses "." as decimal separator; swapping it for "," means parsing depends
-                ' on the current culture treating "," as the decimal mark, so "1.500" reads as one
-                ' and a half.
-                NaDireita.DrawString(Convert.ToDecimal(cNode.GetElementsByTagName("qCom")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.000"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(70, xlinha, 50, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
+                ' The XML uses "." as decimal separator, so each value is read with the invariant
+                ' culture, whatever the current culture is: "1.500" reads as one and a half.
+                NaDireita.DrawString(Convert.ToDecimal(cNode.GetElementsByTagName("qCom")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.000"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(70, xlinha, 50, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
                 NaDireita.DrawString(cNode.GetElementsByTagName("uCom")(0).InnerText, Font7, Brushes.Black, New PdfSharp.Drawing.XRect(120, xlinha, 3, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(Convert.ToDecimal(cNode.GetElementsByTagName("vUnCom")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(120, xlinha, 50, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vProd")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDecimal(cNode.GetElementsByTagName("vUnCom")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(120, xlinha, 50, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vProd")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 7), PdfSharp.Drawing.XStringFormats.TopLeft)
 
                 ' A page break only ever happens between items, when the running count reaches the
                 ' budget; NovaPagina then resets both counters.
@@ -216,25 +219,28 @@ Public Class TELVARIX_NFCePDF
             Gra_Saida.DrawLine(pen, 6, xlinha, 210, xlinha)
 
             Listanode = element.GetElementsByTagName("ICMSTot")
-            ' xConta is reused here as a space threshold for the totals block, 30 minus the number
-            ' of tPag elements; with two payments the block must have 28 points left or a new page
+            ' xConta is reused here as a space threshold for the totals block, 48 plus 10 per
+            ' tPag element; with two payments the block must have 68 points left or a new page
             ' starts.
-            xConta = 30 - element.GetElementsByTagName("tPag").Count
-            If CInt(page.Height) - xlinha < xConta Then NovaPagina()
+            xConta = 48 + 10 * element.GetElementsByTagName("tPag").Count
+            If CInt(page.Height) - xlinha < xConta Then
+                NovaPagina()
+                xlinha = 0
+            End If
             xlinha += 2 'xlinha do ICMTOT
             For Each node1 As XmlNode In Listanode
                 cNode = node1
                 NaEsquerda.DrawString("Valor total R$", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vProd")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vProd")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
                 xlinha += 9
                 NaEsquerda.DrawString("Outros Valores R$", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vOutro")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vOutro")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
                 xlinha += 9
                 NaEsquerda.DrawString("Desconto R$", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vDesc")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vDesc")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
                 xlinha += 9
                 NaEsquerda.DrawString("Valor a pagar R$", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vNF")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vNF")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
             Next
             xlinha += 11
             NaEsquerda.DrawString("Forma de pagamento", Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
@@ -245,11 +251,11 @@ Public Class TELVARIX_NFCePDF
                 cNode = node1
                 xlinha += 10
                 NaEsquerda.DrawString(FormaPgto(cNode.GetElementsByTagName("tPag")(0).InnerText), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 100, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
-                NaDireita.DrawString(CDbl(cNode.GetElementsByTagName("vPag")(0).InnerText.Replace(".", ",")).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
+                NaDireita.DrawString(Convert.ToDouble(cNode.GetElementsByTagName("vPag")(0).InnerText, Globalization.CultureInfo.InvariantCulture).ToString("###,###,##0.00"), Font7, Brushes.Black, New PdfSharp.Drawing.XRect(170, xlinha, 40, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
             Next
-            ' The access-key lines, QR code and protocol need about 130 points; with less room
+            ' The access-key lines, QR code and protocol need about 205 points; with less room
             ' left they start on a new page.
-            If CInt(page.Height) - xlinha < 130 Then NovaPagina()
+            If CInt(page.Height) - xlinha < 205 Then NovaPagina()
 
             Dim Url As String = ""
 
@@ -316,7 +322,10 @@ Public Class TELVARIX_NFCePDF
         xRenderer = Nothing
 
         xlinha += 10
-        Gra_Saida.DrawImage(Funcoes.CarregaImage(Path.GetTempPath & "QRCODE" & cNode.GetElementsByTagName("nNF")(0).InnerText & ".png", "Local"), 40, xlinha, 130, 130)
+        Using ImgQRCode = Funcoes.CarregaImage(Path.GetTempPath & "QRCODE" & cNode.GetElementsByTagName("nNF")(0).InnerText & ".png", "Local")
+            Gra_Saida.DrawImage(ImgQRCode, 40, xlinha, 130, 130)
+        End Using
+        File.Delete(Path.GetTempPath & "QRCODE" & cNode.GetElementsByTagName("nNF")(0).InnerText & ".png")
         xlinha += 120
 
         Dim ListaProt As XmlNodeList = doc.GetElementsByTagName("protNFe")
@@ -357,7 +366,7 @@ Public Class TELVARIX_NFCePDF
             xlinha += 12
             NaEsquerda.DrawString("Lei federal 12.741/12", Font8, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 210, 8), PdfSharp.Drawing.XStringFormats.TopLeft)
             xlinha += 10
-            NaEsquerda.DrawString(Msg, Font8, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 210, Msg.Length), PdfSharp.Drawing.XStringFormats.TopLeft)
+            NaEsquerda.DrawString(Msg, Font8, Brushes.Black, New PdfSharp.Drawing.XRect(6, xlinha, 210, Math.Max(Msg.Length, Listanode.Count * 12)), PdfSharp.Drawing.XStringFormats.TopLeft)
             ' Advances 12 points per observation, matching one line each.
             xlinha += Listanode.Count * 12
         Else
@@ -397,17 +406,18 @@ Public Class TELVARIX_NFCePDF
         MyProcesso.StartInfo.UseShellExecute = True
         MyProcesso.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
         MyProcesso.StartInfo.CreateNoWindow = False
-        MyProcesso.Start()
-        MyProcesso.WaitForExit(1500)
-        ' Each pass sleeps 50 ms but only takes 10 off the 300 budget, so this waits about 30
-        ' passes, roughly 1.5 s, after the 1.5 s WaitForExit before the print process is killed.
-        While TempoEspera > 0 AndAlso Not MyProcesso.HasExited
-            Thread.Sleep(50)
-            TempoEspera -= 10
-        End While
-        If Not MyProcesso.HasExited Then
-            MyProcesso.Kill()
-            Thread.Sleep(200)
+        If MyProcesso.Start() Then
+            MyProcesso.WaitForExit(1500)
+            ' Each pass sleeps 50 ms but only takes 10 off the 300 budget, so this waits about 30
+            ' passes, roughly 1.5 s, after the 1.5 s WaitForExit before the print process is killed.
+            While TempoEspera > 0 AndAlso Not MyProcesso.HasExited
+                Thread.Sleep(50)
+                TempoEspera -= 10
+            End While
+            If Not MyProcesso.HasExited Then
+                MyProcesso.Kill()
+                Thread.Sleep(200)
+            End If
         End If
 
         MyProcesso.Close()

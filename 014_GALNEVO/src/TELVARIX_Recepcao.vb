@@ -17,10 +17,10 @@ Public Class TELVARIX_Recepcao
     Private _Retorno As TELVARIX_RETORNORECEPCAO
     Private _proxy As TELVARIX_PROXY
     ''' <summary>
-    ''' Shared across all instances, so LerRetornoLote always uses the folder set by the most recent
-    ''' Recepcao call on any instance.
+    ''' Held per instance, so LerRetornoLote uses the folder set by the most recent Recepcao call on
+    ''' this instance.
     ''' </summary>
-    Private Shared PastaImpressao As String
+    Private PastaImpressao As String
 #Region "Propriedades"
     Public Property Retorno As TELVARIX_RETORNORECEPCAO
         Get
@@ -150,8 +150,9 @@ Public Class TELVARIX_Recepcao
         Dim TextoXML As String
         TextoXML = Util.XmlToString(TELVARIX_LoteNFe.xSalvarLoteEm)
 
+        Dim cNFe As NFeAutorizacao4.NFeAutorizacao4 = Nothing
         Try
-            Dim cNFe As NFeAutorizacao4.NFeAutorizacao4 = New NFeAutorizacao4.NFeAutorizacao4
+            cNFe = New NFeAutorizacao4.NFeAutorizacao4
             ' Modelo chooses between the NF-e and NFC-e endpoints, and Contigencia chooses which
             ' authorizer serves them.
             If Modelo = NFeNFCE.NFE Then
@@ -185,7 +186,7 @@ Public Class TELVARIX_Recepcao
             Threading.Thread.Sleep(300)
 
             'Salvar o Xml de retorno da chamada acima
-            TextoXML = Convert.ToString(XDoc.OuterXml)
+            TextoXML = XDoc.OuterXml
 
             If Trim(TextoXML) <> "" Then
                 ' An asynchronous answer carries a receipt number nRec, and the answer is saved as
@@ -210,7 +211,7 @@ Public Class TELVARIX_Recepcao
                     ' On a blank status the raw answer is kept with a timestamp in its name before
                     ' parsing is tried again.
                     If Trim(Retorno.cStat) = "" Then
-                        Util.GravarXML(SalvaRetorno + "-InfRecERRO_VOLTOU_BRANCO-" + Format(Date.Now, "yyyyMMddhhmmss") + ".xml", TextoXML)
+                        Util.GravarXML(SalvaRetorno + "-InfRecERRO_VOLTOU_BRANCO-" + Format(Date.Now, "yyyyMMddHHmmss") + ".xml", TextoXML)
                         Retorno = RetornoRetRecepcaoLocal(TextoXML)
                     End If
 
@@ -222,7 +223,7 @@ Public Class TELVARIX_Recepcao
                             Util.GravarXML(SalvaRetorno + Retorno.nProt + "-InfRec.xml", TextoXML)
                         Else
                             'adicionar data e hora para nome do xml 
-                            Util.GravarXML(SalvaRetorno + "-InfRecERRO-" + Format(Date.Now, "yyyyMMddhhmmss") + ".xml", TextoXML)
+                            Util.GravarXML(SalvaRetorno + "-InfRecERRO-" + Format(Date.Now, "yyyyMMddHHmmss") + ".xml", TextoXML)
                         End If
                     Else
                         Util.GravarXML(SalvaArqAutorizadoEm + Retorno.nProt + "-InfRecERRO.xml", TextoXML)
@@ -258,6 +259,7 @@ Public Class TELVARIX_Recepcao
             Recepcao = False
             GoTo Final
         Finally
+            If cNFe IsNot Nothing Then cNFe.Dispose()
             ' Finally runs before the jump to Final.
             XDoc = Nothing
             _LerXML = Nothing

@@ -40,7 +40,7 @@ namespace WebServiceNFe.Repositorio
             while (odbcDataReader.Read())
             {
                 NotaFiscalEletronica notaFiscal = new NotaFiscalEletronica();
-                notaFiscal.Chave = Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("Chave")));
+                notaFiscal.Chave = odbcDataReader.GetString(odbcDataReader.GetOrdinal("Chave"));
                 notaFiscal.UltimoEventoCodigo = ETipoEvento.CienciaDaOperacaoPeloDestinatario;
                 resultado.Add(notaFiscal);
             }
@@ -66,7 +66,7 @@ namespace WebServiceNFe.Repositorio
             while (odbcDataReader.Read())
             {
                 NotaFiscalEletronica notaFiscal = new NotaFiscalEletronica();
-                notaFiscal.Chave = Convert.ToString(odbcDataReader.GetString(odbcDataReader.GetOrdinal("Chave")));
+                notaFiscal.Chave = odbcDataReader.GetString(odbcDataReader.GetOrdinal("Chave"));
                 resultado.Add(notaFiscal);
             }
             return resultado;
@@ -188,7 +188,7 @@ namespace WebServiceNFe.Repositorio
                     sql.Append(" Protocolo = ?");
                     parametros.Add(nota.Protocolo);
                 }
-                if ((int) nota.UltimoEventoCodigo > 0)
+                if (nota.UltimoEventoCodigo > 0)
                 {
                     // OperacaoNaoRealizada also hides the invoice.
                     if (nota.UltimoEventoCodigo == ETipoEvento.OperacaoNaoRealizada)
