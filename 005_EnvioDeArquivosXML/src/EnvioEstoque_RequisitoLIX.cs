@@ -83,6 +83,7 @@ namespace EnvioDeArquivosXML
                 // Finds an earlier send for the same reference date that did not reach processing
                 // code 1; its Id makes the later save update that row instead of inserting a new
                 // one.
+                _Id = 0;
                 List<RetornoEnvioXML> listaRetornoXml = _jrDataBaseODBC.Produto_SelecaoEnvioEstoqueXML(" WHERE DataReferencia = '" + DataFinal.ToString("yyyy-MM-dd") + "' AND situacaoprocessamentocodigo <> 1 ");
                 if (listaRetornoXml.Count != 0)
                 {
@@ -94,9 +95,8 @@ namespace EnvioDeArquivosXML
                 // Signing needs the certificate, so it is selected after generation and before
                 // Estoque_AssinarArquivo.
                 _CertificadoDigital = SelecionarCertificadoDigital(false);
-                // Its false return is ignored; a signing failure only sets _Erro and the send
-                // below still goes ahead.
-                Estoque_AssinarArquivo();
+                // A signing failure sets _Erro and nothing is sent.
+                if (!Estoque_AssinarArquivo()) return false;
 
                 if (EnviarArquivo("estoque.xsd"))
                 {
@@ -120,9 +120,6 @@ namespace EnvioDeArquivosXML
                     // empty message.
                     _regRetornoXml.Xml = Retorno.SituacaoProcessamentoCodigo == 2 ? "" :  ArquivoXML.OuterXml;
 
-                    // _Id is an instance field and is not reset between calls, so a second call on
-                    // the same object with no earlier send for its date still updates the row from
-                    // the first call.
                     if (_Id == 0)
                     {
                         _Id = _jrDataBaseODBC.Produto_EnvioEstoqueXML_Insert(_regRetornoXml);

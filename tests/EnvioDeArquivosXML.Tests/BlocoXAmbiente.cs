@@ -50,7 +50,7 @@ namespace EnvioDeArquivosXML.Tests
             finally { repositorio.Close(); }
         }
 
-        private static void Rodar(string pasta, string programa, string argumentos)
+        public static void Rodar(string pasta, string programa, string argumentos)
         {
             var inicio = new ProcessStartInfo(programa, argumentos) { WorkingDirectory = pasta, UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true };
             inicio.EnvironmentVariables.Remove("MONO_IOMAP");

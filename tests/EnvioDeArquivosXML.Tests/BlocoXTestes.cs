@@ -173,6 +173,11 @@ namespace EnvioDeArquivosXML.Tests
             Assert.Contains("<ValorTotalAquisicao>150,00</ValorTotalAquisicao>", xml);
             Assert.Contains("<Aliquota>17,00</Aliquota>", xml);
             Assert.Equal(1, new TransmissaoInLoco(_a.Pasta).Situacao(envio.Retorno.Protocolo));
+
+            // The same object for another date inserts a row of its own; the first one stays.
+            var primeiro = envio.Retorno.Protocolo;
+            Assert.True(envio.RequisitoLIX(Estoque(FimDoMesAnterior.AddMonths(-6))), envio._Erro);
+            Assert.NotNull(BlocoXAmbiente.Valor("RALTERO", "SELECT XML FROM estoquexml WHERE Protocolo = ?", primeiro));
         }
 
         [Fact]
@@ -187,6 +192,15 @@ namespace EnvioDeArquivosXML.Tests
             Assert.Equal(2, envio.Retorno.SituacaoProcessamentoCodigo);
             Assert.Contains("Data de referência do estoque inválida", envio._Erro);
             Assert.Equal(0L, Convert.ToInt64(BlocoXAmbiente.Valor("RALTERO", "SELECT COUNT(*) FROM estoquexml WHERE Protocolo = ?", envio.Retorno.Protocolo)));
+
+            // A certificate without its private key: the file cannot be signed and is not sent.
+            var pasta = System.IO.Directory.CreateDirectory(System.IO.Path.Combine(_a.Pasta, "semchave")).FullName;
+            BlocoXAmbiente.Rodar(pasta, "openssl", "req -x509 -newkey rsa:2048 -nodes -keyout chave.pem -outform DER -out cert.cer -days 30 -subj /CN=SEM_CHAVE");
+            BlocoXAmbiente.Rodar(pasta, "certmgr", "-add -c My cert.cer");
+            BlocoXAmbiente.Sql("RALTERO", "UPDATE empresa SET NomeCertificado = ?", new X509Certificate2(System.IO.Path.Combine(pasta, "cert.cer")).SerialNumber);
+            envio = new EnvioEstoque_RequisitoLIX(Credenciamento, _a.Pasta);
+            Assert.False(envio.RequisitoLIX(Estoque(Ontem)));
+            Assert.Equal(0, envio.Retorno.SituacaoProcessamentoCodigo);
         }
 
         [Fact]
