@@ -333,7 +333,7 @@ namespace WebServiceNFe {
 
         public void ConsultaDocumentos(long nsu) {
 
-            if (nsu == 0) _repositorio.ObterUltimoNSU();
+            if (nsu == 0) nsu = _repositorio.ObterUltimoNSU();
 
             XmlDocument xml = PegarNSUs(nsu);
 
@@ -361,6 +361,8 @@ namespace WebServiceNFe {
                     var _xmlRetorno = ConverteStringParaXML(descompactar(_xml));
 
                     var nota = new NotaFiscalEletronica();
+                    nota.AdicionarSchema(schema);
+                    nota.NSU = nsu;
                     nota.CarregarDadosDoXML(_xmlRetorno);
 
                     ManifestoNFeRepositorio manifestoNfe = new ManifestoNFeRepositorio(_bancoDeDados, _empresa);

@@ -70,6 +70,19 @@ namespace WebServiceNFe.Tests
         }
 
         [Fact]
+        public void Sincroniza_DoZero_ContinuaDoUltimoNSUGravado()
+        {
+            var chaves = Enumerable.Range(0, 3).Select(i => _a.NovaNFe("10.00")).ToList();
+            Ambiente.Executar("INSERT INTO manifestonfe_nsu (Chave, NSU) VALUES (?, 2)", chaves[1]);
+            Iniciar();
+
+            Download().ConsultaDocumentos(0);
+
+            Assert.Equal(0L, Convert.ToInt64(Ambiente.Valor("SELECT COUNT(*) FROM manifestonfe_nsu WHERE NSU = 1")));
+            Assert.Equal(1L, Convert.ToInt64(Ambiente.Valor("SELECT COUNT(*) FROM manifestonfe_nsu WHERE NSU = 3")));
+        }
+
+        [Fact]
         public void Manifesto_SemDocumentosNovos_137DepoisConsumoIndevido656()
         {
             Iniciar();
