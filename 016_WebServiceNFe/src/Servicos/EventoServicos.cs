@@ -36,9 +36,9 @@ namespace WebServiceNFe.Servicos
             var doc = new XmlDocument();
             doc.LoadXml(result.OuterXml);
 
-            // Index 1 takes the second cStat, the one inside the event result, not the batch
-            // status.
-            string status = doc.GetElementsByTagName("cStat")[1].InnerText;
+            // Index 1 takes the second cStat, the one inside the event result; a batch rejected
+            // whole has only its own status, at index 0.
+            string status = (doc.GetElementsByTagName("cStat")[1] ?? doc.GetElementsByTagName("cStat")[0]).InnerText;
             // Only 573, 135, 655 and 650 are treated as accepted. Any other code saves the request
             // and response files and logs the error.
             if (status != "573" && status != "135" && status != "655" && status != "650")
@@ -47,7 +47,7 @@ namespace WebServiceNFe.Servicos
                 doc.Save(_evento.ObterCaminhoParaSalvar() + @"\DownloadXML\EventoChave_" + chave + ".xml");
 
                 var log = new JRLogController(_evento.ObterEmpresaSelecionada());
-                log.EnviarErro("cStat : " + doc.GetElementsByTagName("cStat")[1].InnerText + "\n xMotivo : " + doc.GetElementsByTagName("xMotivo")[1].InnerText);
+                log.EnviarErro("cStat : " + status + "\n xMotivo : " + (doc.GetElementsByTagName("xMotivo")[1] ?? doc.GetElementsByTagName("xMotivo")[0]).InnerText);
             }
             else
             {
