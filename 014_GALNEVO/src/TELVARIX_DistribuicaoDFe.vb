@@ -105,8 +105,6 @@ Public Class TELVARIX_DistribuicaoDFe
 
             DistribuicaoDFeXML = Me.Recepcao(CaminhoGeraArquivo, documento.InnerXml, tpAmb, CaminhoGeraArquivo, CNPJCPF)
 
-            DistribuicaoDFeXML = True
-
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Critical, "Atenção")
             arquivo.Close()
