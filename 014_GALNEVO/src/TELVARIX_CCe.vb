@@ -141,7 +141,8 @@ Public Class TELVARIX_CCe
             arquivo.WriteLine("<verEvento>" & VersaoEvento & "</verEvento>")
             arquivo.WriteLine("<detEvento versao=" & Chr(34) & VersaoEvento & Chr(34) & ">")
             arquivo.WriteLine("<descEvento>Carta de Correcao</descEvento>")
-            arquivo.WriteLine("<xCorrecao>" & TextCorrecao & "</xCorrecao>")
+            ' TiraAcentos has already turned "&" into "&amp;"; the angle brackets are escaped here.
+            arquivo.WriteLine("<xCorrecao>" & TextCorrecao.Replace("<", "&lt;").Replace(">", "&gt;") & "</xCorrecao>")
             arquivo.WriteLine("<xCondUso>" & xMotivo & "</xCondUso>")
             arquivo.WriteLine("</detEvento>")
             arquivo.WriteLine("</infEvento>")

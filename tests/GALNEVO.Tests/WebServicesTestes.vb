@@ -183,6 +183,11 @@ Public Class WebServicesTestes
         Dim proc = Carrega(Path.Combine(_aut, "110110" & nota.Chave & "01-procEventoNfe.xml"))
         Assert.Equal("ENDERECO DE ENTREGA: RUA B, 20", proc.GetElementsByTagName("xCorrecao")(0).InnerText)
         Assert.Equal(Linha(r.Saida, "Protocolo:"), proc.GetElementsByTagName("nProt")(0).InnerText)
+
+        ' Angle brackets and an ampersand in the correction go as text.
+        r = Executa("cce", _cert.Serial, nota.Chave, _ret, _aut, "ITEM 1 <CAIXA> & TAMPA", "2")
+        Assert.True(r.Codigo = 0, r.Saida)
+        Assert.Equal("ITEM 1 <CAIXA> & TAMPA", Carrega(Path.Combine(_aut, "110110" & nota.Chave & "02-procEventoNfe.xml")).GetElementsByTagName("xCorrecao")(0).InnerText)
     End Sub
 
     <Fact>
