@@ -184,6 +184,8 @@ Public Class TELVARIX_NFCE_IMPRESSAO
 
 
         Try
+            ' Each receipt numbers its items from 1.
+            iCont = 1
 
             If Not Inicializa(PortaCom, PadraoImpressora) Then
                 ImprimeXML = False
