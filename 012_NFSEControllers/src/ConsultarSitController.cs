@@ -90,6 +90,7 @@ namespace NFSE.Controllers
                     if (soapResult.Contains("4</Situacao>"))
                     {
                         _lote = 4;
+                        _dispatcherTimer.Stop();
                         ConsultarLoteController lote = new ConsultarLoteController();
                         lote.ConsultarLote(_cnpj, _senha, _path, _protocolo, _insc, _label);
                     }
@@ -119,12 +120,13 @@ namespace NFSE.Controllers
         }
 
         /// <summary>
-        /// Each call adds another Tick handler to the same timer, so after a change of situation,
-        /// such as 1 then 2, every tick polls once per handler added.
+        /// The timer keeps a single Tick handler however often the situation changes; it stops once
+        /// situation 4 is seen, so the lot is fetched once.
         /// </summary>
         private void Delayed()
         {
 
+            _dispatcherTimer.Tick -= new EventHandler(DispatcherTimerEvent);
             _dispatcherTimer.Tick += new EventHandler(DispatcherTimerEvent);
             // Three seconds between polls.
             _dispatcherTimer.Interval = new TimeSpan(0, 0, 0, 3);
