@@ -12,11 +12,11 @@ using System.Security.Cryptography.X509Certificates;
 namespace NFSE.Controllers.Publica
 {
     /// <summary>
-    /// Sends the ConsultarLoteRps body while using the same SOAP action string as the RPS query.
+    /// Sends the ConsultarLoteRps body under its own SOAP action.
     /// </summary>
     public class PublicaNFSeConsultaTokenController : ServerController
     {
-        public static string SoapAction = "http://service.nfse.integracao.ws.publica/ConsultarNfsePorRps";
+        public static string SoapAction = "http://service.nfse.integracao.ws.publica/ConsultarLoteRps";
 
         EPrefeitura _prefeitura;
         public PublicaNFSeConsultaTokenController(EPrefeitura prefeitura)
