@@ -81,6 +81,17 @@ namespace JREnvioEmail.Tests
             new DriverGmailServico(new GmailServico(new EmailConfiguracao(new EnderecoEmail("loja@gmail.com"), "", "smtp.gmail.com", "587", true, "", TokenDaConta(), CredencialDoSistema)).ObterCredencial());
 
         [Fact]
+        public void Inicio_AcrescentaAColunaDaCredencialAoBancoQueNaoATem()
+        {
+            Executar("CREATE TABLE IF NOT EXISTS ecf.empresa (apigmail_credencial VARCHAR(10))");
+            Executar("ALTER TABLE empresa DROP COLUMN apigmail_credencial");
+            try { App.CriarServico(null); }
+            finally { Executar("DROP TABLE ecf.empresa"); }
+
+            Executar("SELECT apigmail_credencial FROM empresa");
+        }
+
+        [Fact]
         public void Login_UsuariosPorNomeSenhaSemCaixaEAcessoNaPosicao40()
         {
             Executar("DELETE FROM usuarios");

@@ -94,13 +94,13 @@ namespace JREnvioEmail.Infra
 
 
         /// <summary>
-        /// Adds the apigmail_credencial column only when information_schema reports it missing, so
-        /// it is safe to run on every start.
+        /// Adds the apigmail_credencial column only when information_schema reports it missing from
+        /// the current database, so it is safe to run on every start.
         /// </summary>
         public void VerificarTabelas()
         {
         
-            ValidaSeUmComandoEhValidoCasoNaoSejaExecutaOASerExecutado("SELECT * FROM information_schema.COLUMNS WHERE TABLE_NAME = 'empresa' AND COLUMN_NAME = 'apigmail_credencial';",
+            ValidaSeUmComandoEhValidoCasoNaoSejaExecutaOASerExecutado("SELECT * FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = 'empresa' AND COLUMN_NAME = 'apigmail_credencial';",
                 "ALTER TABLE `empresa` ADD COLUMN `apigmail_credencial` VARCHAR(5000) NOT NULL DEFAULT ''");
         }
 
