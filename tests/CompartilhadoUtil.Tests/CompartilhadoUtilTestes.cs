@@ -74,6 +74,10 @@ namespace CompartilhadoUtil.Tests
             Assert.Equal(new List<string> { "1", "2" }, UtilTratarArquivos.ObterLinhasDeUmArquivoDeTexto(pasta + "destino\\a\\x.txt"));
             Assert.Empty(UtilTratarArquivos.ObterLinhasDeUmArquivoDeTexto(pasta + "origem\\a\\x.txt"));
 
+            // Renamed to a full file path in a folder that does not exist yet.
+            UtilTratarArquivos.RenomearArquivo(new FileInfo(pasta + "destino\\a\\x.txt"), pasta + "novo\\y.txt");
+            Assert.Equal(new List<string> { "1", "2" }, UtilTratarArquivos.ObterLinhasDeUmArquivoDeTexto(pasta + "novo\\y.txt"));
+
             UtilTratarArquivos.ExcluirPasta(pasta).Wait();
             Assert.False(UtilTratarArquivos.ObterSeArquivoOUPastaExiste(pasta));
         }

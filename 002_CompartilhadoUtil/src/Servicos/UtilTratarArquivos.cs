@@ -167,11 +167,12 @@ namespace Compartilhado.Servicos
 
 
         /// <summary>
-        /// Here destino is the full target file path, including its name, not a folder.
+        /// Here destino is the full target file path, including its name, not a folder; the folder
+        /// that holds it is created when missing.
         /// </summary>
         public static void RenomearArquivo(FileInfo origem, string destino)
         {
-            CriarPasta(destino);
+            CriarPasta(Path.GetDirectoryName(destino));
 
             if (File.Exists(destino))
             {
