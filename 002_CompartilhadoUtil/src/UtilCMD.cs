@@ -91,8 +91,8 @@ namespace Compartilhado.Util
        
         public static void RegistrarDLL(FileInfo arquivo)
         {
-            ExecutarCommandNoCmdComoAdministrator(@"regsvr32 /U " + TratarArgumento(arquivo.Name) + " /s");
-            ExecutarCommandNoCmdComoAdministrator(@"regsvr32 " + TratarArgumento(arquivo.Name) + " /s");
+            ExecutarCommandNoCmdComoAdministrator(@"regsvr32 /U """ + TratarArgumento(arquivo.FullName) + @""" /s");
+            ExecutarCommandNoCmdComoAdministrator(@"regsvr32 """ + TratarArgumento(arquivo.FullName) + @""" /s");
         }
 
         public static void LiberarPortaNoFireWall(int porta)

@@ -41,7 +41,7 @@ namespace JRUtilitariosDeInstalacao.Subdominio.RALTERO.Dominio.Entidades
         }
 
         /// <summary>
-        /// regsvr32 finds the dlls by name in the 32-bit system folder, so they are copied there first.
+        /// Each dll is copied to the 32-bit system folder and registered by its full path.
         /// </summary>
         protected void RegistrarDlls()
         {
