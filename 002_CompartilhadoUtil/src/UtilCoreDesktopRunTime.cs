@@ -20,7 +20,7 @@ namespace Compartilhado.Util
 
         public void VerificarCore()
         {
-            Instalar();
+            if (ObterCoreNaoEstahInstalado()) Instalar();
         }
 
         private static bool ObterCoreNaoEstahInstalado()
