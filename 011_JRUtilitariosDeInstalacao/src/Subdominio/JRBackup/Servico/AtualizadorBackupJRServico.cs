@@ -21,6 +21,7 @@ namespace JRUtilitariosDeInstalacao.Subdominio.JRBackup.Servico
                 new EtapaUtilitario("Iniciando instalação", 0, new Task(ExcluirArquivosTemporarios), false),
                 new EtapaUtilitario("Baixando arquivos temporários", 0, new Task(BaixarArquivosTemporarios), true),
                 new EtapaUtilitario("Extraindo arquivos temporários", 75, new Task(ExtrairPacote), false),
+                new EtapaUtilitario("Parando serviço", 78, new Task(PararServico), false),
                 new EtapaUtilitario("Removendo versão antiga", 80, new Task(RemoverAntigo), false),
                 new EtapaUtilitario("instalando pacote", 85, new Task(InstalarPacote), false),
                 new EtapaUtilitario("Iniciar serviço", 90, new Task(IniciarServico), false),
