@@ -1,5 +1,6 @@
 using Compartilhado.Servicos;
 using Criptografia.Dominio.Entidades;
+using System.Collections.Generic;
 
 namespace Compartilhado.Util
 {
@@ -7,12 +8,12 @@ namespace Compartilhado.Util
     {
         public static void ExecutarReparacaoBanco(string nomeBanco)
         {
-            UtilCMD.ExecutarCommandNoCmdComoAdministrator(@"c:\mysql\bin\mysqlcheck -repair " + UtilCMD.TratarArgumento(nomeBanco) +" --password=SENHA_DO_MYSQL --user=root");
+            UtilCMD.ExecutarCommandNoCmdComoAdministrator(new List<string> { "set MYSQL_PWD=SENHA_DO_MYSQL", @"c:\mysql\bin\mysqlcheck -repair " + UtilCMD.TratarArgumento(nomeBanco) + " --user=root" });
         }
 
         public static void ExecutarDumpBanco(string caminhoDump)
         {
-            UtilCMD.ExecutarCommandNoCmdComoAdministrator(@"C:\MySQL\bin\mysql.exe --password=SENHA_DO_MYSQL --user=root --host=localhost mysql < " + UtilCMD.TratarArgumento(caminhoDump));
+            UtilCMD.ExecutarCommandNoCmdComoAdministrator(new List<string> { "set MYSQL_PWD=SENHA_DO_MYSQL", @"C:\MySQL\bin\mysql.exe --user=root --host=localhost mysql < " + UtilCMD.TratarArgumento(caminhoDump) });
         }
 
         public static void InstalarMySQL()

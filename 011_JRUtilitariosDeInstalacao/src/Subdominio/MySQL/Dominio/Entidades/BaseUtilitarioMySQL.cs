@@ -45,7 +45,7 @@ namespace JRUtilitariosDeInstalacao.Subdominio.MySQL.Dominio.Entidades
 
         protected void AdicionarUsuarioRoot()
         {            
-            List<string> lista = new List<string>() { @"C:\MySQL\bin\mysql.exe --password=ROOT_PASSWORD_PLACEHOLDER --user=root --host=localhost mysql < C:\JRPDV\JRPainel\BancosOriginais\AtualizarUsuarioRoot.sql" };
+            List<string> lista = new List<string>() { "set MYSQL_PWD=ROOT_PASSWORD_PLACEHOLDER", @"C:\MySQL\bin\mysql.exe --user=root --host=localhost mysql < C:\JRPDV\JRPainel\BancosOriginais\AtualizarUsuarioRoot.sql" };
             UtilCMD.ExecutarCommandNoCmdComoAdministrator(lista);
         }
 
