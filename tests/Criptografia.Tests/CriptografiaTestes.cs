@@ -28,6 +28,13 @@ namespace Criptografia.Tests
             var lidas = new CriptografiaAplicacacao(pasta).ObterConexoesODBCSalvas();
             Assert.Equal(new[] { "A", "B" }, lidas.Select(i => i.Nome));
             Assert.Equal("server=servidor-B;Uid=usuario;Pwd=senha;port=3306;database=bancoB;", lidas[1].ObterStringConexaoOdbc());
+
+            // An empty path stands for the file in the current folder.
+            Directory.SetCurrentDirectory(pasta);
+            var padrao = new CriptografiaAplicacacao(pasta + "outro.txt");
+            padrao.AdicionarCaminho("");
+            padrao.SalvarStringDeConexao(new List<ConexaoODBC> { Conexao("C") });
+            Assert.Equal("C", new CriptografiaAplicacacao().ObterConexoesODBCSalvas().Single().Nome);
         }
 
         [Fact]

@@ -33,11 +33,11 @@ namespace Criptografia.Aplicacao
         }
 
         /// <summary>
-        /// Null, empty or whitespace input falls back to the current directory rather than being
-        /// stored as given.
+        /// Null, empty or whitespace input falls back to ConexaoODBC.txt in the current directory
+        /// rather than being stored as given.
         /// </summary>
         public void AdicionarCaminho(string caminho)
-            => _caminhoDoArquivoCriptografado = string.IsNullOrWhiteSpace(caminho) ? @".\" : caminho;
+            => _caminhoDoArquivoCriptografado = string.IsNullOrWhiteSpace(caminho) ? @".\ConexaoODBC.txt" : caminho;
 
         public void SalvarStringDeConexao(List<ConexaoODBC> conexoes)
         {
