@@ -140,7 +140,8 @@ namespace JR_EtiquetaPersonalizada.Tests
             Assert.Equal(223, etiqueta.PosicaoProximaEtiqueta.Horizontal.Pixels);
             Assert.Equal(297, etiqueta.Papel.ObterAlturaDoPapel());
             etiqueta.Papel.Tamanho = EnumTamanhoDePapelDeEtiqueta.LETTER;
-            Assert.Equal(279, etiqueta.Papel.ObterLarguraDoPapel());
+            Assert.Equal(279, etiqueta.Papel.ObterAlturaDoPapel());
+            Assert.Equal(216, etiqueta.Papel.ObterLarguraDoPapel());
         }
 
         private class Servidor

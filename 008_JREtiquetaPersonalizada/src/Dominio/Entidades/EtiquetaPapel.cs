@@ -48,27 +48,27 @@ namespace JR_EtiquetaPersonalizada.Dominio.Entidades
         public EnumTamanhoDePapelDeEtiqueta Tamanho { get; set; }
 
         /// <summary>
-        /// Returns the sheet height in millimetres: 297 for A4. Any other size falls to 216.
+        /// Returns the sheet height in millimetres: 297 for A4. Any other size falls to 279.
         /// </summary>
         public int ObterAlturaDoPapel()
         {
             switch (Tamanho)
             {
                 case EnumTamanhoDePapelDeEtiqueta.A4: return 297;
-                default: return 216;
+                default: return 279;
             }
         }
 
         /// <summary>
-        /// Returns the width in millimetres: 210 for A4; every other size gives 279, making it a
-        /// landscape-oriented sheet.
+        /// Returns the width in millimetres: 210 for A4; every other size gives 216, a portrait
+        /// sheet like A4.
         /// </summary>
         public int ObterLarguraDoPapel()
         {
             switch (Tamanho)
             {
                 case EnumTamanhoDePapelDeEtiqueta.A4: return 210;
-                default: return 279;
+                default: return 216;
             }
         }
 
