@@ -47,10 +47,10 @@ namespace JR_EtiquetaPersonalizada.Subdominios.GSNAPI.Servico
         {
             VerificarServidores();
 
-            // The response is read but never checked, so a rejected upload does not raise an
-            // error.
+            // A rejected upload raises its HTTP status, which the caller's catch reports.
             HttpResponseMessage response = _clientHttp.PostAsJsonAsync("/api/EtiquetaPersonalizada", lista).Result;
             var result = response.Content.ReadAsStringAsync().Result;
+            response.EnsureSuccessStatusCode();
         }
 
         private void VerificarServidores()
