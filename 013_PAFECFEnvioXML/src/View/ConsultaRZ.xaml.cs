@@ -12,7 +12,7 @@ namespace PAFECF_EnvioXML.View
     {
 
 
-        private IList<BancoDeDados.POCO.Reg02> _notaPendentes;
+        private IList<BancoDeDados.POCO.Reg02> _notaPendentes = new List<BancoDeDados.POCO.Reg02>();
         string SerieImpressora;
         string mNumeroCredencimento;
         string mConexao;
