@@ -25,6 +25,9 @@ namespace PAFECF_EnvioXML.View.validacoes
                 dim += child.DesiredSize.Height;
             }
 
+            // An unbounded height (a vertical stack, a scroll viewer) takes the children's own height.
+            if (double.IsInfinity(availableSize.Height)) availableSize.Height = dim;
+
             // calculate scale based on out Actual Vs Height of needed area
             scale = availableSize.Height / dim;
 
