@@ -96,7 +96,7 @@ Public Class WebServicesTestes
         ' A reply that also carries another invoice's protocol, after this one's.
         Dim lote = Carrega(Path.Combine(_ret, nota.Protocolo & "-InfRec.xml"))
         Dim outro As XmlElement = CType(lote.GetElementsByTagName("protNFe")(0).CloneNode(True), XmlElement)
-        outro("infProt")("chNFe").InnerText = nota.Chave.Substring(0, 25) & "9" & nota.Chave.Substring(26)
+        outro("infProt")("chNFe").InnerText = nota.Chave.Substring(0, 25) & If(nota.Chave(25) = "9"c, "8", "9") & nota.Chave.Substring(26)
         outro("infProt")("nProt").InnerText = "135999999999999"
         lote.GetElementsByTagName("protNFe")(0).ParentNode.AppendChild(outro)
         lote.Save(Path.Combine(_pasta, "lote.xml"))
