@@ -142,6 +142,16 @@ namespace JR_EtiquetaPersonalizada.Tests
             etiqueta.Papel.Tamanho = EnumTamanhoDePapelDeEtiqueta.LETTER;
             Assert.Equal(279, etiqueta.Papel.ObterAlturaDoPapel());
             Assert.Equal(216, etiqueta.Papel.ObterLarguraDoPapel());
+
+            // The edit screen works on a clone: its margins and elements are the clone's own.
+            etiqueta.Etiqueta.Elementos.Add(new EtiquetaElemento(EnumTipoDeElementoDeEtiqueta.Descrição, etiqueta.GUID));
+            CadastroDeEtiquetaPersonalizada copia = etiqueta.Clonar();
+            copia.Etiqueta.Margem.Cima.Pixels = 9;
+            copia.Etiqueta.Elementos[0].TamanhoDaFonte = 20;
+            copia.Etiqueta.Elementos[0].Posicao.Vertical.Pixels = 7;
+            Assert.Equal(5, etiqueta.Etiqueta.Margem.Cima.Pixels);
+            Assert.Equal(10, etiqueta.Etiqueta.Elementos[0].TamanhoDaFonte);
+            Assert.Equal(0, etiqueta.Etiqueta.Elementos[0].Posicao.Vertical.Pixels);
         }
 
         private class Servidor

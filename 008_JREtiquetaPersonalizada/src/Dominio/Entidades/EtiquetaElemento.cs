@@ -73,5 +73,16 @@ namespace JR_EtiquetaPersonalizada.Dominio.Entidades
         public bool EstahExpandido { get; set; }
 
         public bool EhTemporario { get; set; }
+
+        public EtiquetaElemento Clonar()
+        {
+            var clone = (EtiquetaElemento)MemberwiseClone();
+
+            clone.Posicao = this.Posicao.Clonar();
+            clone.Altura = this.Altura.Clonar();
+            clone.Largura = this.Largura.Clonar();
+
+            return clone;
+        }
     }
 }

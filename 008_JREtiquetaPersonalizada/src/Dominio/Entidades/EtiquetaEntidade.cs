@@ -41,9 +41,8 @@ namespace JR_EtiquetaPersonalizada.Dominio.Entidades
         }
 
         /// <summary>
-        /// Altura and Largura are copied, but Margem is still shared with the original, and the new
-        /// list holds the same element objects, so editing an element through the clone changes the
-        /// original too.
+        /// Altura, Largura, Margem and each element are copied, so editing them through the clone
+        /// leaves the original as it was.
         /// </summary>
         public EtiquetaEntidade Clonar()
         {
@@ -51,7 +50,8 @@ namespace JR_EtiquetaPersonalizada.Dominio.Entidades
 
             clone.Altura = this.Altura.Clonar();
             clone.Largura = this.Largura.Clonar();
-            clone.Elementos = new List<EtiquetaElemento>(this.Elementos);
+            clone.Margem = this.Margem.Clonar();
+            clone.Elementos = this.Elementos.ConvertAll(x => x.Clonar());
 
             return clone;
         }
