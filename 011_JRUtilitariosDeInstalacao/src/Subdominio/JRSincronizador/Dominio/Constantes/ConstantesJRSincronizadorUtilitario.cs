@@ -13,7 +13,7 @@ namespace JRUtilitariosDeInstalacao.Subdominio.JRSincronizador.Dominio.Constante
         public const string CaminhoLocalDoArquivoDeConfiguracao             = @".\Config.ini";
         public const string CaminhoFinalDoArquivoDeConfiguracao             = @"c:\raltero\jrsincronizador\Config.ini";
         public static string Nome                                           = @"VALLAREN Sincronizador";
-        public static string PastaDeBackup                                  = @"c:\RALTERO\TempDownloadJR\JRSincronizador\bkptemp\";
+        public static string PastaDeBackup                                  = @"c:\RALTERO\TempDownloadJR\bkptemp\";
         public static string DownloadUrl                                    = @"http://www.downloads.example/JrSincronizador.zip";
         public static string CaminhoDownload                                = @"c:\RALTERO\TempDownloadJR\JrSincronizador.zip";
 
