@@ -46,10 +46,9 @@ namespace NFSE.Controllers
                     {
                         Console.WriteLine(soapResult);
 
-                        // Unlike GerarNfs, the target is not deleted first, so File.Copy throws if
-                        // a reply file from an earlier run already exists.
+                        // A reply file from an earlier run is overwritten.
                         String output = path.Replace("arqxml", "retorno");
-                        File.Copy(path, output);                        
+                        File.Copy(path, output, true);                        
 
                         XmlDocument rtn = new XmlDocument();
                         rtn.Load(output);
@@ -66,7 +65,7 @@ namespace NFSE.Controllers
 
                         // The error reply goes to a file named with "erro" in place of "arqxml".
                         String output = path.Replace("arqxml", "erro");
-                        File.Copy(path, output);
+                        File.Copy(path, output, true);
 
                         XmlDocument rtn = new XmlDocument();
                         rtn.Load(output);

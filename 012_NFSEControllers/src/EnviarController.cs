@@ -65,7 +65,7 @@ namespace NFSE.Controllers {
                         Console.WriteLine(soapResult);
 
                         String output = path.Replace("arqxml", "erro");
-                        File.Copy(path, output);
+                        File.Copy(path, output, true);
 
                         XmlDocument rtn = new XmlDocument();
                         rtn.Load(output);

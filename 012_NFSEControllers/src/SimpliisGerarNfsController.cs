@@ -55,7 +55,7 @@ namespace NFSE.Controllers
                     String output = path.Replace("arqxml", "retorno");
                     // File.Copy without overwrite throws if the target exists, so any earlier
                     // reply file is removed first.
-                    File.Delete(output);
+                    if (output != path) File.Delete(output);
                     File.Copy(path, output);
 
                     XmlDocument rtn = new XmlDocument();

@@ -39,6 +39,10 @@ namespace NFSE.Tests
             string caminho = Teste.Arquivo("<EnviarLoteRpsEnvio><LoteRps xmlns=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\"><NumeroLote>42</NumeroLote><Cnpj>" + cnpj + "</Cnpj><InscricaoMunicipal>55</InscricaoMunicipal><QuantidadeRps>1</QuantidadeRps><ListaRps><Rps><InfRps><IdentificacaoRps><Numero>2</Numero><Serie>A</Serie><Tipo>1</Tipo></IdentificacaoRps></InfRps></Rps></ListaRps></LoteRps></EnviarLoteRpsEnvio>");
 
             Executar("Enviar", cnpj, "senha", caminho);
+            // The next lot in the same file: its reply is written over the earlier one.
+            File.WriteAllText(caminho, File.ReadAllText(caminho).Replace("<NumeroLote>42<", "<NumeroLote>43<").Replace("<Numero>2<", "<Numero>3<"));
+            File.WriteAllText(caminho.Replace("arqxml", "retorno"), "");
+            Executar("Enviar", cnpj, "senha", caminho);
 
             Assert.Contains("<CodigoVerificacao>", File.ReadAllText(caminho.Replace("arqxml", "retorno")));
         }
@@ -50,8 +54,24 @@ namespace NFSE.Tests
             string caminho = Teste.Arquivo("<Rps><InfRps Id=\"rps3\"><IdentificacaoRps><Numero>3</Numero><Serie>B</Serie><Tipo>1</Tipo></IdentificacaoRps></InfRps></Rps>");
 
             Executar("Betha.RecepcionarLote", caminho, Teste.Certificado.Subject, cnpj, "55", "43");
+            File.WriteAllText(caminho, File.ReadAllText(caminho).Replace("<Numero>3<", "<Numero>4<"));
+            File.WriteAllText(caminho.Replace("arqxml", "retorno"), "");
+            Executar("Betha.RecepcionarLote", caminho, Teste.Certificado.Subject, cnpj, "55", "44");
 
             Assert.Contains("<CodigoVerificacao>", File.ReadAllText(caminho.Replace("arqxml", "retorno")));
+        }
+
+        [Fact]
+        public void Betha_Cancelar_sem_arqxml_no_caminho_guarda_o_pedido()
+        {
+            // The reply's name is the input's with "arqxml" replaced; a name without it must not cost the input.
+            string caminho = Path.Combine(Path.GetDirectoryName(Teste.Arquivo("")), "pedido.xml");
+            const string pedido = "<CancelarNfseEnvio><Pedido><InfPedidoCancelamento id=\"c9\"><IdentificacaoNfse><Numero>999999</Numero><Cnpj>11222333000181</Cnpj><InscricaoMunicipal>55</InscricaoMunicipal><CodigoMunicipio>4208203</CodigoMunicipio></IdentificacaoNfse><CodigoCancelamento>1</CodigoCancelamento></InfPedidoCancelamento></Pedido></CancelarNfseEnvio>";
+            File.WriteAllText(caminho, pedido);
+
+            Record.Exception(() => Executar("Betha.Cancelar", caminho, Teste.Certificado.Subject));
+
+            Assert.True(File.Exists(caminho));
         }
 
         [Fact]

@@ -62,8 +62,9 @@ namespace NFSE.Controllers.Betha
                         // path needs it for the reply to be kept apart from the input.
                         string newPath = path.Replace("arqxml", "retorno");
                         // File.Copy refuses an existing target, so any earlier reply is removed
-                        // first; deleting a missing file does not throw.
-                        File.Delete(newPath);
+                        // first; deleting a missing file does not throw. Without "arqxml" the
+                        // input is not deleted, and the copy onto itself throws.
+                        if (newPath != path) File.Delete(newPath);
                         File.Copy(path, newPath);
                         XmlDocument doc = new XmlDocument();
                         doc.Load(newPath);
@@ -76,7 +77,7 @@ namespace NFSE.Controllers.Betha
                     {
                         Console.WriteLine(result);
                         string newPath = path.Replace("arqxml", "retorno");
-                        File.Delete(newPath);
+                        if (newPath != path) File.Delete(newPath);
                         File.Copy(path, newPath);
                         XmlDocument doc = new XmlDocument();
                         doc.Load(newPath);

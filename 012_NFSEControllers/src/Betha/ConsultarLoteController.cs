@@ -49,10 +49,9 @@ namespace NFSE.Controllers.Betha
                         System.Console.WriteLine(soapResult);
 
                         string newPath = path.Replace("arqxml", "retorno");
-                        // File.Copy does not overwrite, so an existing reply file makes this
-                        // throw. It also throws when the path has no "arqxml", because source and
-                        // destination are then the same file.
-                        File.Copy(path, newPath);
+                        // An existing reply file is overwritten. The copy throws when the path
+                        // has no "arqxml", because source and destination are then the same file.
+                        File.Copy(path, newPath, true);
 
                         XmlDocument xmlArq = new XmlDocument();
                         xmlArq.Load(newPath);
@@ -68,7 +67,7 @@ namespace NFSE.Controllers.Betha
                         System.Console.WriteLine(soapResult);
 
                         string newPath = path.Replace("arqxml", "retorno");
-                        File.Copy(path, newPath);
+                        File.Copy(path, newPath, true);
 
                         XmlDocument xmlArq = new XmlDocument();
                         xmlArq.Load(newPath);

@@ -64,7 +64,7 @@ namespace NFSE.Controllers.Betha
                         // Any other reply is written to the retorno file and ends the application.
                         Console.WriteLine(result);
                         string newPath = path.Replace("arqxml", "retorno");
-                        File.Delete(newPath);
+                        if (newPath != path) File.Delete(newPath);
                         File.Copy(path, newPath);
                         XmlDocument doc = new XmlDocument();
                         doc.Load(newPath);

@@ -86,7 +86,7 @@ namespace NFSE.Controllers.Betha
                         result = result.Replace("&gt;", ">");
                         Console.WriteLine(result);
                         string newPath = path.Replace("arqxml", "retorno");
-                        File.Delete(newPath);
+                        if (newPath != path) File.Delete(newPath);
                         File.Copy(path, newPath);
                         doc = new XmlDocument();
                         doc.Load(newPath);

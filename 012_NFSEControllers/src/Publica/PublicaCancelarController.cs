@@ -67,10 +67,10 @@ namespace NFSE.Controllers.Publica
                         soapResult = soapResult.Replace("&gt;", ">");
                         System.Console.WriteLine(soapResult);
 
-                        // Without "arqxml" in the path, the output path equals the input path and
-                        // the input file is replaced.
+                        // Without "arqxml" in the path, the output path equals the input path: the
+                        // input is not deleted, and the copy onto itself throws.
                         string newPath = path.Replace("arqxml", "retorno");
-                        File.Delete(newPath);
+                        if (newPath != path) File.Delete(newPath);
                         File.Copy(path, newPath);
 
                         XmlDocument xmlArq = new XmlDocument();

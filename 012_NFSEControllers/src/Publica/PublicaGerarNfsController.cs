@@ -83,10 +83,10 @@ namespace NFSE.Controllers.Publica
                     System.Console.WriteLine(nova);                    
                     
                     
-                    // Without "arqxml" in the path, the output path is the input path and the
-                    // signed input is lost.
+                    // Without "arqxml" in the path, the output path is the input path: the
+                    // input is not deleted, and the copy onto itself throws.
                     string newPath = path.Replace("arqxml", "retorno");
-                    File.Delete(newPath);
+                    if (newPath != path) File.Delete(newPath);
                     File.Copy(path, newPath);
 
                     XmlDocument xmlArq = new XmlDocument();

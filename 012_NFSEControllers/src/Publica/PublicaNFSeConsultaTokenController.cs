@@ -88,10 +88,10 @@ namespace NFSE.Controllers.Publica
                     System.Console.WriteLine(nova);
 
                     // Every "arqxml" in the path is replaced. If the path has none, the output
-                    // path equals the input path, and the input is deleted and rewritten with the
-                    // reply.
+                    // path equals the input path: the input is not deleted, and the copy onto
+                    // itself throws.
                     string newPath = path.Replace("arqxml", "retorno");
-                    File.Delete(newPath);
+                    if (newPath != path) File.Delete(newPath);
                     File.Copy(path, newPath);
 
                     XmlDocument xmlArq = new XmlDocument();

@@ -98,7 +98,7 @@ namespace NFSE.Controllers.Publica
                         // If the path has no "arqxml", the output path is the input file itself,
                         // which gets deleted and replaced.
                         string newPath = path.Replace("arqxml", "retorno");
-                        File.Delete(newPath);
+                        if (newPath != path) File.Delete(newPath);
                         // The copy is loaded as XML once before being overwritten, so a broken
                         // copy throws here.
                         File.Copy(path, newPath);
