@@ -35,6 +35,11 @@ namespace NFSE.Tests
 
             Assert.True(Teste.Confere(assinado, (XmlElement)assinado.GetElementsByTagName("Pedido")[0]));
             Assert.Contains("URI=\"#canc1\"", assinado.OuterXml);
+
+            // AplicaAssinatura writes the signature under "ds"; it verifies in that form.
+            XmlDocument comDs = new AssinaturaDigital().AplicaAssinatura(Teste.Arquivo(Cancelamento), "InfPedidoCancelamento", Teste.Certificado, "Pedido");
+            Assert.Contains("<ds:SignedInfo>", comDs.OuterXml);
+            Assert.True(Teste.Confere(comDs, (XmlElement)comDs.GetElementsByTagName("Pedido")[0]));
         }
 
         [Fact]

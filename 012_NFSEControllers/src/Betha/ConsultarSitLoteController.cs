@@ -7,6 +7,7 @@ using System.Net;
 using System.Security.Cryptography.X509Certificates;
 using System.Windows;
 using System.Windows.Controls;
+using System.Windows.Threading;
 using System.Xml;
 
 namespace NFSE.Controllers.Betha
@@ -55,9 +56,11 @@ namespace NFSE.Controllers.Betha
                         lote.ConsultarLote(cnpj, path, protocolo, insc, certificado, label);
                     }else if(result.Contains("<Situacao>2</Situacao>") || result.Contains("<Situacao>1</Situacao>") || result.Contains("<Situacao>3</Situacao>") || result.Contains("<Codigo>E92</Codigo>"))
                     {
-                        // Retries at once, with no delay or attempt limit; each retry is a nested
-                        // call and a new request.
-                        ConsultarLote(cnpj, path, protocolo, insc, certificado, label);
+                        // Asks again three seconds later, from the window's dispatcher, so the
+                        // window keeps responding and each retry starts on a fresh stack.
+                        DispatcherTimer espera = new DispatcherTimer { Interval = new TimeSpan(0, 0, 0, 3) };
+                        espera.Tick += (s, e) => { espera.Stop(); ConsultarLote(cnpj, path, protocolo, insc, certificado, label); };
+                        espera.Start();
                     }
                     else
                     {

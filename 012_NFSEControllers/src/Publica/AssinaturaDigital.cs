@@ -232,6 +232,8 @@ namespace NFSE.Controllers.Publica
 
                                     // Computa Assinatura XML
                                     signedXml.ComputeSignature();
+                                    // SignedInfo goes out under "ds", so its value is signed again in that form.
+                                    signedXml.Signature.SignatureValue = ValorPrefixado(signedXml, "ds", XML.DocumentElement, X509Cert2.PrivateKey);
 
                                     // Cria Elemento que ira armazenar a assinatura
                                     XmlElement signature;
