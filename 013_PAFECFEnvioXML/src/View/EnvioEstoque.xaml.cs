@@ -36,9 +36,14 @@ namespace PAFECF_EnvioXML.View
         // Abre a tela de envio do estoque da data selecionada
         private void BotaoImprimir_Click(object sender, RoutedEventArgs e)
         {
-            // Convert.ToDateTime reads the DatePicker text using the current culture and throws if
-            // the field is empty or can't be parsed.
-            EnviandoEstoque_Aguarde envio = new EnviandoEstoque_Aguarde(System.Convert.ToDateTime(DataFinal.Text), NumeroCredencimento);
+            // The date is the one the picker parsed; with none (field cleared or unreadable) the user
+            // is told, and nothing is sent.
+            if (DataFinal.SelectedDate == null)
+            {
+                MessageBox.Show("Informe uma data válida.", "Atenção!", MessageBoxButton.OK, MessageBoxImage.Exclamation);
+                return;
+            }
+            EnviandoEstoque_Aguarde envio = new EnviandoEstoque_Aguarde(DataFinal.SelectedDate.Value, NumeroCredencimento);
             Activate();
             Topmost = false;
             envio.Show();
