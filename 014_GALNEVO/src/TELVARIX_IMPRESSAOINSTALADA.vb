@@ -100,6 +100,7 @@ Public Class TELVARIX_IMPRESSAOINSTALADA
             If Fonte.Size = 6.0F Then Tamanho = 82
             If Fonte.Size = 7.0F Then Tamanho = 72
             If Fonte.Size = 8.0F Then Tamanho = 62
+            If Fonte.Size = 9.0F Then Tamanho = 57
             If Fonte.Size = 10.0F Then Tamanho = 53
             If Fonte.Size = 12.0F Then Tamanho = 42
             If Fonte.Size = 14.0F Then Tamanho = 34

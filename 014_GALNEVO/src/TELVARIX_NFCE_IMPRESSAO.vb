@@ -384,7 +384,7 @@ Public Class TELVARIX_NFCE_IMPRESSAO
                         Escreve(StrObs)
                         StrObs = "Desconto".PadRight(20) & el.GetElementsByTagName("vDesc")(0).InnerText.PadLeft(35)
                         Escreve(StrObs)
-                        StrObs = "Total".PadRight(20) & el.GetElementsByTagName("vCFe")(0).InnerText.PadLeft(35)
+                        StrObs = "Total".PadRight(20) & el.GetElementsByTagName("vNF")(0).InnerText.PadLeft(35)
                         Escreve(StrObs)
 
                     Else

@@ -174,7 +174,7 @@ Public Class ImpressaoTestes
         Thread.Sleep(500)
         Dim t As String = Texto(novo)
         File.Delete(novo)
-        For Each esperado As String In {"PADARIA GALNEVO LTDA", "0.7500 KG x 16.00 = 12.00", "2.0000 UN x 5.50 = 11.00", "VOLTE SEMPRE",
+        For Each esperado As String In {"PADARIA GALNEVO LTDA", "0.7500 KG x 16.00 = 12.00", "2.0000 UN x 5.50 = 11.00", "VOLTE SEMPRE", "CHAVE DE ACESSO",
                                         "3526 1211 2223 3300 0181 6500 1000 0000 4511 2345 6700", "12345678909", "135260000067890"}
             Assert.Contains(esperado, t)
         Next
@@ -197,6 +197,15 @@ Public Class ImpressaoTestes
         Assert.Contains(ChrW(&H1D) & "(k" & ChrW(qr.Length + 3) & ChrW(0) & "1P0" & qr & ChrW(&H1D) & "(k" & ChrW(3) & ChrW(0) & "1Q0", recebido)
         Assert.Contains("135260000067890", recebido)
         Assert.EndsWith(ChrW(&H1D) & "V1" & vbLf, recebido)
+
+        ' With a discount, the subtotal, the discount and the note's total are printed.
+        Dim comDesconto As String = Path.Combine(_pasta, "nfceDesconto.xml")
+        File.WriteAllText(comDesconto, File.ReadAllText(Dados("nfceProc.xml")).Replace("<vDesc>0.00</vDesc>", "<vDesc>1.00</vDesc>").Replace("<vNF>23.00</vNF>", "<vNF>22.00</vNF>"))
+        Executa("sh", String.Join(" ", {Path.Combine(Repositorio(), "stubs", "ImpressoraSerial", "impressora-serial.sh"), porta, bytes,
+                                         "mono", exemplo, "recibo-serial", comDesconto, porta, "sweda"}.Select(Function(a) """" & a & """")))
+        recebido = Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(bytes))
+        Assert.Contains("Desconto".PadRight(20) & "1.00".PadLeft(35), recebido)
+        Assert.Contains("Total".PadRight(20) & "22.00".PadLeft(35), recebido)
     End Sub
 
     <Fact>
