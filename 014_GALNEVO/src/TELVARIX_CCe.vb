@@ -203,7 +203,7 @@ Public Class TELVARIX_CCe
                     GravarXML(PastaArqTemporario & Retorno.nProt & "-CCeNFe.xml", strPathArquivoAssinado)
                 Else
                     GravarXML(PastaArqTemporario & arqnfe & "-recERRO.xml", strPathArquivoAssinado)
-                    blnSalvar = True
+                    blnSalvar = False
                     Return blnSalvar
                 End If
             Else
