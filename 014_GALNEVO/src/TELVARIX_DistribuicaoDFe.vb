@@ -149,10 +149,10 @@ Public Class TELVARIX_DistribuicaoDFe
             ' below.
             Util.GravarXML(SalvaRetorno + CNPJCPF + Format(DateTime.Now, "yyyyMMddTHHmmss") + "-Retorno.xml", _xmlString)
 
-            ' Documents are saved under xCaminho, set by the caller, not under SalvaRetorno. The
-            ' result of reading is not checked, so Recepcao returns True once the response has
-            ' been saved.
-            leRetorno(_xmlString, "", xCaminho)
+            ' Documents are saved under xCaminho, set by the caller, not under SalvaRetorno. A
+            ' reply that could not be read, or a document in it that could not be saved, makes
+            ' Recepcao return False; the other documents are saved and listed.
+            If Not leRetorno(_xmlString, "", xCaminho) Then Exit Function
 
 
             Recepcao = True
@@ -214,6 +214,7 @@ Public Class TELVARIX_DistribuicaoDFe
         Dim e As XmlElement
         Dim InfoReto As XmlNodeList
         Dim ms As MemoryStream = Nothing
+        Dim todosGravados As Boolean = True
         Try
             If Right(GravaArquivoEm.Trim, 1) <> "\" Then
                 GravaArquivoEm = GravaArquivoEm + "\"
@@ -232,25 +233,25 @@ Public Class TELVARIX_DistribuicaoDFe
             For Each e In eLoteDist
                 ' Each docZip holds base64, gzip-compressed XML. Bad base64 throws before the Try
                 ' in DescompactaDocumento and stops this loop, so later documents are skipped and
-                ' False is returned. Other errors in one document are swallowed there and the loop
-                ' goes on.
+                ' False is returned. A document that fails after decoding is not saved, the loop
+                ' goes on, and False is returned at the end.
                 InfoReto = e.GetElementsByTagName("docZip")
                 For Each rEpt As XmlElement In InfoReto
                     Console.WriteLine(rEpt.InnerXml)
-                    DescompactaDocumento(rEpt.InnerXml)
+                    If Not DescompactaDocumento(rEpt.InnerXml) Then todosGravados = False
                 Next
             Next
 
-            leRetorno = True
+            leRetorno = todosGravados
         Catch ex As Exception
             leRetorno = False
         End Try
     End Function
     ''' <summary>
     ''' Decodes and unzips one document and saves it under a name built from its key. Any failure
-    ''' after decoding is dropped without notice.
+    ''' after decoding returns False.
     ''' </summary>
-    Private Sub DescompactaDocumento(testo As String)
+    Private Function DescompactaDocumento(testo As String) As Boolean
         Dim destr As String
         Dim myStr As Byte() = System.Convert.FromBase64String(testo)
         Try
@@ -266,6 +267,7 @@ Public Class TELVARIX_DistribuicaoDFe
                             Throw New IOException("Nome de arquivo inválido: " + arquivoDist)
                         End If
                         Util.GravarXML(arquivoDist, destr)
+                        DescompactaDocumento = True
                     End Using
 
                 End Using
@@ -275,7 +277,7 @@ Public Class TELVARIX_DistribuicaoDFe
         End Try
 
 
-    End Sub
+    End Function
     ''' <summary>
     ''' True only when arquivo sits directly in pasta, compared case-insensitively. With pasta
     ''' "C:\a", "C:\a\k.xml" passes and "C:\a\b\k.xml" fails the parent check. "C:\ab\k.xml" fails
@@ -317,7 +319,7 @@ Public Class TELVARIX_DistribuicaoDFe
                 ' DescompactaDocumento, which drops the document unsaved. With several matches, the
                 ' last one's values are kept.
                 ret.chNFe = e.GetElementsByTagName("chNFe")(0).InnerText
-                ret.CNPJ = e.GetElementsByTagName("CNPJ")(0).InnerText
+                ret.CNPJ = If(e.GetElementsByTagName("CNPJ")(0), e.GetElementsByTagName("CPF")(0)).InnerText
                 ret.cSitNFe = e.GetElementsByTagName("cSitNFe")(0).InnerText
                 ret.dhEmi = e.GetElementsByTagName("dhEmi")(0).InnerText
                 ret.dhRecbto = e.GetElementsByTagName("dhRecbto")(0).InnerText
@@ -339,7 +341,7 @@ Public Class TELVARIX_DistribuicaoDFe
             For Each rEpt As XmlNode In InfoReto
                 e = rEpt
                 ret.chNFe = e.GetElementsByTagName("tpEvento")(0).InnerText + e.GetElementsByTagName("chNFe")(0).InnerText + e.GetElementsByTagName("nSeqEvento")(0).InnerText
-                ret.CNPJ = e.GetElementsByTagName("CNPJDest")(0).InnerText
+                ret.CNPJ = If(e.GetElementsByTagName("CNPJDest")(0), e.GetElementsByTagName("CPFDest")(0)).InnerText
                 ret.dhRecbto = e.GetElementsByTagName("dhRegEvento")(0).InnerText
                 ret.Evento = e.GetElementsByTagName("xEvento")(0).InnerText
             Next

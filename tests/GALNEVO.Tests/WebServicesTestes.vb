@@ -219,13 +219,13 @@ Public Class WebServicesTestes
     End Sub
 
     ''' <summary>An NF-e of the emitter for the recipient, handed to the stand-in as the SEFAZ holds it; its key.</summary>
-    Private Shared Function NFeRecebida(ByVal destinatario As String) As String
+    Private Shared Function NFeRecebida(ByVal destinatario As String, Optional ByVal emitenteCPF As String = "") As String
         Dim chave As String = "35" & Date.Now.ToString("yyMM") & Emitente & "55001" & _sorteio.Next(100000000, 999999999) & "1" & _sorteio.Next(10000000, 99999999) & "0"
         Dim agora As String = Date.Now.ToString("yyyy-MM-ddTHH:mm:sszzz")
         Using w As New Net.WebClient()
             w.UploadString(Environment.GetEnvironmentVariable("SEFAZ_URL").TrimEnd("/"c) & "/documentos",
                 $"<nfeProc xmlns=""http://www.portalfiscal.inf.br/nfe"" versao=""4.00""><NFe><infNFe Id=""NFe{chave}"" versao=""4.00""><ide><tpNF>1</tpNF><dhEmi>{agora}</dhEmi></ide>" &
-                $"<emit><CNPJ>{Emitente}</CNPJ><xNome>EMITENTE</xNome><IE>1</IE></emit><dest><CNPJ>{destinatario}</CNPJ></dest><total><ICMSTot><vNF>10.00</vNF></ICMSTot></total></infNFe></NFe>" &
+                $"<emit>{If(emitenteCPF = "", $"<CNPJ>{Emitente}</CNPJ>", $"<CPF>{emitenteCPF}</CPF>")}<xNome>EMITENTE</xNome><IE>1</IE></emit><dest><CNPJ>{destinatario}</CNPJ></dest><total><ICMSTot><vNF>10.00</vNF></ICMSTot></total></infNFe></NFe>" &
                 $"<protNFe versao=""4.00""><infProt><chNFe>{chave}</chNFe><dhRecbto>{agora}</dhRecbto><nProt>135000000000001</nProt><digVal>AAAA</digVal><cStat>100</cStat></infProt></protNFe></nfeProc>")
         End Using
         Return chave
@@ -235,11 +235,15 @@ Public Class WebServicesTestes
     Public Sub DistribuicaoGravaResumoEventoENFeCompletaSobASuaChave()
         Dim destinatario As String = "9" & _sorteio.Next(10000000, 99999999) & "00019"
         Dim ciente As String = NFeRecebida(destinatario), outra As String = NFeRecebida(destinatario)
+        Dim doProdutor As String = NFeRecebida(destinatario, "12345678909")
         Assert.Equal(0, Executa("manifesto", _cert.Serial, _ret, _aut, ciente, destinatario, "ciencia").Codigo)
 
         Dim r = Executa("distribuicao", _cert.Serial, _ret, destinatario, "0")
 
+        Assert.True(r.Codigo = 0, r.Saida)
         Assert.Contains("cStat 138", r.Saida)
+        ' An issuer with a CPF (a rural producer) is saved and listed like the others.
+        Assert.Equal("12345678909", Carrega(Path.Combine(_ret, doProdutor & "-DistInf.xml")).GetElementsByTagName("CPF")(0).InnerText)
         Assert.Equal("nfeProc", Carrega(Path.Combine(_ret, ciente & "-DistInf.xml")).DocumentElement.LocalName)
         Assert.Equal("resNFe", Carrega(Path.Combine(_ret, outra & "-DistInf.xml")).DocumentElement.LocalName)
         Assert.Equal("procEventoNFe", Carrega(Path.Combine(_ret, "210210" & ciente & "1-DistInf.xml")).DocumentElement.LocalName)
