@@ -401,13 +401,13 @@ namespace WebServiceNFe {
         #region Eventos
         public void ConfirmaOperacao(string chave) {
             EventoServicos _evento = new EventoServicos(
-                        new Dominio.Eventos.ConfirmacaoDeOperacaoPeloDestinatario(_empresa, _certificadoDigital, EAmiente.Producao, _bancoDeDados), _bancoDeDados);
+                        new Dominio.Eventos.ConfirmacaoDeOperacaoPeloDestinatario(_empresa, _certificadoDigital, Ambiente, _bancoDeDados), _bancoDeDados);
             _evento.EventoOPeracao(chave, "");
         }
 
         public void OperacaoNaoRealizada(string chave, string justificativa) {
             EventoServicos _evento = new EventoServicos(
-                        new Dominio.Eventos.OperacaoNaoRealizada(_empresa, _certificadoDigital, EAmiente.Producao, _bancoDeDados), _bancoDeDados);
+                        new Dominio.Eventos.OperacaoNaoRealizada(_empresa, _certificadoDigital, Ambiente, _bancoDeDados), _bancoDeDados);
             _evento.EventoOPeracao(chave, justificativa);
         }
         #endregion

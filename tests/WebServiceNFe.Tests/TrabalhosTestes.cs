@@ -214,6 +214,10 @@ namespace WebServiceNFe.Tests
             Assert.Equal(0, Codigo(chave));
             Assert.Contains("cStat : 217", Ambiente.Log);
             Assert.True(File.Exists(Path.Combine(Ambiente.Pasta, "DownloadXML", "EventoChave_" + chave + ".xml")));
+
+            // An instance for the test environment sends its events there.
+            new nfeDownloadNF(EAmiente.Homologacao, 91, _a.Banco, _empresa, _certificado).ConfirmaOperacao(chave);
+            Assert.Contains("<tpAmb>2</tpAmb>", File.ReadAllText(Path.Combine(Ambiente.Pasta, "DownloadXML", "EventoEnvioChave_" + chave + ".xml")));
         }
     }
 }
