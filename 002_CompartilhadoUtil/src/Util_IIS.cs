@@ -47,10 +47,10 @@ namespace Compartilhado.Util
             string comando = "";
             if (version.Major < 6) throw new Exception("Sistema Operacional não suportado");
 
-            if (version.Major.Equals(6))
+            if (version.Major >= 6)
             {
-                if (version.Minor == 0) throw new Exception("Sistema Operacional não suportado");
-                if (version.Minor == 1)
+                if (version.Major == 6 && version.Minor == 0) throw new Exception("Sistema Operacional não suportado");
+                if (version.Major == 6 && version.Minor == 1)
                 {
                     comando = " /FeatureName:WAS-WindowsActivationService /FeatureName:WAS-ProcessModel /FeatureName:WAS-NetFxEnvironment /FeatureName:WAS-ConfigurationAPI /FeatureName:IIS-WebServerRole /FeatureName:IIS-WebServerManagementTools /FeatureName:IIS-ManagementConsole /FeatureName:IIS-WebServer /FeatureName:IIS-ApplicationDevelopment /FeatureName:IIS-NetFxExtensibility /FeatureName:IIS-ASPNET /FeatureName:IIS-ISAPIExtensions /FeatureName:IIS-ISAPIFilter /FeatureName:IIS-CommonHttpFeatures /FeatureName:IIS-HttpErrors /FeatureName:IIS-DefaultDocument /FeatureName:IIS-StaticContent /FeatureName:IIS-DirectoryBrowsing /FeatureName:IIS-Performance /FeatureName:IIS-HttpCompressionStatic /FeatureName:IIS-Security /FeatureName:IIS-RequestFiltering /FeatureName:IIS-HealthAndDiagnostics /FeatureName:IIS-RequestMonitor /FeatureName:IIS-HttpLogging";
                 }
@@ -69,7 +69,7 @@ namespace Compartilhado.Util
             if (caminhoPasta[caminhoPasta.Length-1].Equals('\\')) caminhoPasta = caminhoPasta.Remove(caminhoPasta.Length-1, 1);
 
             UtilCMD.ExecutarCommandNoCmdComoAdministrator($"%windir%\\system32\\inetsrv\\appcmd add site /name:{UtilCMD.TratarArgumento(nome)} /bindings:\"http/*:{porta}:\" /physicalPath:\"{UtilCMD.TratarArgumento(caminhoPasta)}\"");
-            UtilCMD.ExecutarCommandNoCmdComoAdministrator("%windir%\\system32\\inetsrv\\appcmd set site /site.name:processasisweb /[path='/'].applicationPool:\"" + (MetodosPublicos.ObterSeEhWindows7() ? "ASP.NET v4.0" : ".NET v4.5") + "\"");
+            UtilCMD.ExecutarCommandNoCmdComoAdministrator("%windir%\\system32\\inetsrv\\appcmd set site /site.name:" + UtilCMD.TratarArgumento(nome) + " /[path='/'].applicationPool:\"" + (MetodosPublicos.ObterSeEhWindows7() ? "ASP.NET v4.0" : ".NET v4.5") + "\"");
 
         }
 
