@@ -40,7 +40,7 @@ namespace Compartilhado.Util
                 tratado += char.IsLetter(letra) ?  $".{(int)letra}." : $"{letra}";
             }
 
-            tratado = tratado.Replace("..", ".");
+            tratado = tratado.Replace("..", ".").TrimStart('.');
             return tratado.Substring(tratado.Length-1) == "." ? tratado.Remove(tratado.Length-1) : tratado;
         }
 

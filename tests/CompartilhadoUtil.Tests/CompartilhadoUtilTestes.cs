@@ -20,6 +20,7 @@ namespace CompartilhadoUtil.Tests
         {
             Assert.Equal(new Version(2, 10, 3, 0), "2.10.3".ConverterTextoParaVersao());
             Assert.Equal(new Version(1, 0, 65, 0), "1.0a".ConverterTextoParaVersao());
+            Assert.Equal(new Version(86, 1, 2, 0), "v1.2".ConverterTextoParaVersao());
             Assert.Null("".ConverterTextoParaVersao());
         }
 
@@ -80,6 +81,13 @@ namespace CompartilhadoUtil.Tests
 
             UtilTratarArquivos.ExcluirPasta(pasta).Wait();
             Assert.False(UtilTratarArquivos.ObterSeArquivoOUPastaExiste(pasta));
+
+            // A file of a higher major version is newer, whatever its minor version (13.0 over 2.x).
+            Directory.CreateDirectory(pasta + "instalado");
+            Directory.CreateDirectory(pasta + "baixado");
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "xunit.core.dll"), pasta + "instalado\\x.dll");
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Newtonsoft.Json.dll"), pasta + "baixado\\x.dll");
+            Assert.True(UtilTratarArquivos.ObterSeArquivoEhMaisAtualizado(new FileInfo(pasta + "baixado\\x.dll"), pasta + "instalado\\"));
         }
     }
 }

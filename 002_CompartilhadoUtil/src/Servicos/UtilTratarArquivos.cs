@@ -257,8 +257,8 @@ namespace Compartilhado.Servicos
         }
 
         /// <summary>
-        /// True when the destination file is missing, or when the major versions are not lower and
-        /// the source minor version is higher; otherwise false.
+        /// True when the destination file is missing, when the source major version is higher, or when
+        /// the major versions are equal and the source minor version is higher; otherwise false.
         /// </summary>
         public static bool ObterSeArquivoEhMaisAtualizado(FileInfo arquivo, string destino)
         {
@@ -271,6 +271,9 @@ namespace Compartilhado.Servicos
 
             if (FileVersionInfo.GetVersionInfo(arquivo.FullName).FileMajorPart < FileVersionInfo.GetVersionInfo(destino).FileMajorPart)
                 return false;
+
+            if (FileVersionInfo.GetVersionInfo(arquivo.FullName).FileMajorPart > FileVersionInfo.GetVersionInfo(destino).FileMajorPart)
+                return true;
 
             if (FileVersionInfo.GetVersionInfo(arquivo.FullName).FileMinorPart > FileVersionInfo.GetVersionInfo(destino).FileMinorPart)
                 return true;
