@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using BancoDeDados;
+using BancoDeDados.Interfaces;
 using BancoDeDados.POCO;
 using Xunit;
 
@@ -26,6 +27,22 @@ public class EmpresaEstoqueTestes
             Assert.Equal("12345678000190", e.CNPJ_CPF);
             Assert.Equal("1234567890", e.IE_RG);
             Assert.Equal("CD34", e.NomeCertificado);
+        }
+    }
+
+    [Fact]
+    public void CadECF_JuntaADataEAHoraDeInstalacaoEDeCadastro()
+    {
+        foreach (string dsn in new[] { "ECF", "RALTERO" })
+        {
+            string serie = Bd.Serie();
+            Bd.Executa(dsn, "INSERT INTO cadecf (Serie, DataInstSB, HoraInstSB, DataCadECF, HoraCadECF, DataEstAnter, HoraEstAnter) VALUES ('" + serie + "', '2024-03-05', '10:20:30', '2024-03-06', '08:00:00', '2024-02-01', '09:15:00')");
+            using (IBancoExtensao banco = dsn == "ECF" ? (IBancoExtensao)new ECF_Banco() : new RALTERO_Banco())
+            {
+                CadECF c = banco.CadECF_SelecaoRegistro("WHERE Serie = '" + serie + "'").Single();
+                Assert.Equal(new DateTime(2024, 3, 5, 10, 20, 30), c.DataInstSBHoraInstSB);
+                Assert.Equal(new DateTime(2024, 3, 6, 8, 0, 0), c.DataCadECFHoraCadECF);
+            }
         }
     }
 
