@@ -20,16 +20,32 @@ namespace ZenriTra.controles.botoes.botaoHorizontal
         }
 
         public static readonly DependencyProperty TextoPrincipalProperty = DependencyProperty.Register("TextoPrincipal", typeof(string), typeof(BotaoHorizontalPadrao), new UIPropertyMetadata(null));
-        public string TextoPrincipal { get; set; }
+        public string TextoPrincipal
+        {
+            get { return (string)GetValue(TextoPrincipalProperty); }
+            set { SetValue(TextoPrincipalProperty, value); }
+        }
 
         public static readonly DependencyProperty TextoSecundarioProperty = DependencyProperty.Register("TextoSecundario", typeof(string), typeof(BotaoHorizontalPadrao), new UIPropertyMetadata(null));
-        public string TextoSecundario { get; set; }
+        public string TextoSecundario
+        {
+            get { return (string)GetValue(TextoSecundarioProperty); }
+            set { SetValue(TextoSecundarioProperty, value); }
+        }
 
         public static readonly DependencyProperty CorPrincipalProperty = DependencyProperty.Register("CorPrincipal", typeof(SolidColorBrush), typeof(BotaoHorizontalPadrao), new UIPropertyMetadata(null));
-        public SolidColorBrush CorPrincipal { get; set; }
+        public SolidColorBrush CorPrincipal
+        {
+            get { return (SolidColorBrush)GetValue(CorPrincipalProperty); }
+            set { SetValue(CorPrincipalProperty, value); }
+        }
 
         public static readonly DependencyProperty CorSecundariaProperty = DependencyProperty.Register("CorSecundaria", typeof(SolidColorBrush), typeof(BotaoHorizontalPadrao), new UIPropertyMetadata(null));
-        public SolidColorBrush CorSecundaria { get; set; }
+        public SolidColorBrush CorSecundaria
+        {
+            get { return (SolidColorBrush)GetValue(CorSecundariaProperty); }
+            set { SetValue(CorSecundariaProperty, value); }
+        }
 
         #endregion
 
