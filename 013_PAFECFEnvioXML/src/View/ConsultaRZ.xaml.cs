@@ -46,7 +46,13 @@ namespace PAFECF_EnvioXML.View
             var banco = new BancoDeDados.ECF_Banco();
             String sSerieImpressora = "";
 
-            // An inverted range leaves the grid with its previous data.
+            // A cleared or unreadable date, like an inverted range, leaves the grid with its
+            // previous data.
+            if (DataInicial.SelectedDate == null || DataFinal.SelectedDate == null)
+            {
+                System.Windows.MessageBox.Show("Informe a data inicial e a final!", "Data inválida", MessageBoxButton.OK, MessageBoxImage.Exclamation);
+                return;
+            }
             if (Convert.ToDateTime(DataInicial.Text) > Convert.ToDateTime(DataFinal.Text))
             {
                 System.Windows.MessageBox.Show("Data inicial maior que a data final!", "Data inválida", MessageBoxButton.OK, MessageBoxImage.Exclamation);
