@@ -28,6 +28,8 @@ namespace Criptografia.Tests
             var lidas = new CriptografiaAplicacacao(pasta).ObterConexoesODBCSalvas();
             Assert.Equal(new[] { "A", "B" }, lidas.Select(i => i.Nome));
             Assert.Equal("server=servidor-B;Uid=usuario;Pwd=senha;port=3306;database=bancoB;", lidas[1].ObterStringConexaoOdbc());
+            // The same folder named without its closing separator.
+            Assert.Equal(2, new CriptografiaAplicacacao(pasta.TrimEnd(Path.DirectorySeparatorChar)).ObterConexoesODBCSalvas().Count);
 
             // An empty path stands for the file in the current folder.
             Directory.SetCurrentDirectory(pasta);

@@ -16,8 +16,8 @@ namespace Criptografia.Aplicacao
     public class CriptografiaAplicacacao : ICriptografiaAplicacao
     {
         /// <summary>
-        /// File path when it contains a dot; otherwise treated as a folder and the file name
-        /// ConexaoODBC.txt is appended.
+        /// File path when it contains a dot; otherwise treated as a folder, with or without its
+        /// closing backslash, that holds ConexaoODBC.txt.
         /// </summary>
         private string _caminhoDoArquivoCriptografado;
         private readonly ICriptografiaService _criptografiaService = new CriptografiaService();
@@ -87,7 +87,7 @@ namespace Criptografia.Aplicacao
                 _caminhoDoArquivoCriptografado.Substring(0, Math.Max(0, _caminhoDoArquivoCriptografado.LastIndexOf('\\'))) :
                 _caminhoDoArquivoCriptografado;
             var endereco = _caminhoDoArquivoCriptografado.Contains(".") ?
-                _caminhoDoArquivoCriptografado : $@"{caminho}ConexaoODBC.txt";
+                _caminhoDoArquivoCriptografado : Path.Combine(caminho, "ConexaoODBC.txt");
 
             if (!string.IsNullOrEmpty(caminho) && !Directory.Exists(caminho))
                 Directory.CreateDirectory(caminho);
@@ -105,7 +105,7 @@ namespace Criptografia.Aplicacao
                 _caminhoDoArquivoCriptografado;
 
             var endereco = _caminhoDoArquivoCriptografado.Contains(".") ?
-                _caminhoDoArquivoCriptografado : $@"{caminho}ConexaoODBC.txt";
+                _caminhoDoArquivoCriptografado : Path.Combine(caminho, "ConexaoODBC.txt");
 
             if (File.Exists(endereco))
             {
