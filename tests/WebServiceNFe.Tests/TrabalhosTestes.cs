@@ -57,6 +57,8 @@ namespace WebServiceNFe.Tests
         {
             var chaves = Enumerable.Range(0, 51).Select(i => _a.NovaNFe(i == 0 ? "1234.56" : "10.00")).ToList();
             Iniciar();
+            // A failure earlier on the same connection does not stop the saves that follow.
+            _a.Banco.Selecao("SELECT ColunaAusente FROM empresa");
 
             Distribuicao().PuxarEventosVinculadosAoCNPJ();
 

@@ -13,8 +13,8 @@ namespace WebServiceNFe.Repositorio
     public class Banco
     {
         /// <summary>
-        /// Once set, this is never cleared, so one failure stays visible to every later check on
-        /// the same instance.
+        /// Cleared when a parameterised insert or update starts, so a check after one tells of that
+        /// statement and not of an earlier failure on the same instance.
         /// </summary>
         public string _ErroSQL { get; private set; } = null;
 
@@ -63,6 +63,7 @@ namespace WebServiceNFe.Repositorio
 
         public void Inserir(string comandoSQL, Empresa empresa, params object[] parametros)
         {
+            _ErroSQL = null;
             try
             {
                 OdbcCommand insert = CriarComando(comandoSQL, parametros);
@@ -148,6 +149,7 @@ namespace WebServiceNFe.Repositorio
 
         public void Atualizar(string comandoSQL, Empresa empresa, params object[] parametros)
         {
+            _ErroSQL = null;
             try
             {
                 OdbcCommand insert = CriarComando(comandoSQL, parametros);
