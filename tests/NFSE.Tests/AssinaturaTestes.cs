@@ -1,3 +1,6 @@
+using System;
+using System.IO;
+using System.Security.Cryptography.X509Certificates;
 using System.Xml;
 using NFSE.Controllers.Betha.AssinaturaDigital;
 using NFSE.Controllers.Publica;
@@ -24,6 +27,19 @@ namespace NFSE.Tests
             // The reference covers the provider: changing it breaks the signature.
             assinado.GetElementsByTagName("Cnpj")[0].InnerText = "99999999000191";
             Assert.False(Teste.Confere(assinado, assinado.DocumentElement));
+        }
+
+        [Fact]
+        public void BuscaNome_da_Publica_nao_entrega_certificado_vencido()
+        {
+            // dados/vencido.cer was valid through 2020 only.
+            var vencido = new X509Certificate2(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "dados", "vencido.cer"));
+            var store = new X509Store("MY", StoreLocation.CurrentUser);
+            store.Open(OpenFlags.ReadWrite);
+            store.Add(vencido);
+            store.Close();
+
+            Assert.Equal(IntPtr.Zero, new AssinaturaDigital().BuscaNome(vencido.Subject).Handle);
         }
 
         [Fact]

@@ -60,9 +60,9 @@ namespace NFSE.Controllers.Publica
                 // Obter a coleção de certificados do repositório.
                 X509Certificate2Collection collection = store.Certificates;
                 X509Certificate2Collection collectionvalida = collection.Find(X509FindType.FindByTimeValid, DateTime.Now, false);
-                // The picker and the name search both use this list, filtered only by the
-                // digital-signature key usage and not by validity date.
-                X509Certificate2Collection collectiontimevalid = collection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, false);
+                // The picker and the name search both use this list: certificates valid today
+                // whose key usage allows a digital signature.
+                X509Certificate2Collection collectiontimevalid = collectionvalida.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, false);
 
                 // Sem nome informado, o usuário escolhe o certificado
                 if (Nome == "")
