@@ -5,6 +5,7 @@ using System.Windows;
 using System.Net;
 using System.Xml;
 using System.Windows.Controls;
+using System.Security;
 
 namespace NFSE.Controllers
 {
@@ -22,9 +23,7 @@ namespace NFSE.Controllers
             label.Content = "Consultando lote...";
             
             HttpWebRequest request = CreateWebRequest(SoapAction, 0);
-            // Values are concatenated unescaped, so a cnpj, password or protocol containing & or <
-            // makes LoadXml below throw.
-            string saida = "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:sis=\"http://www.sistema.com.br/Sistema.Ws.Nfse\" xmlns:nfse=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\" xmlns:sis1=\"http://www.sistema.com.br/Sistema.Ws.Nfse.Cn\">\r\n   <soapenv:Header/>\r\n   <soapenv:Body>\r\n      <sis:ConsultarLoteRps>\r\n         <!--Optional:-->\r\n         <sis:ConsultarLoteRpsEnvio>\r\n            <!--Optional:-->\r\n            <nfse:Prestador>\r\n               <!--Optional:-->\r\n               <nfse:Cnpj>" + cnpj + "</nfse:Cnpj>\r\n               <!--Optional:-->\r\n               <nfse:InscricaoMunicipal>" + insc + "</nfse:InscricaoMunicipal>\r\n            </nfse:Prestador>\r\n            <!--Optional:-->\r\n            <nfse:Protocolo>" + protocolo + "</nfse:Protocolo>\r\n         </sis:ConsultarLoteRpsEnvio>\r\n         <!--Optional:-->\r\n         <sis:pParam>\r\n            <!--Optional:-->\r\n            <sis1:P1>" + cnpj + "</sis1:P1>\r\n            <!--Optional:-->\r\n            <sis1:P2>" + senha + "</sis1:P2>\r\n         </sis:pParam>\r\n      </sis:ConsultarLoteRps>\r\n   </soapenv:Body>\r\n</soapenv:Envelope>";
+            string saida = "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:sis=\"http://www.sistema.com.br/Sistema.Ws.Nfse\" xmlns:nfse=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\" xmlns:sis1=\"http://www.sistema.com.br/Sistema.Ws.Nfse.Cn\">\r\n   <soapenv:Header/>\r\n   <soapenv:Body>\r\n      <sis:ConsultarLoteRps>\r\n         <!--Optional:-->\r\n         <sis:ConsultarLoteRpsEnvio>\r\n            <!--Optional:-->\r\n            <nfse:Prestador>\r\n               <!--Optional:-->\r\n               <nfse:Cnpj>" + SecurityElement.Escape(cnpj) + "</nfse:Cnpj>\r\n               <!--Optional:-->\r\n               <nfse:InscricaoMunicipal>" + SecurityElement.Escape(insc) + "</nfse:InscricaoMunicipal>\r\n            </nfse:Prestador>\r\n            <!--Optional:-->\r\n            <nfse:Protocolo>" + SecurityElement.Escape(protocolo) + "</nfse:Protocolo>\r\n         </sis:ConsultarLoteRpsEnvio>\r\n         <!--Optional:-->\r\n         <sis:pParam>\r\n            <!--Optional:-->\r\n            <sis1:P1>" + SecurityElement.Escape(cnpj) + "</sis1:P1>\r\n            <!--Optional:-->\r\n            <sis1:P2>" + SecurityElement.Escape(senha) + "</sis1:P2>\r\n         </sis:pParam>\r\n      </sis:ConsultarLoteRps>\r\n   </soapenv:Body>\r\n</soapenv:Envelope>";
             XmlDocument soapEnvelopeXml = new XmlDocument();
             soapEnvelopeXml.LoadXml(@saida);
             using (Stream stream = request.GetRequestStream())

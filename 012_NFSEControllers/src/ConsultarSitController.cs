@@ -6,6 +6,7 @@ using System.Net;
 using System.Xml;
 using System.Windows.Controls;
 using System.Windows.Threading;
+using System.Security;
 
 namespace NFSE.Controllers
 {
@@ -52,7 +53,7 @@ namespace NFSE.Controllers
             _insc = insc;
 
             // Built once and kept in _xml so each poll resends the same envelope.
-            string saida = "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:sis=\"http://www.sistema.com.br/Sistema.Ws.Nfse\" xmlns:nfse=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\" xmlns:sis1=\"http://www.sistema.com.br/Sistema.Ws.Nfse.Cn\">\r\n   <soapenv:Header/>\r\n   <soapenv:Body>\r\n      <sis:ConsultarSituacaoLoteRps>\r\n         <!--Optional:-->\r\n         <sis:ConsultarSituacaoLoteRpsEnvio>\r\n            <!--Optional:-->\r\n            <nfse:Prestador>\r\n               <!--Optional:-->\r\n               <nfse:Cnpj>" + cnpj + "</nfse:Cnpj>\r\n               <!--Optional:-->\r\n               <nfse:InscricaoMunicipal>" + insc + "</nfse:InscricaoMunicipal>\r\n            </nfse:Prestador>\r\n            <!--Optional:-->\r\n            <nfse:Protocolo>" + protocolo + "</nfse:Protocolo>\r\n         </sis:ConsultarSituacaoLoteRpsEnvio>\r\n         <!--Optional:-->\r\n         <sis:pParam>\r\n            <!--Optional:-->\r\n            <sis1:P1>" + cnpj + "</sis1:P1>\r\n            <!--Optional:-->\r\n            <sis1:P2>" + senha + "</sis1:P2>\r\n         </sis:pParam>\r\n      </sis:ConsultarSituacaoLoteRps>\r\n   </soapenv:Body>\r\n</soapenv:Envelope>";
+            string saida = "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:sis=\"http://www.sistema.com.br/Sistema.Ws.Nfse\" xmlns:nfse=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\" xmlns:sis1=\"http://www.sistema.com.br/Sistema.Ws.Nfse.Cn\">\r\n   <soapenv:Header/>\r\n   <soapenv:Body>\r\n      <sis:ConsultarSituacaoLoteRps>\r\n         <!--Optional:-->\r\n         <sis:ConsultarSituacaoLoteRpsEnvio>\r\n            <!--Optional:-->\r\n            <nfse:Prestador>\r\n               <!--Optional:-->\r\n               <nfse:Cnpj>" + SecurityElement.Escape(cnpj) + "</nfse:Cnpj>\r\n               <!--Optional:-->\r\n               <nfse:InscricaoMunicipal>" + SecurityElement.Escape(insc) + "</nfse:InscricaoMunicipal>\r\n            </nfse:Prestador>\r\n            <!--Optional:-->\r\n            <nfse:Protocolo>" + SecurityElement.Escape(protocolo) + "</nfse:Protocolo>\r\n         </sis:ConsultarSituacaoLoteRpsEnvio>\r\n         <!--Optional:-->\r\n         <sis:pParam>\r\n            <!--Optional:-->\r\n            <sis1:P1>" + SecurityElement.Escape(cnpj) + "</sis1:P1>\r\n            <!--Optional:-->\r\n            <sis1:P2>" + SecurityElement.Escape(senha) + "</sis1:P2>\r\n         </sis:pParam>\r\n      </sis:ConsultarSituacaoLoteRps>\r\n   </soapenv:Body>\r\n</soapenv:Envelope>";
             _xml = saida;
 
             VerificarDados();

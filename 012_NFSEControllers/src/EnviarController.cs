@@ -5,6 +5,7 @@ using System.Xml;
 using System.Windows.Controls;
 using System.Windows;
 using System.Web.Services.Protocols;
+using System.Security;
 
 namespace NFSE.Controllers {
     public class EnviarController : ServerController {
@@ -31,14 +32,14 @@ namespace NFSE.Controllers {
                            "xmlns:xsd=\"http://www.w3.org/2001/XMLSchema\">" +
                          "<soap:Body>" +
                            "<RecepcionarLoteRps xmlns=\"http://www.sistema.com.br/Sistema.Ws.Nfse\">";            
-            result = result + data + "<pParam><P1 xmlns=\"http://www.sistema.com.br/Sistema.Ws.Nfse.Cn\">" + cnpj + "</P1><P2 xmlns=\"http://www.sistema.com.br/Sistema.Ws.Nfse.Cn\">" + senha + "</P2></pParam></RecepcionarLoteRps></soap:Body></soap:Envelope>";
+            result = result + data + "<pParam><P1 xmlns=\"http://www.sistema.com.br/Sistema.Ws.Nfse.Cn\">" + SecurityElement.Escape(cnpj) + "</P1><P2 xmlns=\"http://www.sistema.com.br/Sistema.Ws.Nfse.Cn\">" + SecurityElement.Escape(senha) + "</P2></pParam></RecepcionarLoteRps></soap:Body></soap:Envelope>";
 
             XmlDocument soapEnvelopeXml = new XmlDocument();
             soapEnvelopeXml.LoadXml(result);
 
-            // Taken by text from the first unprefixed InscricaoMunicipal element; empty when the
-            // file uses a prefix or lacks it.
-            string _insc = getBetween(data, "<InscricaoMunicipal>", "</InscricaoMunicipal>");
+            // Taken by text from the first unprefixed InscricaoMunicipal element and unescaped, as
+            // the next requests escape it again; empty when the file uses a prefix or lacks it.
+            string _insc = WebUtility.HtmlDecode(getBetween(data, "<InscricaoMunicipal>", "</InscricaoMunicipal>"));
 
             using (Stream stream = request.GetRequestStream())
             {
@@ -54,7 +55,7 @@ namespace NFSE.Controllers {
                     response.Close(); // frees the connection before the next request of the chain
                     // Only matches a Protocolo element with exactly this default-namespace
                     // declaration; a prefixed or differently declared element yields "".
-                    string _protocolo = getBetween(soapResult, "<Protocolo xmlns=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\">", "</Protocolo>");
+                    string _protocolo = WebUtility.HtmlDecode(getBetween(soapResult, "<Protocolo xmlns=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\">", "</Protocolo>"));
                     if (_protocolo != null && !_protocolo.Equals(""))
                     {
                         ConsultarSitController cts = new ConsultarSitController();

@@ -39,10 +39,10 @@ namespace NFSE.Tests
             string caminho = Teste.Arquivo("<EnviarLoteRpsEnvio><LoteRps xmlns=\"http://www.sistema.com.br/Nfse/arquivos/nfse_3.xsd\"><NumeroLote>42</NumeroLote><Cnpj>" + cnpj + "</Cnpj><InscricaoMunicipal>55</InscricaoMunicipal><QuantidadeRps>1</QuantidadeRps><ListaRps><Rps><InfRps><IdentificacaoRps><Numero>2</Numero><Serie>A</Serie><Tipo>1</Tipo></IdentificacaoRps></InfRps></Rps></ListaRps></LoteRps></EnviarLoteRpsEnvio>");
 
             Executar("Enviar", cnpj, "senha", caminho);
-            // The next lot in the same file: its reply is written over the earlier one.
+            // The next lot in the same file, under a password with & and <: its reply is written over the earlier one.
             File.WriteAllText(caminho, File.ReadAllText(caminho).Replace("<NumeroLote>42<", "<NumeroLote>43<").Replace("<Numero>2<", "<Numero>3<"));
             File.WriteAllText(caminho.Replace("arqxml", "retorno"), "");
-            Executar("Enviar", cnpj, "senha", caminho);
+            Executar("Enviar", cnpj, "s&nha<1", caminho);
 
             Assert.Contains("<CodigoVerificacao>", File.ReadAllText(caminho.Replace("arqxml", "retorno")));
         }

@@ -7,6 +7,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Xml;
 using System.Xml.Serialization;
+using System.Security;
 
 namespace NFSE.Controllers.Betha
 {
@@ -25,7 +26,7 @@ namespace NFSE.Controllers.Betha
 
             // The values are concatenated without XML escaping, so a "<" or "&" in the CNPJ,
             // registration or protocol breaks the LoadXml below.
-            string str = "<e:ConsultarLoteRpsEnvio xmlns:e=\"http://www.betha.com.br/e-nota-contribuinte-ws\"><!--Optional:--><Prestador>       <Cnpj>" + cnpj + "</Cnpj><!--Optional:--><InscricaoMunicipal>" + insc + "</InscricaoMunicipal></Prestador><!--Optional:--><Protocolo>" + protocolo + "</Protocolo></e:ConsultarLoteRpsEnvio>";
+            string str = "<e:ConsultarLoteRpsEnvio xmlns:e=\"http://www.betha.com.br/e-nota-contribuinte-ws\"><!--Optional:--><Prestador>       <Cnpj>" + SecurityElement.Escape(cnpj) + "</Cnpj><!--Optional:--><InscricaoMunicipal>" + SecurityElement.Escape(insc) + "</InscricaoMunicipal></Prestador><!--Optional:--><Protocolo>" + SecurityElement.Escape(protocolo) + "</Protocolo></e:ConsultarLoteRpsEnvio>";
             string str2 = "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:e=\"http://www.betha.com.br/e-nota-contribuinte-ws\"><soapenv:Header/><soapenv:Body>" + str + "</soapenv:Body></soapenv:Envelope>";
 
             XmlDocument soapEnvelopeXml = new System.Xml.XmlDocument();

@@ -9,6 +9,7 @@ using System.Windows;
 using System.Windows.Controls;
 using System.Windows.Threading;
 using System.Xml;
+using System.Security;
 
 namespace NFSE.Controllers.Betha
 {
@@ -26,9 +27,7 @@ namespace NFSE.Controllers.Betha
         {
             label.Content = "Consultando lote...";
             HttpWebRequest request = CreateWebRequest(Betha.ConsultarSitLoteController.SoapAction, 3);//apenas a getRequest da assinatura e url
-            // cnpj, insc and protocolo go into the XML unescaped, so they must hold no markup
-            // characters or LoadXml below throws.
-            string xml = "<e:ConsultarSituacaoLoteRpsEnvio xmlns:e=\"http://www.betha.com.br/e-nota-contribuinte-ws\"><!--Optional:--><Prestador>       <Cnpj>" + cnpj + "</Cnpj><!--Optional:--><InscricaoMunicipal>" + insc + "</InscricaoMunicipal></Prestador><!--Optional:--><Protocolo>" + protocolo + "</Protocolo></e:ConsultarSituacaoLoteRpsEnvio>";
+            string xml = "<e:ConsultarSituacaoLoteRpsEnvio xmlns:e=\"http://www.betha.com.br/e-nota-contribuinte-ws\"><!--Optional:--><Prestador>       <Cnpj>" + SecurityElement.Escape(cnpj) + "</Cnpj><!--Optional:--><InscricaoMunicipal>" + SecurityElement.Escape(insc) + "</InscricaoMunicipal></Prestador><!--Optional:--><Protocolo>" + SecurityElement.Escape(protocolo) + "</Protocolo></e:ConsultarSituacaoLoteRpsEnvio>";
             xml = "<soapenv:Envelope xmlns:soapenv=\"http://schemas.xmlsoap.org/soap/envelope/\" xmlns:e=\"http://www.betha.com.br/e-nota-contribuinte-ws\"><soapenv:Header/><soapenv:Body>" + xml + "</soapenv:Body></soapenv:Envelope>";
             XmlDocument soapEnvelopeXml = new XmlDocument();
             soapEnvelopeXml.LoadXml(xml);

@@ -7,6 +7,7 @@ using System.Security.Cryptography.X509Certificates;
 using System.Windows;
 using System.Windows.Controls;
 using System.Xml;
+using System.Security;
 
 namespace NFSE.Controllers.Betha
 {
@@ -16,8 +17,7 @@ namespace NFSE.Controllers.Betha
         public static string SoapAction = "http://www.betha.com.br/e-nota-contribuinte-ws/EnviarLoteRpsEnvio";
 
         /// <summary>
-        /// lote becomes both the LoteRps Id and NumeroLote; it sits in a single-quoted attribute,
-        /// so it must not contain an apostrophe or markup.
+        /// lote becomes both the LoteRps Id and NumeroLote.
         /// </summary>
         public void RecepcionarLote(string path, Label label, X509Certificate2 certificado, string cnpj, string insc, string lote)
         {
@@ -35,7 +35,7 @@ namespace NFSE.Controllers.Betha
             // exact text is matched, and any other declaration form stays.
             xml = finalxml.InnerXml.Replace("<?xml version=\"1.0\" encoding=\"UTF-8\" standalone=\"no\"?>", string.Empty);
             // QuantidadeRps is fixed at 1, so the input file must hold exactly one RPS.
-            xml = "<e:EnviarLoteRpsEnvio xmlns:e=\"http://www.betha.com.br/e-nota-contribuinte-ws\"><LoteRps  Id='" + lote + "'><NumeroLote>" + lote + "</NumeroLote><Cnpj>" + cnpj + "</Cnpj><InscricaoMunicipal>" + insc + "</InscricaoMunicipal><QuantidadeRps>1</QuantidadeRps><ListaRps>" + xml + "</ListaRps></LoteRps></e:EnviarLoteRpsEnvio>";
+            xml = "<e:EnviarLoteRpsEnvio xmlns:e=\"http://www.betha.com.br/e-nota-contribuinte-ws\"><LoteRps  Id='" + SecurityElement.Escape(lote) + "'><NumeroLote>" + SecurityElement.Escape(lote) + "</NumeroLote><Cnpj>" + SecurityElement.Escape(cnpj) + "</Cnpj><InscricaoMunicipal>" + SecurityElement.Escape(insc) + "</InscricaoMunicipal><QuantidadeRps>1</QuantidadeRps><ListaRps>" + xml + "</ListaRps></LoteRps></e:EnviarLoteRpsEnvio>";
             XmlDocument doc = new XmlDocument();
             doc.LoadXml(xml);
             finalxml = ass.XMLAssinatura(doc.InnerXml, "LoteRps", certificado, "e:EnviarLoteRpsEnvio");
