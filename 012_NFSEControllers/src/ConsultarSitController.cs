@@ -110,6 +110,16 @@ namespace NFSE.Controllers
                         _lote = 1;
                         Delayed();
                     }
+                    else if (_lote == 0)
+                    {
+                        // A first reply with no situation, such as a list of errors, goes to the
+                        // "erro" file and ends the application, as in ConsultarLoteController.
+                        Console.WriteLine(soapResult);
+                        String output = _path.Replace("arqxml", "erro");
+                        File.Copy(_path, output, true);
+                        File.WriteAllText(output, soapResult);
+                        Application.Current.Shutdown();
+                    }
                 }
             }
 

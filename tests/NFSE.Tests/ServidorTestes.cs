@@ -45,6 +45,10 @@ namespace NFSE.Tests
             Executar("Enviar", cnpj, "s&nha<1", caminho);
 
             Assert.Contains("<CodigoVerificacao>", File.ReadAllText(caminho.Replace("arqxml", "retorno")));
+
+            // A protocol the service does not know: its error reply is saved.
+            Executar("ConsultarSit", cnpj, "senha", caminho, "000000000000", "55");
+            Assert.Contains("<Codigo>E4</Codigo>", File.ReadAllText(caminho.Replace("arqxml", "erro")));
         }
 
         [Fact]
