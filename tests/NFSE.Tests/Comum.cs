@@ -4,6 +4,10 @@ using System.IO;
 using System.Security.Cryptography.X509Certificates;
 using System.Security.Cryptography.Xml;
 using System.Xml;
+using Xunit;
+
+// Mono reads the configuration file on first use without a lock, so tests that start at once can fail there.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
 
 namespace NFSE.Tests
 {
